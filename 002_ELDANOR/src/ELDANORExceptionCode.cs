@@ -49,6 +49,9 @@ namespace ELDANOR
         UserNotFoundInEldanor = 38,
         UserDisabled = 39,
         UserIsLocked = 40,
+        LogOK = 41,
+        Domain_does_not_exist_in_ELDANOR = 42,
+        CannotDecryptPassword = 43,
     }
     #endregion
 }

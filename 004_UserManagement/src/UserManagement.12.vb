@@ -187,7 +187,7 @@ Partial Public Class UserManagement
                                             End If
                                         End If
                                 End Select
-                            Case AdminSystems.FirstClass
+                            Case AdminSystems.FirstClassHumanEdge
                                 Select Case dc.ColumnName.ToLower
                                     Case "fornavne"
                                         ' There is no null check here. VB Trim turns Nothing into

@@ -55,7 +55,7 @@ And (RecordType = '" & UserType.ToString & "')
 
                 Select Case UserType
 
-                    Case UserTypes.Teacher
+                    Case UserTypes.Employee
                         SQLStr = SQLStr & "And (StudieNr In (Select UserName From Fronter_Teachers)) " & vbCrLf
                     Case UserTypes.Student
                         SQLStr = SQLStr & "And (StudieNr In (Select UserName From Fronter_Learners)) " & vbCrLf
@@ -65,7 +65,7 @@ And (RecordType = '" & UserType.ToString & "')
 
                 Select Case UserType
 
-                    Case UserTypes.Teacher
+                    Case UserTypes.Employee
                         SQLStr = SQLStr & "And (StudieNr In (Select UserName From Moodle_Teachers)) " & vbCrLf
                     Case UserTypes.Student
                         SQLStr = SQLStr & "And (StudieNr In (Select UserName From Moodle_Learners)) " & vbCrLf
@@ -75,7 +75,7 @@ And (RecordType = '" & UserType.ToString & "')
             Case ELDANORPrograms.ItsLearning
                 Select Case UserType
 
-                    Case UserTypes.Teacher
+                    Case UserTypes.Employee
                         SQLStr = SQLStr & "And (StudieNr In (Select UserName From itslearning_Teachers)) " & vbCrLf
                     Case UserTypes.Student
                         SQLStr = SQLStr & "And (StudieNr In (Select UserName From itslearning_Learners)) " & vbCrLf
@@ -326,7 +326,7 @@ SELECT SCOPE_IDENTITY() As ID
         If CheckIfProgramIsRunning("GetGrades") = True And ELDANORProgram <> ELDANORPrograms.GetGrades Then TemplatesOpen = TemplatesOpen + 1
 
         'Lectio Upload
-        If CheckIfProgramIsRunning("Lectio Upload") = True And ELDANORProgram <> ELDANORPrograms.LectioUpdater Then TemplatesOpen = TemplatesOpen + 1
+        If CheckIfProgramIsRunning("Lectio Upload") = True And ELDANORProgram <> ELDANORPrograms.LectioUpload Then TemplatesOpen = TemplatesOpen + 1
 
         'ExportUserInfoToAdminSystemsLectio
         If CheckIfProgramIsRunning("ExportUserInfoToAdminSystemsLectio") = True And ELDANORProgram <> ELDANORPrograms.ExportUserInfoToAdminSystemsLectio Then TemplatesOpen = TemplatesOpen + 1

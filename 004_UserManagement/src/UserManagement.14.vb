@@ -68,14 +68,14 @@ Partial Public Class UserManagement
         ' version before the lookup. Exchange2003, Office365 and other values pass through
         ' unchanged.
         Select Case ExchangesServerVersion
-            Case ExchangeSetting.Exchange2007
-                ExchangesServerVersion = ExchangeSetting.Exchange2007
-            Case ExchangeSetting.Exchange2010, ExchangeSetting.Exchange2010ExternalMail, ExchangeSetting.Exchange2010PrivateMail, ExchangeSetting.Exchange2010RemoteMailBox
-                ExchangesServerVersion = ExchangeSetting.Exchange2010
-            Case ExchangeSetting.Exchange2013, ExchangeSetting.Exchange2013ExternalMail, ExchangeSetting.Exchange2013PrivateMail, ExchangeSetting.Exchange2013RemoteMailBox
-                ExchangesServerVersion = ExchangeSetting.Exchange2013
-            Case ExchangeSetting.Exchange2016, ExchangeSetting.Exchange2016ExternalMail, ExchangeSetting.Exchange2016PrivateMail, ExchangeSetting.Exchange2016RemoteMailBox
-                ExchangesServerVersion = ExchangeSetting.Exchange2016
+            Case ExchangeSetting.Exchange_2007
+                ExchangesServerVersion = ExchangeSetting.Exchange_2007
+            Case ExchangeSetting.Exchange_2010, ExchangeSetting.Exchange_2010_External_Mail, ExchangeSetting.Exchange_2010_Private_Mail, ExchangeSetting.Exchange_2010_Remote_Mailbox
+                ExchangesServerVersion = ExchangeSetting.Exchange_2010
+            Case ExchangeSetting.Exchange_2013, ExchangeSetting.Exchange_2013_External_Mail, ExchangeSetting.Exchange_2013_Private_Mail, ExchangeSetting.Exchange_2013_Remote_Mailbox
+                ExchangesServerVersion = ExchangeSetting.Exchange_2013
+            Case ExchangeSetting.Exchange_2016, ExchangeSetting.Exchange_2016_External_Mail, ExchangeSetting.Exchange_2016_Private_Mail, ExchangeSetting.Exchange_2016_Remote_Mailbox
+                ExchangesServerVersion = ExchangeSetting.Exchange_2016
         End Select
 
         Dim ADWEB As New Utilities.AD_WEB
@@ -139,35 +139,35 @@ Partial Public Class UserManagement
             Case ""
                 Return -1
             Case "exchange 2003"
-                Return ExchangeSetting.Exchange2003
+                Return ExchangeSetting.Exchange_2003
             Case "exchange 2007"
-                Return ExchangeSetting.Exchange2007
+                Return ExchangeSetting.Exchange_2007
             Case "exchange 2010"
-                Return ExchangeSetting.Exchange2010
+                Return ExchangeSetting.Exchange_2010
             Case "exchange 2010 - external mail"
-                Return ExchangeSetting.Exchange2010ExternalMail
+                Return ExchangeSetting.Exchange_2010_External_Mail
             Case "exchange 2010 - private mail"
-                Return ExchangeSetting.Exchange2010PrivateMail
+                Return ExchangeSetting.Exchange_2010_Private_Mail
             Case "exchange 2010 - remote mailbox"
-                Return ExchangeSetting.Exchange2010RemoteMailBox
+                Return ExchangeSetting.Exchange_2010_Remote_Mailbox
             Case "exchange 2013"
-                Return ExchangeSetting.Exchange2013
+                Return ExchangeSetting.Exchange_2013
             Case "exchange 2013 - external mail"
-                Return ExchangeSetting.Exchange2013ExternalMail
+                Return ExchangeSetting.Exchange_2013_External_Mail
             Case "exchange 2013 - private mail"
-                Return ExchangeSetting.Exchange2013PrivateMail
+                Return ExchangeSetting.Exchange_2013_Private_Mail
             Case "exchange 2013 - remote mailbox"
-                Return ExchangeSetting.Exchange2013RemoteMailBox
+                Return ExchangeSetting.Exchange_2013_Remote_Mailbox
             Case "office 365"
-                Return ExchangeSetting.Office365
+                Return ExchangeSetting.Office_365
             Case "exchange 2016"
-                Return ExchangeSetting.Exchange2016
+                Return ExchangeSetting.Exchange_2016
             Case "exchange 2016 - external mail"
-                Return ExchangeSetting.Exchange2016ExternalMail
+                Return ExchangeSetting.Exchange_2016_External_Mail
             Case "exchange 2016 - private mail"
-                Return ExchangeSetting.Exchange2016PrivateMail
+                Return ExchangeSetting.Exchange_2016_Private_Mail
             Case "exchange 2016 - remote mailbox"
-                Return ExchangeSetting.Exchange2016RemoteMailBox
+                Return ExchangeSetting.Exchange_2016_Remote_Mailbox
             Case Else
                 Return -1
         End Select
@@ -177,35 +177,35 @@ Partial Public Class UserManagement
         Select Case ExchangeSetting
             Case -1
                 Return ""
-            Case ExchangeSetting.Exchange2003
+            Case ExchangeSetting.Exchange_2003
                 Return "Exchange 2003"
-            Case ExchangeSetting.Exchange2007
+            Case ExchangeSetting.Exchange_2007
                 Return "Exchange 2007"
-            Case ExchangeSetting.Exchange2010
+            Case ExchangeSetting.Exchange_2010
                 Return "Exchange 2010"
-            Case ExchangeSetting.Exchange2010ExternalMail
+            Case ExchangeSetting.Exchange_2010_External_Mail
                 Return "Exchange 2010 - External mail"
-            Case ExchangeSetting.Exchange2010PrivateMail
+            Case ExchangeSetting.Exchange_2010_Private_Mail
                 Return "Exchange 2010 - Private mail"
-            Case ExchangeSetting.Exchange2010RemoteMailBox
+            Case ExchangeSetting.Exchange_2010_Remote_Mailbox
                 Return "Exchange 2010 - Remote mailbox"
-            Case ExchangeSetting.Exchange2013
+            Case ExchangeSetting.Exchange_2013
                 Return "Exchange 2013"
-            Case ExchangeSetting.Exchange2013ExternalMail
+            Case ExchangeSetting.Exchange_2013_External_Mail
                 Return "Exchange 2013 - External mail"
-            Case ExchangeSetting.Exchange2013PrivateMail
+            Case ExchangeSetting.Exchange_2013_Private_Mail
                 Return "Exchange 2013 - Private mail"
-            Case ExchangeSetting.Exchange2013RemoteMailBox
+            Case ExchangeSetting.Exchange_2013_Remote_Mailbox
                 Return "Exchange 2013 - Remote mailbox"
-            Case ExchangeSetting.Office365
+            Case ExchangeSetting.Office_365
                 Return "Office 365"
-            Case ExchangeSetting.Exchange2016
+            Case ExchangeSetting.Exchange_2016
                 Return "Exchange 2016"
-            Case ExchangeSetting.Exchange2016ExternalMail
+            Case ExchangeSetting.Exchange_2016_External_Mail
                 Return "Exchange 2016 - External mail"
-            Case ExchangeSetting.Exchange2016PrivateMail
+            Case ExchangeSetting.Exchange_2016_Private_Mail
                 Return "Exchange 2016 - Private mail"
-            Case ExchangeSetting.Exchange2016RemoteMailBox
+            Case ExchangeSetting.Exchange_2016_Remote_Mailbox
                 Return "Exchange 2016 - Remote mailbox"
             Case Else
                 Return ""
@@ -216,9 +216,9 @@ Partial Public Class UserManagement
     ''' Exchange2003, Office365 and -1 return False.
     ''' </summary>
     Public Function IsExchange2007OrHigher(ExchangeSetting As ExchangeSetting) As Boolean
-        If ExchangeSetting = ExchangeSetting.Exchange2007 Or ExchangeSetting = ExchangeSetting.Exchange2010 Or ExchangeSetting = ExchangeSetting.Exchange2010ExternalMail Or ExchangeSetting = ExchangeSetting.Exchange2010PrivateMail Or ExchangeSetting = ExchangeSetting.Exchange2010RemoteMailBox Or
-            ExchangeSetting = ExchangeSetting.Exchange2013 Or ExchangeSetting = ExchangeSetting.Exchange2013ExternalMail Or ExchangeSetting = ExchangeSetting.Exchange2013PrivateMail Or ExchangeSetting = ExchangeSetting.Exchange2013RemoteMailBox Or
-            ExchangeSetting = ExchangeSetting.Exchange2016 Or ExchangeSetting = ExchangeSetting.Exchange2016ExternalMail Or ExchangeSetting = ExchangeSetting.Exchange2016PrivateMail Or ExchangeSetting = ExchangeSetting.Exchange2016RemoteMailBox Then
+        If ExchangeSetting = ExchangeSetting.Exchange_2007 Or ExchangeSetting = ExchangeSetting.Exchange_2010 Or ExchangeSetting = ExchangeSetting.Exchange_2010_External_Mail Or ExchangeSetting = ExchangeSetting.Exchange_2010_Private_Mail Or ExchangeSetting = ExchangeSetting.Exchange_2010_Remote_Mailbox Or
+            ExchangeSetting = ExchangeSetting.Exchange_2013 Or ExchangeSetting = ExchangeSetting.Exchange_2013_External_Mail Or ExchangeSetting = ExchangeSetting.Exchange_2013_Private_Mail Or ExchangeSetting = ExchangeSetting.Exchange_2013_Remote_Mailbox Or
+            ExchangeSetting = ExchangeSetting.Exchange_2016 Or ExchangeSetting = ExchangeSetting.Exchange_2016_External_Mail Or ExchangeSetting = ExchangeSetting.Exchange_2016_Private_Mail Or ExchangeSetting = ExchangeSetting.Exchange_2016_Remote_Mailbox Then
             Return True
         End If
         Return False

@@ -68,6 +68,14 @@ Partial Public Class UserManagement
         Public PhoneNumber As String = ""
         Public DeniedSMS As Boolean = True
     End Class
+    Public Class SMS
+        Public PhoneNumber As String = ""
+        Public EMail As String = ""
+        Public Domain As String = ""
+        Public Username As String = ""
+        Public Message As String = ""
+        Public NeverReceiveSMS As Boolean = False
+    End Class
     Public Class MergeLetterOptions
         Public DoNotShowCurrent As Boolean = False
         Public ReturnLetterIfUserNotFound As Boolean = False

@@ -3,7 +3,6 @@ Imports System.Web.Security
 
 Partial Public Class UserManagement
 
-    Public CommandTimeOut%
 
 
     Public Sub DeleteAllForeignKeyConstraintsFromTable(ByVal TableName$)
@@ -320,13 +319,13 @@ Where
 
     Public Function CreatePasswordFromStudents_Before_Criteria_Table(ByVal CPR$, ByVal UserType As ELDANOR.Common.UserTypes, Optional ResetPassword As Boolean = False) As String
 
-        Return CreatePasswordFromTable("Students_Before_Criteria", CPR, ELDANOR.Common.UserTypes.Employees, ResetPassword)
+        Return CreatePasswordFromTable("Students_Before_Criteria", CPR, ELDANOR.Common.UserTypes.Employee, ResetPassword)
 
     End Function
 
     Public Function CreatePasswordFromStudentsTable(ByVal UserName$, Optional ResetPassword As Boolean = False) As String
 
-        Return CreatePasswordFromTable("Students", UserName, ELDANOR.Common.UserTypes.Students, ResetPassword)
+        Return CreatePasswordFromTable("Students", UserName, ELDANOR.Common.UserTypes.Student, ResetPassword)
 
     End Function
 

@@ -328,11 +328,11 @@ And (UserName <> '')
       Dim SQLDBCommant As SqlClient.SqlCommand
       Dim CheckTableName As String = ""
       Select Case ELDANORProgram
-         Case Common.ELDANORPrograms.GoogleAppsDriveTemplates
+         Case Common.ELDANORPrograms.GoogleAppsDrives
             CheckTableName = "GoogleApps_RunStatus"
-         Case Common.ELDANORPrograms.GoogleAppsSitesTemplates
+         Case Common.ELDANORPrograms.GoogleAppsSites
             CheckTableName = "GoogleApps_RunStatus"
-         Case Common.ELDANORPrograms.GoogleAppsClassroom
+         Case Common.ELDANORPrograms.GoogleAppsClassrooms
             CheckTableName = "GoogleApps_RunStatus"
          Case Common.ELDANORPrograms.Moodle
             CheckTableName = "Moodle_RunStatus"
@@ -340,11 +340,11 @@ And (UserName <> '')
             CheckTableName = "Moodle_CohortsRunStatus"
          Case Common.ELDANORPrograms.Canvas
             CheckTableName = "Canvas_RunStatus"
-         Case Common.ELDANORPrograms.Office365SharePoin
+         Case Common.ELDANORPrograms.Office365SharePoint
             CheckTableName = "Office365SharePoint_RunStatus"
          Case Common.ELDANORPrograms.ELearningForce
             CheckTableName = "ELearningForce_RunStatus"
-         Case Common.ELDANORPrograms.Office365OneNoteClassNotebooks
+         Case Common.ELDANORPrograms.Office365OneNoteClassNotebook
             CheckTableName = "Office365OneNoteClassNotebook_RunStatus"
          Case Common.ELDANORPrograms.itslearning
             CheckTableName = "itslearning_RunStatus"
@@ -390,11 +390,11 @@ And (UserName <> '')
       Dim SQLDBCommant As SqlClient.SqlCommand
       Dim CheckTableName As String = ""
       Select Case ELDANORProgram
-         Case Common.ELDANORPrograms.GoogleAppsDriveTemplates
+         Case Common.ELDANORPrograms.GoogleAppsDrives
             CheckTableName = "GoogleApps_RunStatus"
-         Case Common.ELDANORPrograms.GoogleAppsSitesTemplates
+         Case Common.ELDANORPrograms.GoogleAppsSites
             CheckTableName = "GoogleApps_RunStatus"
-         Case Common.ELDANORPrograms.GoogleAppsClassroom
+         Case Common.ELDANORPrograms.GoogleAppsClassrooms
             CheckTableName = "GoogleApps_RunStatus"
          Case Common.ELDANORPrograms.Moodle
             CheckTableName = "Moodle_RunStatus"
@@ -402,11 +402,11 @@ And (UserName <> '')
             CheckTableName = "Moodle_CohortsRunStatus"
          Case Common.ELDANORPrograms.Canvas
             CheckTableName = "Canvas_RunStatus"
-         Case Common.ELDANORPrograms.Office365SharePoin
+         Case Common.ELDANORPrograms.Office365SharePoint
             CheckTableName = "Office365SharePoint_RunStatus"
          Case Common.ELDANORPrograms.ELearningForce
             CheckTableName = "ELearningForce_RunStatus"
-         Case Common.ELDANORPrograms.Office365OneNoteClassNotebooks
+         Case Common.ELDANORPrograms.Office365OneNoteClassNotebook
             CheckTableName = "Office365OneNoteClassNotebook_RunStatus"
          Case Common.ELDANORPrograms.itslearning
             CheckTableName = "itslearning_RunStatus"
@@ -446,11 +446,11 @@ And (UserName <> '')
       Select Case ELDANORProgram
          ' The three Google programs share one run-status table. Making a check record for any
          ' of them therefore resets the status of the other two as well.
-         Case Common.ELDANORPrograms.GoogleAppsDriveTemplates
+         Case Common.ELDANORPrograms.GoogleAppsDrives
             CheckTableName = "GoogleApps_RunStatus"
-         Case Common.ELDANORPrograms.GoogleAppsSitesTemplates
+         Case Common.ELDANORPrograms.GoogleAppsSites
             CheckTableName = "GoogleApps_RunStatus"
-         Case Common.ELDANORPrograms.GoogleAppsClassroom
+         Case Common.ELDANORPrograms.GoogleAppsClassrooms
             CheckTableName = "GoogleApps_RunStatus"
          Case Common.ELDANORPrograms.Moodle
             CheckTableName = "Moodle_RunStatus"
@@ -458,11 +458,11 @@ And (UserName <> '')
             CheckTableName = "Moodle_CohortsRunStatus"
          Case Common.ELDANORPrograms.Canvas
             CheckTableName = "Canvas_RunStatus"
-         Case Common.ELDANORPrograms.Office365SharePoin
+         Case Common.ELDANORPrograms.Office365SharePoint
             CheckTableName = "Office365SharePoint_RunStatus"
          Case Common.ELDANORPrograms.ELearningForce
             CheckTableName = "ELearningForce_RunStatus"
-         Case Common.ELDANORPrograms.Office365OneNoteClassNotebooks
+         Case Common.ELDANORPrograms.Office365OneNoteClassNotebook
             CheckTableName = "Office365OneNoteClassNotebook_RunStatus"
          Case Common.ELDANORPrograms.itslearning
             CheckTableName = "itslearning_RunStatus"
@@ -505,11 +505,11 @@ Insert Into " & CheckTableName & " (Status) Values ('Failure')
       Dim SQLDBCommant As SqlClient.SqlCommand
       Dim CheckTableName As String = ""
       Select Case ELDANORProgram
-         Case Common.ELDANORPrograms.GoogleAppsDriveTemplates
+         Case Common.ELDANORPrograms.GoogleAppsDrives
             CheckTableName = "GoogleApps_DriveRemoveLog"
-         Case Common.ELDANORPrograms.GoogleAppsSitesTemplates
+         Case Common.ELDANORPrograms.GoogleAppsSites
             CheckTableName = "GoogleApps_SitesRemoveLog"
-         Case Common.ELDANORPrograms.GoogleAppsClassroom
+         Case Common.ELDANORPrograms.GoogleAppsClassrooms
             CheckTableName = "GoogleApps_ClassroomRemoveLog"
          Case Common.ELDANORPrograms.Moodle
             CheckTableName = "Moodle_RemoveLog"
@@ -517,11 +517,11 @@ Insert Into " & CheckTableName & " (Status) Values ('Failure')
             CheckTableName = "Moodle_CohortsRemoveLog"
          Case Common.ELDANORPrograms.Canvas
             CheckTableName = "Canvas_RemoveLog"
-         Case Common.ELDANORPrograms.Office365SharePoin
+         Case Common.ELDANORPrograms.Office365SharePoint
             CheckTableName = "Office365SharePoint_RemoveLog"
          Case Common.ELDANORPrograms.ELearningForce
             CheckTableName = "ELearningForce_RemoveLog"
-         Case Common.ELDANORPrograms.Office365OneNoteClassNotebooks
+         Case Common.ELDANORPrograms.Office365OneNoteClassNotebook
             CheckTableName = "Office365OneNoteClassNotebook_RemoveLog"
          Case Common.ELDANORPrograms.itslearning
             CheckTableName = "itslearning_RemoveLog"

@@ -173,7 +173,7 @@ Partial Public Class UserManagement
         Dim SystemName As String = ""
         Try
             Select Case IgnoreSystemName
-                Case Common.PasswordSystemsName.NoneSelected
+                Case Common.PasswordSystemsName.None
                     SystemName = ""
                 Case Common.PasswordSystemsName.ActiveDirectory
                     SystemName = "Active Directory"
@@ -187,7 +187,7 @@ Partial Public Class UserManagement
                     SystemName = "Lectio"
                 Case Common.PasswordSystemsName.GoogleApps
                     SystemName = "GoogleApps"
-                Case Common.PasswordSystemsName.ELDANORServer
+                Case Common.PasswordSystemsName.ELDANORServers
                     SystemName = "ELDANOR Server"
             End Select
 

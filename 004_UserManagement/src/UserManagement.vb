@@ -321,7 +321,7 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
         End Try
     End Sub
 
-    Public Sub Write2LogFile(ByVal StrHeader As String, ByVal Str As String, ByVal SetError As Boolean)
+    Public Sub Write2LogFile(ByVal StrHeader As String, ByVal Str As String, Optional ByVal SetError As Boolean = False)
         Try
             If UseLogFile = False Then
                 ' With file logging off, only error entries that have text are kept, in the mail
@@ -456,10 +456,10 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
         If StudentsServerDataBaseName = "" Then
             Throw New Exception("Databasename not specified")
         End If
-        ' DBMSSOCN selects TCP/IP. Multiple active result sets let several readers stay open on
+        ' The tcp: prefix selects TCP/IP. Multiple active result sets let several readers stay open on
         ' the shared connection. The application name identifies the caller's session on the
         ' server.
-        ConnectStr = "Data Source=" & StudentsServer & ";Database=" & StudentsServerDataBaseName & ";Network=DBMSSOCN;Connection Timeout=" & ConnectionTimeOut & ";MultipleActiveResultSets=True;Application Name=""" & If(CallerName = "", ScriptName, CallerName) & """"
+        ConnectStr = "Data Source=tcp:" & StudentsServer & ";Database=" & StudentsServerDataBaseName & ";Connection Timeout=" & ConnectionTimeOut & ";MultipleActiveResultSets=True;Application Name=""" & If(CallerName = "", ScriptName, CallerName) & """"
         ' An empty user switches to Windows integrated authentication.
         If StudentsServerUser <> "" Then
             ConnectStr = ConnectStr & ";UID=" & StudentsServerUser & ";PWD=" & StudentsServerPassword

@@ -53,6 +53,10 @@ namespace ELDANOR.Common
        User = 8,
        Course = 9,
        Parent = 10,
+       ComputerAccount = 11,
+       UserAccount = 12,
+       MultipleUserAccounts = 13,
+       GuestAccounts = 14,
     }
 
     public enum Parking

@@ -68,6 +68,27 @@ namespace ELDANOR.Common
         ReIndex,
 
         [System.ComponentModel.Description("Web TimeTable")]
-        WebTimeTable
+        WebTimeTable,
+        ADComputer,
+        ADUser,
+        AddUsers2FronterGroups,
+        CSE,
+        CSUDDATA,
+        Exams,
+        FilesComparison,
+        GetSkemabrikker,
+        Grades,
+        Kontrolbehandling,
+        KontrolbehandlingFuture,
+        MultiSchool,
+        PBS,
+        Parents,
+        ScoolSCHEMABRIK,
+        SkemaBrikker,
+        SkemaBrikkerReset,
+        Students,
+        UNILOGIN,
+        adPassword,
+        adToken,
     }
 }

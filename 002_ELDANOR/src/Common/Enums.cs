@@ -38,6 +38,10 @@ namespace ELDANOR.Common
         Synergetic = 14,
         Scyllabus = 15,
         SEQTA = 16,
+        EasyIQ = 17,
+        Unilogin = 18,
+        ProgresSkoling = 19,
+        ProgresGym = 20,
     }
     #endregion
 

@@ -9,7 +9,8 @@ namespace ELDANOR.Common
         Original,
         OriginalRejected,
         OriginalPending,
-        NoPicture
+        NoPicture,
+        Employee
     }
 
 }

@@ -16,7 +16,7 @@ namespace ELDANOR.EnumAttributes
         /// <summary>
         /// The array is stored as passed, not copied.
         /// </summary>
-        public AllowedELDANORProgramsAttribute(ELDANORPrograms[] eldanorProgram)
+        public AllowedELDANORProgramsAttribute(params ELDANORPrograms[] eldanorProgram)
         {
             this.EldanorProgram = eldanorProgram;
         }

@@ -1,7 +1,7 @@
 namespace ELDANOR.Metadata
 {
     /// <summary>
-    /// Numbering starts at 1, so zero is not a defined program.
+    /// Programs are numbered from 1; None (0) means no program.
     /// </summary>
     public enum MetadataPrograms
     {
@@ -13,6 +13,7 @@ namespace ELDANOR.Metadata
         TimeEdit_Course = 6,
         CasePoint = 7,
         Unik_Pine_Tree_DAM = 8, 
-        Axpoint_CreateUpdate = 9
+        Axpoint_CreateUpdate = 9,
+        None = 0
     }
 }

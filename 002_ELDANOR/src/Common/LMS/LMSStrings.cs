@@ -12,7 +12,7 @@ namespace ELDANOR.Common.LMS
         /// For TableName "S" and Description_DisplayName, a NULL display name gives "Math ()". Any
         /// other value throws NotSupportedException.
         /// </summary>
-        public static string ActivitySetNeedToBeUpdated(ELDANOR.Common.ActivityCombinations ActivityCombination, string TableName)
+        public static string ActivitySetNeedToBeUpdated(ELDANOR.Common.LMS.ActivityCombinations ActivityCombination, string TableName)
         {
             switch (ActivityCombination)
             {
