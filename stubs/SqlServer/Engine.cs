@@ -111,17 +111,18 @@ public sealed partial class Engine : IDisposable
         output.Done(TokenWriter.DoneProcToken, LastErrorFlag(), 0xE0, 0);
     }
 
-    void ExecuteSql(List<(string Name, object Value)> arguments)
+    (Scope Scope, List<string> Declared) ExecuteSql(List<(string Name, object Value)> arguments)
     {
         if (arguments.Count == 0) throw new SqlError(201, "Procedure or function 'sp_executesql' expects parameter '@statement', which was not supplied.");
         string statement = Values.ToText(arguments[0].Value);
         var scope = new Scope();
+        var declared = new List<string>();
         if (arguments.Count > 1 && arguments[1].Value != null)
         {
             string declarations = Values.ToText(arguments[1].Value);
-            var declared = new List<string>();
             if (declarations.Trim() != "")
             {
+                declarations = System.Text.RegularExpressions.Regex.Replace(declarations, @"\s+OUT(PUT)?\b", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
                 foreach (var declaration in Parse("DECLARE " + declarations).OfType<DeclareVariableStatement>().SelectMany(d => d.Declarations))
                 {
                     scope.Variables[declaration.VariableName.Value] = new Variable { Type = SqlType.FromReference(declaration.DataType) };
@@ -136,6 +137,7 @@ public sealed partial class Engine : IDisposable
             }
         }
         RunText(statement, scope);
+        return (scope, declared);
     }
 
     // ---- parsing and statements ---------------------------------------------------------
@@ -569,7 +571,21 @@ public sealed partial class Engine : IDisposable
                         arguments.Add((parameterName, parameter.ParameterValue is DefaultLiteral ? DefaultMarker : Eval(parameter.ParameterValue, scope)));
                         if (parameter.IsOutput && parameter.ParameterValue is VariableReference target) outputs.Add((parameterName ?? "#" + (arguments.Count - 1), target.Name));
                     }
-                    if (name.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase)) { depth++; try { ExecuteSql(arguments); } finally { depth--; } break; }
+                    if (name.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
+                    {
+                        depth++;
+                        try
+                        {
+                            var (inner, declared) = ExecuteSql(arguments);
+                            foreach (var (parameter, variable) in outputs)
+                            {
+                                string declaredName = parameter.StartsWith('#') ? declared[int.Parse(parameter.Substring(1)) - 2] : parameter;
+                                Assign(scope, variable, AssignmentKind.Equals, inner.Variables[declaredName].Value);
+                            }
+                        }
+                        finally { depth--; }
+                        break;
+                    }
                     var results = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
                     int status = RunProcedure(name, arguments, results);
                     foreach (var (parameter, variable) in outputs)

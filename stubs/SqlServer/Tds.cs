@@ -351,7 +351,7 @@ public sealed class TdsReader
                     Int32();
                     if (token != 0x22) Bytes(5);
                     if (bulkMetadata) { int parts = Byte(); for (int i = 0; i < parts; i++) USVarChar(); }
-                    return new SqlType(token == 0x22 ? SqlKind.VarBinary : token == 0x63 ? SqlKind.NVarChar : SqlKind.VarChar) { Wire = token, Length = -1 };
+                    return new SqlType(token == 0x22 ? SqlKind.VarBinary : token == 0x63 ? SqlKind.NVarChar : SqlKind.VarChar) { Wire = token, Length = -1, WireLength = bulkMetadata ? 1 : 0 };
                 }
             case 0xF1: { if (Byte() != 0) { BVarChar(); BVarChar(); USVarChar(); } return new SqlType(SqlKind.NVarChar) { Wire = token, Length = -1 }; }
             default: throw new NotSupportedException($"TDS type 0x{token:X2}");
@@ -411,10 +411,20 @@ public sealed class TdsReader
                 }
             case 0x23: case 0x63: case 0x22:
                 {
-                    int pointerLength = Byte();
-                    if (pointerLength == 0) return null;
-                    Bytes(pointerLength + 8);
-                    var bytes = Bytes(Int32());
+                    byte[] bytes;
+                    if (type.WireLength == 1)
+                    {
+                        int pointerLength = Byte();
+                        if (pointerLength == 0) return null;
+                        Bytes(pointerLength + 8);
+                        bytes = Bytes(Int32());
+                    }
+                    else
+                    {
+                        int length = Int32();
+                        if (length == -1) return null;
+                        bytes = Bytes(length);
+                    }
                     return type.Wire == 0x22 ? bytes : type.Wire == 0x63 ? Encoding.Unicode.GetString(bytes) : Encoding.Latin1.GetString(bytes);
                 }
             default: throw new NotSupportedException($"TDS type 0x{type.Wire:X2}");

@@ -155,7 +155,7 @@ public sealed class Translator
     {
         ColumnReferenceExpression c => Literal(c.MultiPartIdentifier.Identifiers[^1].Value),
         StringLiteral s => Literal(s.Value),
-        _ => throw Unsupported("a computed date part"),
+        _ => Literal(part.ToSourceText().Trim()),
     };
 
     string Function(FunctionCall call)
