@@ -56,12 +56,12 @@ GO
 IF OBJECT_ID('DomainAccounts', 'U') IS NULL
 CREATE TABLE DomainAccounts (
     DomainAccounts_ID INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Domain NVARCHAR(255) NULL,
-    DomainUser NVARCHAR(255) NULL,
-    DomainPassword NVARCHAR(255) NULL,
-    MailServer NVARCHAR(255) NULL,
-    Description NVARCHAR(255) NULL,
-    DisplayNameOnWeb NVARCHAR(255) NULL,
+    Domain NVARCHAR(255) NOT NULL DEFAULT '',
+    DomainUser NVARCHAR(255) NOT NULL DEFAULT '',
+    DomainPassword NVARCHAR(255) NOT NULL DEFAULT '',
+    MailServer NVARCHAR(255) NOT NULL DEFAULT '',
+    Description NVARCHAR(255) NOT NULL DEFAULT '',
+    DisplayNameOnWeb NVARCHAR(255) NOT NULL DEFAULT '',
     ShowOnWeb BIT NOT NULL DEFAULT 0
 )
 GO

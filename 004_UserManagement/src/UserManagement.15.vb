@@ -199,7 +199,7 @@ Partial Public Class UserManagement
     Public Sub DeleteFromDB(ID As Integer, TableName As String)
         Dim SQLCommand As New SqlCommand
         Dim SQL As String = ""
-        SQL = "Delete From " & TableName & " Where (ID = " & ID & ")"
+        SQL = "Delete From " & TableName & " Where (" & GetTableIDColumn(TableName) & " = " & ID & ")"
         SQLCommand.Connection = SQLDBConnection
         SQLCommand.CommandText = SQL
         If ID <> 0 Then

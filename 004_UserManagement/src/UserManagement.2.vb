@@ -669,7 +669,7 @@ Partial Public Class UserManagement
                 Case "time"
                     iNewTableColumn.DataType = GetType(TimeSpan)
                 Case "date"
-                    iNewTableColumn.DataType = GetType(TimeSpan)
+                    iNewTableColumn.DataType = GetType(DateTime)
                 Case "nvarchar", "varchar"
                     iNewTableColumn.DataType = GetType(String)
                     ' For (max) columns this is -1, which DataColumn takes as no length limit.

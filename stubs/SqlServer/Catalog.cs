@@ -226,7 +226,7 @@ CREATE VIEW IF NOT EXISTS __syscolumns AS SELECT name, object_id AS id, column_i
         if (definition.DefaultConstraint != null)
         {
             column.DefaultSql = translator.Default(definition.DefaultConstraint.Expression);
-            column.DefaultText = "(" + definition.DefaultConstraint.Expression.ToSourceText() + ")";
+            column.DefaultText = DefaultText(definition.DefaultConstraint.Expression);
             constraints.Add((definition.DefaultConstraint.ConstraintIdentifier?.Value ?? $"DF__{table}__{column.Name}", "D", column.Name));
         }
         foreach (var constraint in definition.Constraints)
@@ -266,11 +266,24 @@ CREATE VIEW IF NOT EXISTS __syscolumns AS SELECT name, object_id AS id, column_i
                 {
                     var column = columns.FirstOrDefault(c => c.Name.Equals(defaults.Column.Value, StringComparison.OrdinalIgnoreCase)) ?? throw new SqlError(1752, $"Column '{defaults.Column.Value}' in table '{table}' is invalid for creating a default constraint.");
                     column.DefaultSql = translator.Default(defaults.Expression);
-                    column.DefaultText = "(" + defaults.Expression.ToSourceText() + ")";
+                    column.DefaultText = DefaultText(defaults.Expression);
                     return (defaults.ConstraintIdentifier?.Value ?? $"DF__{table}__{column.Name}", "D", column.Name);
                 }
             default: throw new SqlError(40000, $"The SQL Server stand-in does not support {constraint.GetType().Name}.");
         }
+    }
+
+    /// <summary>A default as SQL Server keeps it in the catalog: ((5)), ('text'), (N'text'), (getdate()).</summary>
+    static string DefaultText(ScalarExpression expression)
+    {
+        while (expression is ParenthesisExpression p) expression = p.Expression;
+        return expression switch
+        {
+            IntegerLiteral or NumericLiteral or RealLiteral or MoneyLiteral => "((" + expression.ToSourceText() + "))",
+            UnaryExpression { UnaryExpressionType: UnaryExpressionType.Negative } => "((" + expression.ToSourceText().Replace(" ", "") + "))",
+            FunctionCall f when f.Parameters.Count == 0 => "(" + f.FunctionName.Value.ToLowerInvariant() + "())",
+            _ => "(" + expression.ToSourceText() + ")",
+        };
     }
 
     static string ColumnDdl(ColumnDraft column, bool rowidKey)
@@ -376,8 +389,10 @@ CREATE VIEW IF NOT EXISTS __syscolumns AS SELECT name, object_id AS id, column_i
             engine.NonQuery($"CREATE TABLE \"__rebuild\" ({ddl})");
             var common = keptColumns.Where(k => columns.Any(c => c.Name.Equals(k, StringComparison.OrdinalIgnoreCase))).Select(Q).ToList();
             if (common.Count > 0) engine.NonQuery($"INSERT INTO \"__rebuild\" ({string.Join(", ", common)}) SELECT {string.Join(", ", common)} FROM {Q(table)}");
+            engine.NonQuery("PRAGMA legacy_alter_table = ON");
             engine.NonQuery($"DROP TABLE {Q(table)}");
             engine.NonQuery($"ALTER TABLE \"__rebuild\" RENAME TO {Q(table)}");
+            engine.NonQuery("PRAGMA legacy_alter_table = OFF");
         }
         engine.NonQuery("DELETE FROM __indexes WHERE object_id = @i AND (is_primary_key = 1 OR is_unique_constraint = 1 OR type_desc = 'HEAP')", ("@i", id));
         bool clustered = false;

@@ -24,7 +24,8 @@ public sealed class SqlType
 
     public static SqlType FromReference(DataTypeReference reference)
     {
-        string name = reference.Name.BaseIdentifier.Value;
+        string name = reference.Name?.BaseIdentifier.Value ?? (reference as SqlDataTypeReference)?.SqlDataTypeOption.ToString();
+        if (name.Equals("cursor", StringComparison.OrdinalIgnoreCase)) return new SqlType(SqlKind.NVarChar);
         var parameters = (reference as ParameterizedDataTypeReference)?.Parameters;
         var first = parameters?.Count > 0 ? parameters[0] : null;
         var second = parameters?.Count > 1 ? parameters[1] : null;
