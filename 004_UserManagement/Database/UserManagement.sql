@@ -72,10 +72,10 @@ CREATE TABLE ConfigurationTable (
     Template NVARCHAR(255) NULL,
     FQDNAddUser NVARCHAR(255) NULL,
     Mail_ID INT NULL,
-    PasswordPreTextBox NVARCHAR(255) NULL,
-    PasswordComboBox NVARCHAR(255) NULL,
-    PasswordPostTextBox NVARCHAR(255) NULL,
-    PasswordRandomCustom NVARCHAR(255) NULL,
+    PasswordPreTextBox NVARCHAR(255) NOT NULL DEFAULT '',
+    PasswordComboBox NVARCHAR(255) NOT NULL DEFAULT '',
+    PasswordPostTextBox NVARCHAR(255) NOT NULL DEFAULT '',
+    PasswordRandomCustom NVARCHAR(255) NOT NULL DEFAULT '',
     PasswordRandomCustomLength INT NULL,
     ActivitySettings_ID INT NULL,
     DisableUsersNumericUpDown INT NULL,
@@ -84,7 +84,9 @@ CREATE TABLE ConfigurationTable (
     GetUserLUDUS_ID INT NULL,
     TypeOfStudent NVARCHAR(255) NULL,
     PictureLibraryEmployees_ID INT NULL,
-    PictureLibraryStudents_ID INT NULL
+    PictureLibraryStudents_ID INT NULL,
+    UNICAccountSettings_ID INT NULL,
+    ActivitiesADGroupName NVARCHAR(255) NOT NULL DEFAULT ''
 )
 GO
 
@@ -784,7 +786,10 @@ GO
 IF OBJECT_ID('GetUserLudus', 'U') IS NULL
 CREATE TABLE GetUserLudus (
     ID INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Name NVARCHAR(255) NULL
+    LudusUserName NVARCHAR(255) NOT NULL DEFAULT '',
+    LudusPassword NVARCHAR(255) NOT NULL DEFAULT '',
+    LudusServer NVARCHAR(255) NOT NULL DEFAULT '',
+    LudusDatabase NVARCHAR(255) NOT NULL DEFAULT ''
 )
 GO
 

@@ -156,9 +156,9 @@ Students.StudieNr = @username
             If Not UserInfoObject.WorkMobilePhone Is Nothing Then sqlq.AppendLine("WorkMobilePhone = @WorkMobilePhone,")
             If Not UserInfoObject.WorkMail Is Nothing Then sqlq.AppendLine("WorkMail = @WorkMail,")
             If Not UserInfoObject.OtherInfo Is Nothing Then sqlq.AppendLine("OtherInfo = @OtherInfo,")
-            ' AppendLine ends each line with CR LF, so Length - 3 is the trailing comma of the
-            ' last line. Example: "OtherInfo = @OtherInfo,\r\n" loses the comma before \r\n.
-            sqlq.Remove(sqlq.Length - 3, 1)
+            ' AppendLine ends each line with Environment.NewLine, so the character before it is the
+            ' trailing comma of the last line. Example: "OtherInfo = @OtherInfo,\r\n" loses the comma.
+            sqlq.Remove(sqlq.Length - Environment.NewLine.Length - 1, 1)
             sqlq.AppendLine("Where UserName = @Username")
             ' @@ROWCOUNT refers to the UPDATE just above. The INSERT runs only when no row for
             ' this user exists yet.
@@ -173,7 +173,7 @@ Students.StudieNr = @username
             If Not UserInfoObject.WorkMobilePhone Is Nothing Then sqlq.AppendLine("WorkMobilePhone,")
             If Not UserInfoObject.WorkMail Is Nothing Then sqlq.AppendLine("WorkMail,")
             If Not UserInfoObject.OtherInfo Is Nothing Then sqlq.AppendLine("OtherInfo,")
-            sqlq.Remove(sqlq.Length - 3, 1)
+            sqlq.Remove(sqlq.Length - Environment.NewLine.Length - 1, 1)
             sqlq.AppendLine(")")
             sqlq.AppendLine("VALUES")
             sqlq.AppendLine("(GETDATE(),")
@@ -185,7 +185,7 @@ Students.StudieNr = @username
             If Not UserInfoObject.WorkMobilePhone Is Nothing Then sqlq.AppendLine("@WorkMobilePhone,")
             If Not UserInfoObject.WorkMail Is Nothing Then sqlq.AppendLine("@WorkMail,")
             If Not UserInfoObject.OtherInfo Is Nothing Then sqlq.AppendLine("@OtherInfo,")
-            sqlq.Remove(sqlq.Length - 3, 1)
+            sqlq.Remove(sqlq.Length - Environment.NewLine.Length - 1, 1)
             sqlq.AppendLine(")")
         End If
 

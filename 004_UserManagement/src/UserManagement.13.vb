@@ -149,6 +149,7 @@ And (RecordType = '" & UserType.ToString & "')
             If UserInfo.PrivateMail = "" And reader("PrivateMail") <> "" Then UserInfo.PrivateMail = reader("PrivateMail").ToString.Trim
             'WorkMail
             If UserInfo.WorkMail = "" And reader("WorkMail") <> "" Then UserInfo.WorkMail = reader("WorkMail").ToString.Trim
+            If UserInfo.BirthDay = Nothing And reader("BirthDay") <> "" Then UserInfo.BirthDay = ConvertStringToDate(reader("BirthDay"))
 
         End While
         ' The last user has no following name change to flush it, so it is added here. With no

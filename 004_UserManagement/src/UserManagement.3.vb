@@ -249,7 +249,7 @@ Partial Public Class UserManagement
 
             If SQLRd.HasRows = False Then
                 SQLRd.Close()
-                SQLStmt1 = Strings.Replace(SQLStmt1, "And (TempTable.Template = Students.PrimaryTemplate) ", "")
+                SQLStmt1 = Strings.Replace(SQLStmt1, "(TempTable.Template = Students.PrimaryTemplate) " & vbNewLine & " And ", "")
                 SQLCmd = New SqlClient.SqlCommand(SQLStmt1, Me.SQLDBConnection)
                 For ADAttributeIndex = 0 To ADAttributes.Length - 1
                     SQLCmd.Parameters.AddWithValue("@ADAttribute" & ADAttributeIndex, If(ADAttributes(ADAttributeIndex), ""))

@@ -319,7 +319,7 @@ Where
 
     Public Function CreatePasswordFromStudents_Before_Criteria_Table(ByVal CPR$, ByVal UserType As ELDANOR.Common.UserTypes, Optional ResetPassword As Boolean = False) As String
 
-        Return CreatePasswordFromTable("Students_Before_Criteria", CPR, ELDANOR.Common.UserTypes.Employee, ResetPassword)
+        Return CreatePasswordFromTable("Students_Before_Criteria", CPR, UserType, ResetPassword)
 
     End Function
 
