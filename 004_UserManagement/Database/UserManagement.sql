@@ -86,7 +86,9 @@ CREATE TABLE ConfigurationTable (
     PictureLibraryEmployees_ID INT NULL,
     PictureLibraryStudents_ID INT NULL,
     UNICAccountSettings_ID INT NULL,
-    ActivitiesADGroupName NVARCHAR(255) NOT NULL DEFAULT ''
+    ActivitiesADGroupName NVARCHAR(255) NOT NULL DEFAULT '',
+    SygehusCreateUserHowManyDaysBeforeHeStarts INT NOT NULL DEFAULT 0,
+    SygehusKeepAliveUser INT NOT NULL DEFAULT 0
 )
 GO
 
