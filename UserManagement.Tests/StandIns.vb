@@ -77,7 +77,76 @@ Public Class SqlServerStandIn
     End Sub
 End Class
 
+''' <summary>
+''' Starts the LDAP stand-in on 389 (the library's LDAP paths name no port) and the SMTP stand-in on
+''' 25 (the library fixes that port). Tests set the directory's entries and read the mail folder.
+''' </summary>
+Public Class DirectoryAndMailStandIns
+    Implements IDisposable
+
+    Public Const DomainUser As String = "svc"
+    Public Const DomainPassword As String = "Dir-Pass-1"
+    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "um-mail-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly DataFile As String = Path.Combine(Path.GetTempPath(), "um-ldap-" & Guid.NewGuid().ToString("N") & ".json")
+    Private ReadOnly Servers As New List(Of Process)
+
+    Public Sub New()
+        SetDirectory("")
+        Dim Stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs"))
+        Servers.Add(StartNode(Path.Combine(Stubs, "Ldap"), """" & DataFile & """ 389"))
+        Servers.Add(StartNode(Path.Combine(Stubs, "Smtp"), """" & Folder & """ 25"))
+    End Sub
+
+    Private Shared Function StartNode(Folder As String, Arguments As String) As Process
+        Dim Start As New ProcessStartInfo("node", "server.js " & Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = Folder}
+        Dim Server = Process.Start(Start)
+        Server.StandardOutput.ReadLine()
+        Return Server
+    End Function
+
+    ''' <summary>
+    ''' The directory of domain "localhost" (DC=school,DC=local) with its configuration partition and
+    ''' NetBIOS name SCHOOL, plus the given entries (JSON objects, comma separated).
+    ''' </summary>
+    Public Sub SetDirectory(Entries As String)
+        File.WriteAllText(DataFile, "{""accounts"":[{""name"":""localhost\\" & DomainUser & """,""password"":""" & DomainPassword & """}]," &
+            """rootDSE"":{""defaultNamingContext"":""DC=school,DC=local"",""configurationNamingContext"":""CN=Configuration,DC=school,DC=local""}," &
+            """entries"":[{""dn"":""DC=school,DC=local"",""attributes"":{""objectClass"":[""top"",""domain"",""domainDNS""]}}," &
+            "{""dn"":""CN=Configuration,DC=school,DC=local"",""attributes"":{""objectClass"":[""top"",""configuration""]}}," &
+            "{""dn"":""CN=Partitions,CN=Configuration,DC=school,DC=local"",""attributes"":{""objectClass"":[""top"",""crossRefContainer""]}}," &
+            "{""dn"":""CN=SCHOOL,CN=Partitions,CN=Configuration,DC=school,DC=local"",""attributes"":{""objectClass"":[""top"",""crossRef""],""nCName"":""DC=school,DC=local"",""nETBIOSName"":""SCHOOL""}}" &
+            If(Entries = "", "", "," & Entries) & "]}")
+    End Sub
+
+    ''' <summary>A user entry under OU=Users with the given extra attributes (JSON members).</summary>
+    Public Shared Function User(Account As String, Optional Attributes As String = "") As String
+        Return "{""dn"":""CN=" & Account & ",OU=Users,DC=school,DC=local"",""attributes"":{""objectClass"":[""top"",""person"",""organizationalPerson"",""user""],""sAMAccountName"":""" & Account & """" & If(Attributes = "", "", "," & Attributes) & "}}"
+    End Function
+
+    ''' <summary>The messages the SMTP stand-in received since the last call, oldest first.</summary>
+    Public Function TakeMessages() As List(Of String)
+        If Not Directory.Exists(Folder) Then Return New List(Of String)
+        Dim Files = Directory.GetFiles(Folder).OrderBy(Function(F) F).ToList()
+        Dim Messages = Files.Select(Function(F) File.ReadAllText(F)).ToList()
+        Files.ForEach(Sub(F) File.Delete(F))
+        Return Messages
+    End Function
+
+    ''' <summary>Adds the "localhost" domain account, whose mail server is the SMTP stand-in.</summary>
+    Public Shared Sub AddDomainAccount(Manager As Global.UserManagement.UserManagement)
+        SqlServerStandIn.Execute(Manager, "Insert Into DomainAccounts (Domain, DomainUser, DomainPassword, MailServer) Values ('localhost', '" & DomainUser & "', '" & DomainPassword & "', '127.0.0.1')")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each Server In Servers
+            If Not Server.HasExited Then Server.Kill()
+            Server.WaitForExit()
+        Next
+        File.Delete(DataFile)
+    End Sub
+End Class
+
 <CollectionDefinition("Database")>
 Public Class DatabaseCollection
-    Implements ICollectionFixture(Of SqlServerStandIn)
+    Implements ICollectionFixture(Of SqlServerStandIn), ICollectionFixture(Of DirectoryAndMailStandIns)
 End Class

@@ -11,10 +11,12 @@ Namespace Global.Utilities
     Public Class AD_WEB
 
         ''' <summary>
-        ''' The user's entry found by sAMAccountName below DomainEntry, or Nothing when there is none.
+        ''' The user's entry found by sAMAccountName below DomainEntry, or Nothing when there is none,
+        ''' with the attributes the library reads from it.
         ''' </summary>
         Public Function GetUserInfoNew(ByVal UserName As String, ByVal DomainEntry As DirectoryEntry) As SearchResult
-            Using Searcher As New DirectorySearcher(DomainEntry, "(&(objectClass=user)(sAMAccountName=" & EscapeFilterValue(UserName) & "))")
+            Using Searcher As New DirectorySearcher(DomainEntry, "(&(objectClass=user)(sAMAccountName=" & EscapeFilterValue(UserName) & "))",
+                                                    {"sAMAccountName", "mail", "proxyAddresses", "userPrincipalName", "physicalDeliveryOfficeName", "description", "homeDrive", "homeDirectory", "profilePath"})
                 Searcher.SearchScope = SearchScope.Subtree
                 Return Searcher.FindOne()
             End Using
@@ -22,26 +24,21 @@ Namespace Global.Utilities
 
         ''' <summary>
         ''' The NetBIOS name of the domain that DomainPath names, read from the crossRef entry of the
-        ''' configuration partition. "" when the partition has no entry for the domain. The entry's
-        ''' password can't be read back, so DomainEntry itself is pointed at RootDSE and at the
-        ''' partitions for the lookups, and at its own path again afterwards.
+        ''' configuration partition; "" when the partition has no entry for the domain. RootDSE and
+        ''' the partition are read with the process's own rights, as the directory serves them to its
+        ''' members; DomainEntry's password can't be read back to bind with.
         ''' </summary>
         Public Function GetNetBiosName(ByVal DomainPath As String, ByVal DomainEntry As DirectoryEntry) As String
-            Dim OriginalPath As String = DomainEntry.Path
-            Try
-                DomainEntry.Path = ServerPath(DomainPath) & "/RootDSE"
-                Dim ConfigurationPath As String = CStr(DomainEntry.Properties("configurationNamingContext").Value)
-                Dim DomainDN As String = CStr(DomainEntry.Properties("defaultNamingContext").Value)
-                DomainEntry.Path = ServerPath(DomainPath) & "/CN=Partitions," & ConfigurationPath
-                Using Searcher As New DirectorySearcher(DomainEntry, "(&(objectClass=crossRef)(nCName=" & EscapeFilterValue(DomainDN) & "))")
-                    Searcher.SearchScope = SearchScope.OneLevel
-                    Dim Partition As SearchResult = Searcher.FindOne()
-                    If Partition Is Nothing OrElse Partition.Properties("nETBIOSName").Count = 0 Then Return ""
-                    Return CStr(Partition.Properties("nETBIOSName")(0))
-                End Using
-            Finally
-                DomainEntry.Path = OriginalPath
-            End Try
+            Dim RootDSE As New DirectoryEntry(ServerPath(DomainPath) & "/RootDSE")
+            Dim ConfigurationPath As String = CStr(RootDSE.Properties("configurationNamingContext").Value)
+            Dim DomainDN As String = CStr(RootDSE.Properties("defaultNamingContext").Value)
+            Dim PartitionsEntry As New DirectoryEntry(ServerPath(DomainPath) & "/CN=Partitions," & ConfigurationPath)
+            Using Searcher As New DirectorySearcher(PartitionsEntry, "(&(objectClass=crossRef)(nCName=" & EscapeFilterValue(DomainDN) & "))", {"nETBIOSName"})
+                Searcher.SearchScope = SearchScope.OneLevel
+                Dim Partition As SearchResult = Searcher.FindOne()
+                If Partition Is Nothing OrElse Partition.Properties("nETBIOSName").Count = 0 Then Return ""
+                Return CStr(Partition.Properties("nETBIOSName")(0))
+            End Using
         End Function
 
         ''' <summary>
@@ -93,7 +90,7 @@ Namespace Global.Utilities
             Dim RootDSE As New DirectoryEntry("LDAP://" & Domain & "/RootDSE", Account, DomainPassword)
             Dim ConfigurationPath As String = CStr(RootDSE.Properties("configurationNamingContext").Value)
             Dim ConfigurationEntry As New DirectoryEntry("LDAP://" & Domain & "/" & ConfigurationPath, Account, DomainPassword)
-            Using Searcher As New DirectorySearcher(ConfigurationEntry, "(objectClass=msExchExchangeServer)")
+            Using Searcher As New DirectorySearcher(ConfigurationEntry, "(objectClass=msExchExchangeServer)", {"cn", "serialNumber", "msExchCurrentServerRoles", "dNSHostName"})
                 Searcher.SearchScope = SearchScope.Subtree
                 For Each Server As SearchResult In Searcher.FindAll()
                     If Server.Properties("serialNumber").Count = 0 OrElse Server.Properties("msExchCurrentServerRoles").Count = 0 Then Continue For
