@@ -27,6 +27,7 @@ Public Class SqlServerStandIn
         Dim Repository As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
         Dim Dll As String = Directory.GetFiles(Path.Combine(Repository, "stubs", "SqlServer", "bin"), "SqlServer.dll", SearchOption.AllDirectories).OrderByDescending(Function(F) File.GetLastWriteTime(F)).First()
         Dim Start As New ProcessStartInfo("dotnet", String.Join(" ", """" & Dll & """", Port, """" & DataFolder & """", Login, Password)) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Start.EnvironmentVariables("STANDIN_PARENT_PID") = Process.GetCurrentProcess().Id.ToString()
         Server = Process.Start(Start)
         Server.StandardOutput.ReadLine()
     End Sub
@@ -99,6 +100,7 @@ Public Class DirectoryAndMailStandIns
 
     Private Shared Function StartNode(Folder As String, Arguments As String) As Process
         Dim Start As New ProcessStartInfo("node", "server.js " & Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = Folder}
+        Start.EnvironmentVariables("STANDIN_PARENT_PID") = Process.GetCurrentProcess().Id.ToString()
         Dim Server = Process.Start(Start)
         Server.StandardOutput.ReadLine()
         Return Server

@@ -6,7 +6,9 @@ Namespace Global.Utilities
     ''' <summary>
     ''' Active Directory lookups over LDAP: users by account name, the domain's NetBIOS name, a
     ''' user's primary mail address and the domain's Exchange servers. Each search runs under the
-    ''' credentials of the entry it is given.
+    ''' credentials of the entry it is given. Searchers are left to the collector rather than
+    ''' disposed: under Mono, disposing one disconnects by aborting its reader thread, which can take
+    ''' the runtime down.
     ''' </summary>
     Public Class AD_WEB
 
@@ -15,11 +17,10 @@ Namespace Global.Utilities
         ''' with the attributes the library reads from it.
         ''' </summary>
         Public Function GetUserInfoNew(ByVal UserName As String, ByVal DomainEntry As DirectoryEntry) As SearchResult
-            Using Searcher As New DirectorySearcher(DomainEntry, "(&(objectClass=user)(sAMAccountName=" & EscapeFilterValue(UserName) & "))",
-                                                    {"sAMAccountName", "mail", "proxyAddresses", "userPrincipalName", "physicalDeliveryOfficeName", "description", "homeDrive", "homeDirectory", "profilePath"})
-                Searcher.SearchScope = SearchScope.Subtree
-                Return Searcher.FindOne()
-            End Using
+            Dim Searcher As New DirectorySearcher(DomainEntry, "(&(objectClass=user)(sAMAccountName=" & EscapeFilterValue(UserName) & "))",
+                                                  {"sAMAccountName", "mail", "proxyAddresses", "userPrincipalName", "physicalDeliveryOfficeName", "description", "homeDrive", "homeDirectory", "profilePath"})
+            Searcher.SearchScope = SearchScope.Subtree
+            Return Searcher.FindOne()
         End Function
 
         ''' <summary>
@@ -33,12 +34,11 @@ Namespace Global.Utilities
             Dim ConfigurationPath As String = CStr(RootDSE.Properties("configurationNamingContext").Value)
             Dim DomainDN As String = CStr(RootDSE.Properties("defaultNamingContext").Value)
             Dim PartitionsEntry As New DirectoryEntry(ServerPath(DomainPath) & "/CN=Partitions," & ConfigurationPath)
-            Using Searcher As New DirectorySearcher(PartitionsEntry, "(&(objectClass=crossRef)(nCName=" & EscapeFilterValue(DomainDN) & "))", {"nETBIOSName"})
-                Searcher.SearchScope = SearchScope.OneLevel
-                Dim Partition As SearchResult = Searcher.FindOne()
-                If Partition Is Nothing OrElse Partition.Properties("nETBIOSName").Count = 0 Then Return ""
-                Return CStr(Partition.Properties("nETBIOSName")(0))
-            End Using
+            Dim Searcher As New DirectorySearcher(PartitionsEntry, "(&(objectClass=crossRef)(nCName=" & EscapeFilterValue(DomainDN) & "))", {"nETBIOSName"})
+            Searcher.SearchScope = SearchScope.OneLevel
+            Dim Partition As SearchResult = Searcher.FindOne()
+            If Partition Is Nothing OrElse Partition.Properties("nETBIOSName").Count = 0 Then Return ""
+            Return CStr(Partition.Properties("nETBIOSName")(0))
         End Function
 
         ''' <summary>
@@ -90,16 +90,15 @@ Namespace Global.Utilities
             Dim RootDSE As New DirectoryEntry("LDAP://" & Domain & "/RootDSE", Account, DomainPassword)
             Dim ConfigurationPath As String = CStr(RootDSE.Properties("configurationNamingContext").Value)
             Dim ConfigurationEntry As New DirectoryEntry("LDAP://" & Domain & "/" & ConfigurationPath, Account, DomainPassword)
-            Using Searcher As New DirectorySearcher(ConfigurationEntry, "(objectClass=msExchExchangeServer)", {"cn", "serialNumber", "msExchCurrentServerRoles", "dNSHostName"})
-                Searcher.SearchScope = SearchScope.Subtree
-                For Each Server As SearchResult In Searcher.FindAll()
-                    If Server.Properties("serialNumber").Count = 0 OrElse Server.Properties("msExchCurrentServerRoles").Count = 0 Then Continue For
-                    If Not CStr(Server.Properties("serialNumber")(0)).StartsWith(VersionPrefix, StringComparison.OrdinalIgnoreCase) Then Continue For
-                    If (CInt(Server.Properties("msExchCurrentServerRoles")(0)) And ServerRole) = 0 Then Continue For
-                    If Server.Properties("dNSHostName").Count > 0 Then Return CStr(Server.Properties("dNSHostName")(0))
-                    Return CStr(Server.Properties("cn")(0))
-                Next
-            End Using
+            Dim Searcher As New DirectorySearcher(ConfigurationEntry, "(objectClass=msExchExchangeServer)", {"cn", "serialNumber", "msExchCurrentServerRoles", "dNSHostName"})
+            Searcher.SearchScope = SearchScope.Subtree
+            For Each Server As SearchResult In Searcher.FindAll()
+                If Server.Properties("serialNumber").Count = 0 OrElse Server.Properties("msExchCurrentServerRoles").Count = 0 Then Continue For
+                If Not CStr(Server.Properties("serialNumber")(0)).StartsWith(VersionPrefix, StringComparison.OrdinalIgnoreCase) Then Continue For
+                If (CInt(Server.Properties("msExchCurrentServerRoles")(0)) And ServerRole) = 0 Then Continue For
+                If Server.Properties("dNSHostName").Count > 0 Then Return CStr(Server.Properties("dNSHostName")(0))
+                Return CStr(Server.Properties("cn")(0))
+            Next
             Return ""
         End Function
 

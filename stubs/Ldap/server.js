@@ -77,4 +77,16 @@ server.search('', (req, res, next) => {
   return next();
 });
 
+// A connection idle for 300 ms is closed, so Mono's LDAP client ends its reader thread by
+// itself rather than having it aborted in a socket read when the entry is finalized.
+server.server.on('connection', (socket) => socket.setTimeout(300, () => socket.destroy()));
+
 server.listen(port, '127.0.0.1', () => console.log('listening on 127.0.0.1:' + port));
+
+// With STANDIN_PARENT_PID set, the server stops when that process is gone.
+const parentPid = Number(process.env.STANDIN_PARENT_PID || 0);
+if (parentPid) {
+  setInterval(() => {
+    try { process.kill(parentPid, 0); } catch (e) { process.exit(0); }
+  }, 1000).unref();
+}

@@ -37,3 +37,11 @@ const server = new SMTPServer({
 });
 
 server.listen(port, '127.0.0.1', () => console.log('listening on 127.0.0.1:' + port));
+
+// With STANDIN_PARENT_PID set, the server stops when that process is gone.
+const parentPid = Number(process.env.STANDIN_PARENT_PID || 0);
+if (parentPid) {
+  setInterval(() => {
+    try { process.kill(parentPid, 0); } catch (e) { process.exit(0); }
+  }, 1000).unref();
+}

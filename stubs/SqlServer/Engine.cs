@@ -142,11 +142,9 @@ public sealed partial class Engine : IDisposable
 
     // ---- parsing and statements ---------------------------------------------------------
 
-    static readonly TSql160Parser Parser = new(true);
-
     public static List<TSqlStatement> Parse(string sql)
     {
-        var fragment = Parser.Parse(new StringReader(sql), out IList<ParseError> errors);
+        var fragment = new TSql160Parser(true).Parse(new StringReader(sql), out IList<ParseError> errors);
         if (errors.Count > 0)
         {
             var error = errors[0];
@@ -660,6 +658,15 @@ public sealed partial class Engine : IDisposable
     }
 
     // ---- transactions and bulk load -----------------------------------------------------
+
+    /// <summary>What a pooled connection's reset request asks for: no open transaction, default options.</summary>
+    public void Reset()
+    {
+        if (tranCount > 0) Rollback();
+        noCount = fmtOnly = false;
+        identityInsert.Clear();
+        cursors.Clear();
+    }
 
     public void BeginTransaction()
     {

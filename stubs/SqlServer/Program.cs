@@ -21,6 +21,17 @@ public static class Program
         var listener = new TcpListener(IPAddress.Loopback, settings.Port);
         listener.Start();
         Console.WriteLine($"listening on 127.0.0.1:{settings.Port}");
+        // With STANDIN_PARENT_PID set, the server stops when that process is gone.
+        if (int.TryParse(Environment.GetEnvironmentVariable("STANDIN_PARENT_PID"), out int parent) && parent > 0)
+            new Thread(() =>
+            {
+                while (true)
+                {
+                    Thread.Sleep(1000);
+                    try { if (System.Diagnostics.Process.GetProcessById(parent).HasExited) Environment.Exit(0); }
+                    catch (ArgumentException) { Environment.Exit(0); }
+                }
+            }) { IsBackground = true }.Start();
         while (true)
         {
             var client = listener.AcceptTcpClient();

@@ -103,7 +103,11 @@ public sealed class TdsConnection
             Send(session, attention.ToArray());
             return;
         }
-        if (session.Message.Length == 0) session.MessageType = type;
+        if (session.Message.Length == 0)
+        {
+            session.MessageType = type;
+            if ((status & 0x18) != 0) engine?.Reset();
+        }
         session.Message.Write(packet, 8, packet.Length - 8);
         if ((status & 0x02) != 0) { session.Message.SetLength(0); return; }
         if ((status & 0x01) == 0)
