@@ -276,8 +276,17 @@ public sealed class Translator
         return false;
     }
 
-    string Operand(ScalarExpression e, ScalarExpression other) =>
-        IsBooleanText(e, out var value) && other is not StringLiteral ? value : X(e);
+    /// <summary>
+    /// 'True' and 'False' compared with a table value or a bit variable are bit values, as SQL Server
+    /// converts them for a bit column; compared with anything else they stay text.
+    /// </summary>
+    string Operand(ScalarExpression e, ScalarExpression other)
+    {
+        while (other is ParenthesisExpression p) other = p.Expression;
+        bool bitSide = other is ColumnReferenceExpression or ScalarSubquery
+            || other is VariableReference v && scope.Variables.TryGetValue(v.Name, out var variable) && variable.Type.Kind == SqlKind.Bit;
+        return IsBooleanText(e, out var value) && bitSide ? value : X(e);
+    }
 
     string P(BooleanExpression predicate)
     {
