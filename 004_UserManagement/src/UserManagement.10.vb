@@ -172,7 +172,7 @@ Partial Public Class UserManagement
         Select Case EmployeePictureLibrary.Field2Use
           Case "cpr"
             If SSN <> "" Then Field2Use_Value = SSN
-          Case "StudieNr"
+          Case "studienr"
             Field2Use_Value = Username
           Case Else
             ' The library's column name goes into the SQL text because a parameter cannot name a
@@ -213,7 +213,7 @@ Partial Public Class UserManagement
         Select Case StudentPictureLibrary.Field2Use
           Case "cpr"
             If SSN <> "" Then Field2Use_Value = SSN
-          Case "StudieNr"
+          Case "studienr"
             Field2Use_Value = Username
           Case Else
             SQLQueryString = vbCrLf & "Select Top 1 " & StudentPictureLibrary.Field2Use & vbCrLf
@@ -339,14 +339,14 @@ Partial Public Class UserManagement
     End Select
 
     If UserPictureLibrary IsNot Nothing Then
-      ' The leading backslash anchors the match to the start of a file name: "123" finds
-      ' "...\123.jpg" but not "...\0123.jpg".
-      Record2Find = "\" & Record2Find.ToLower & ".jpg"
+      ' The leading separator anchors the match to the start of a file name: "123" finds
+      ' "...\123.jpg" or "...\123.jpeg" but not "...\0123.jpg".
+      Record2Find = IO.Path.DirectorySeparatorChar & Record2Find.ToLower
 
       ' Searches every loaded library of this user type, not only the one asked for. The first
       ' match in list order wins.
       For Each UserFolder As PictureLibrary In UserPictureLibrary
-        Path = UserFolder.Pictures.Find(Function(picturePath) picturePath.Contains(Record2Find))
+        Path = UserFolder.Pictures.Find(Function(picturePath) picturePath.Contains(Record2Find & ".jpg") OrElse picturePath.Contains(Record2Find & ".jpeg"))
         If Path IsNot Nothing Then
           Return Path
         End If
