@@ -1029,7 +1029,7 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
                             Else
                                 UPN = tadaa.Value
                             End If
-                            inputstring2 = Replace(inputstring2, "<UPN>", IIf(UPN <> ExportSplitStr, UPN, ExportSplitStr), 1, -1, CompareMethod.Binary)
+                            inputstring2 = Replace(inputstring2, "<UPN>", IIf(UPN <> "", UPN, ExportSplitStr), 1, -1, CompareMethod.Binary)
                         End If
                         ' Each column tag gets the first non-empty value for this StudieNr,
                         ' restricted to the activity when one was given and ordered by that
