@@ -47,7 +47,7 @@ Public Class RunControlTests
 
     <Fact>
     Public Sub LectioHelpersStopTheirProgramsOnlyWhenNoLectioJobRuns()
-        Dim Stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "bin"))
+        Dim Stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "WindowsCommands"))
         Environment.SetEnvironmentVariable("PATH", Stubs & ":" & Environment.GetEnvironmentVariable("PATH"))
         Dim Manager = Host.Start()
         Dim Macro = StartOwnProcess("imacros" & Guid.NewGuid().ToString("N").Substring(0, 6))
