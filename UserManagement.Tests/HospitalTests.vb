@@ -14,18 +14,6 @@ Public Class HospitalTests
         Return Today.AddDays(Offset).ToString("dd-MM-yyyy")
     End Function
 
-    Private Shared Function Rows(Manager As Global.UserManagement.UserManagement, Sql As String) As List(Of String)
-        Dim Result As New List(Of String)
-        Using Command As New SqlClient.SqlCommand(Sql, Manager.SQLDBConnection)
-            Using Reader = Command.ExecuteReader()
-                While Reader.Read()
-                    Result.Add(String.Join("|", Enumerable.Range(0, Reader.FieldCount).Select(Function(I) If(Reader.IsDBNull(I), "null", CStr(Reader(I))))))
-                End While
-            End Using
-        End Using
-        Return Result
-    End Function
-
     ' Four employees of one ward: starting within the window, starting after it, left within the
     ' keep-alive and left before it.
     Private Function StartHospital() As Global.UserManagement.UserManagement
@@ -52,14 +40,14 @@ Insert Into Sygehus_Xref_Stillingsbetegnelser_SLI_Table (SLI_ID, Stillingsbetegn
         Dim Manager = StartHospital()
         Manager.Business_Populate_Table(True)
         Assert.Equal({"E1|Del|Ann Lee|Nurse|Ward 1|8888|2222|123|Sygehus|Sygehus-Employee|Employee|1|0|Surgery|Region|Main St 1|Aarhus|7000|42|Annie|hosp.local|1111|E2|" & Day(3) & "|null"},
-                     Rows(Manager, "Select StudieNr, Action, FullName, Employee_Description, AfdelingsNavn, PhoneNumber, MobilePhone, InternalPhone, AdminSystem, UserType, RecordType, AddToDistributionGroup, AddToSecurityGroup, SecondaryDepartmentCode, CompanyName, Adresse, City, LocationPhoneNumber, SMSPasscode, PreferedName, UserDomain, Employee_Professionel_ID, Manager, StartDato, SlutDato From ImportFromDB Where StudieNr = 'E1'"))
+                     SqlServer.Rows(Manager, "Select StudieNr, Action, FullName, Employee_Description, AfdelingsNavn, PhoneNumber, MobilePhone, InternalPhone, AdminSystem, UserType, RecordType, AddToDistributionGroup, AddToSecurityGroup, SecondaryDepartmentCode, CompanyName, Adresse, City, LocationPhoneNumber, SMSPasscode, PreferedName, UserDomain, Employee_Professionel_ID, Manager, StartDato, SlutDato From ImportFromDB Where StudieNr = 'E1'"))
         Manager.Business_Opdater_Action(True)
-        Assert.Equal({"E1|Add", "E2|Del", "E3|Add", "E4|Del"}, Rows(Manager, "Select StudieNr, Action From ImportFromDB Order By StudieNr"))
+        Assert.Equal({"E1|Add", "E2|Del", "E3|Add", "E4|Del"}, SqlServer.Rows(Manager, "Select StudieNr, Action From ImportFromDB Order By StudieNr"))
 
         Manager.Business_Populate_Table(False, "E2")
         Manager.Business_Populate_Table(False, "E2")
         Manager.Business_Opdater_Action(False, "E2")
-        Assert.Equal({"E2|Del|null|" & Day(4)}, Rows(Manager, "Select StudieNr, Action, AfgangsDato, StartDato From Students Where StudieNr = 'E2'"))
+        Assert.Equal({"E2|Del|null|" & Day(4)}, SqlServer.Rows(Manager, "Select StudieNr, Action, AfgangsDato, StartDato From Students Where StudieNr = 'E2'"))
         Assert.Equal(1, SqlServer.Scalar(Manager, "Select Count(*) From Students"))
     End Sub
 
@@ -74,7 +62,7 @@ Insert Into Sygehus_Systemer (SystemNavn, SystemTypeID, Automatic, DaysToKeepAli
 Insert Into Sygehus_Xref_Systemer_SLI_Table (SLI_ID, SystemerID, Aktiv, Nedlaeg, Oprettet) Values
  (1, 1, 1, 0, 0), (3, 1, 1, 0, 0), (4, 1, 1, 0, 0), (2, 1, 0, 1, 0), (1, 2, 1, 0, 0), (1, 3, 1, 0, 0)")
         Manager.Business_UpdateSystemAssignments("Cosmic")
-        Assert.Equal({"1|1|0|1", "1|2|0|0", "1|3|0|0", "2|1|0|0", "3|1|0|1", "4|1|0|0"}, Rows(Manager, "Select SLI_ID, SystemerID, Convert(int, Nedlaeg), Convert(int, Oprettet) From Sygehus_Xref_Systemer_SLI_Table Order By SLI_ID, SystemerID"))
+        Assert.Equal({"1|1|0|1", "1|2|0|0", "1|3|0|0", "2|1|0|0", "3|1|0|1", "4|1|0|0"}, SqlServer.Rows(Manager, "Select SLI_ID, SystemerID, Convert(int, Nedlaeg), Convert(int, Oprettet) From Sygehus_Xref_Systemer_SLI_Table Order By SLI_ID, SystemerID"))
         Manager.Business_UpdateSystemAssignments("AD Groups")
         Assert.Equal(1, SqlServer.Scalar(Manager, "Select Convert(int, Oprettet) From Sygehus_Xref_Systemer_SLI_Table Where SLI_ID = 1 And SystemerID = 2"))
         Assert.Equal("AD group<br>Cosmic &lt;EPJ&gt;<br>Manual<br>", Manager.GetSystemsForUser(1))

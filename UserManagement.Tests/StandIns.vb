@@ -62,6 +62,18 @@ Public Class SqlServerStandIn
         End Using
     End Function
 
+    Public Shared Function Rows(Manager As Global.UserManagement.UserManagement, Sql As String) As List(Of String)
+        Dim Result As New List(Of String)
+        Using Command As New SqlCommand(Sql, Manager.SQLDBConnection)
+            Using Reader = Command.ExecuteReader()
+                While Reader.Read()
+                    Result.Add(String.Join("|", Enumerable.Range(0, Reader.FieldCount).Select(Function(I) If(Reader.IsDBNull(I), "null", CStr(Reader(I))))))
+                End While
+            End Using
+        End Using
+        Return Result
+    End Function
+
     Public Shared Sub Execute(Manager As Global.UserManagement.UserManagement, Sql As String)
         Using Command As New SqlCommand(Sql, Manager.SQLDBConnection)
             Command.ExecuteNonQuery()

@@ -11,18 +11,6 @@ Public Class UserTableTests
         Me.Host = Host
     End Sub
 
-    Private Shared Function Rows(Manager As Global.UserManagement.UserManagement, Sql As String) As List(Of String)
-        Dim Result As New List(Of String)
-        Using Command As New SqlClient.SqlCommand(Sql, Manager.SQLDBConnection)
-            Using Reader = Command.ExecuteReader()
-                While Reader.Read()
-                    Result.Add(String.Join("|", Enumerable.Range(0, Reader.FieldCount).Select(Function(I) If(Reader.IsDBNull(I), "null", CStr(Reader(I))))))
-                End While
-            End Using
-        End Using
-        Return Result
-    End Function
-
     Private Shared Function Day(Offset As Integer) As String
         Return Today.AddDays(Offset).ToString("dd-MM-yyyy")
     End Function
@@ -43,14 +31,14 @@ Insert Into ActivitiesSMSPhoneNumbers (UserName, PhoneNumber) Values ('g-now', '
         Manager.CopyGuestUsersToTables(False)
         Manager.CopyGuestUsersToTables(False)
         Assert.Equal({"g-now|Add|Gus Now|guest.local|12345678|Acme|" & Day(-1) & "|" & Day(5), "g-open|Add|Gus Open|guest.local|null||" & Day(-1) & "|null", "g-soon|Future|Gus Soon|guest.local|null||" & Day(3) & "|" & Day(10)},
-                     Rows(Manager, "Select StudieNr, Action, FullName, UserDomain, MobilePhone, CompanyName, StartDato, SlutDato From Students Order By StudieNr"))
-        Assert.Equal({"Guests|Guests|guest.local"}, Rows(Manager, "Select Aktivitet, ADRunTemplate, ActivityDomain From Table_Aktivitet"))
+                     SqlServer.Rows(Manager, "Select StudieNr, Action, FullName, UserDomain, MobilePhone, CompanyName, StartDato, SlutDato From Students Order By StudieNr"))
+        Assert.Equal({"Guests|Guests|guest.local"}, SqlServer.Rows(Manager, "Select Aktivitet, ADRunTemplate, ActivityDomain From Table_Aktivitet"))
         Assert.Equal(1, SqlServer.Scalar(Manager, "Select Count(*) From Table_Aktivitet_Web"))
         Manager.CopyGuestUsersToTables(True)
         Assert.Equal(3, SqlServer.Scalar(Manager, "Select Count(*) From ImportFromDB Where RecordType = 'Guest Users'"))
         Assert.Equal(0, SqlServer.Scalar(Manager, "Select Count(*) From ImportFromDB_Aktivitet"))
         Manager.DeleteGuestUsersFromDB()
-        Assert.Equal({"g-ended", "g-now", "g-open", "g-soon", ""}, Rows(Manager, "Select UserName From GuestUsers Order By UserName Desc").OrderBy(Function(N) N = "").ThenBy(Function(N) N).ToList())
+        Assert.Equal({"g-ended", "g-now", "g-open", "g-soon", ""}, SqlServer.Rows(Manager, "Select UserName From GuestUsers Order By UserName Desc").OrderBy(Function(N) N = "").ThenBy(Function(N) N).ToList())
     End Sub
 
     <Fact>
@@ -63,10 +51,10 @@ Insert Into MultipleUsers (ConfigurationTable_ID, UserName, GroupName, StartDato
  (1, 'lab-2', 'Lab', DateAdd(day, 4, GetDate()), Null),
  (1, 'lab-3', 'Lab', DateAdd(day, -5, GetDate()), DateAdd(day, -1, GetDate()))")
         Manager.CopyMultipleUsersToTables(False)
-        Assert.Equal({"lab-1|Add|Lab|Multiple Users", "lab-2|Future|Lab|Multiple Users"}, Rows(Manager, "Select StudieNr, Action, Aktivitet, RecordType From Students Order By StudieNr"))
-        Assert.Equal({"Lab|Shared"}, Rows(Manager, "Select Aktivitet, Kort_Betegnelse From Table_Aktivitet"))
+        Assert.Equal({"lab-1|Add|Lab|Multiple Users", "lab-2|Future|Lab|Multiple Users"}, SqlServer.Rows(Manager, "Select StudieNr, Action, Aktivitet, RecordType From Students Order By StudieNr"))
+        Assert.Equal({"Lab|Shared"}, SqlServer.Rows(Manager, "Select Aktivitet, Kort_Betegnelse From Table_Aktivitet"))
         Manager.DeleteMultipleUsersFromDB()
-        Assert.Equal({"lab-1", "lab-2"}, Rows(Manager, "Select UserName From MultipleUsers Order By UserName"))
+        Assert.Equal({"lab-1", "lab-2"}, SqlServer.Rows(Manager, "Select UserName From MultipleUsers Order By UserName"))
     End Sub
 
     <Fact>
@@ -84,9 +72,9 @@ Insert Into ImportFromDB (StudieNr, Template, PrimaryTemplate, TemplateNumber, P
  ('u3', 'Pupils', 'Pupils', 1, 1, 'Del', '1e', '1e', 'Class 1e', '" & Day(-30) & "', Null, '" & Day(-1) & "', Null),
  ('u4', 'Staff', 'Staff', 2, 2, 'Add', 'S1', 'S1', 'Staff room', '" & Day(-30) & "', Null, '" & Day(-1) & "', Null)")
         Manager.Insert_ImportFromDB_Aktivitet()
-        Assert.Equal({"1a|Pupils|school.local|Pupils", "1c|Pupils|school.local|Pupils", "S1|Staff|staff.local|null"}, Rows(Manager, "Select Aktivitet, Template, ActivityDomain, ADRunTemplate From ImportFromDB_Aktivitet Order By Aktivitet"))
+        Assert.Equal({"1a|Pupils|school.local|Pupils", "1c|Pupils|school.local|Pupils", "S1|Staff|staff.local|null"}, SqlServer.Rows(Manager, "Select Aktivitet, Template, ActivityDomain, ADRunTemplate From ImportFromDB_Aktivitet Order By Aktivitet"))
         Manager.Insert_ImportFromDB_Aktivitet_Web()
-        Assert.Equal({"1a|Web-Pupils", "1c|Web-Pupils", "S1|"}, Rows(Manager, "Select Aktivitet, AccessGroup From ImportFromDB_Aktivitet_Web Order By Aktivitet"))
+        Assert.Equal({"1a|Web-Pupils", "1c|Web-Pupils", "S1|"}, SqlServer.Rows(Manager, "Select Aktivitet, AccessGroup From ImportFromDB_Aktivitet_Web Order By Aktivitet"))
     End Sub
 
     <Fact>
@@ -112,19 +100,19 @@ Insert Into Students (StudieNr, Fornavne, Efternavn, City, PostNummer, MobilePho
         Info.NeverReceiveSMS = True
         Info.SaveInfo(Info, Manager.SQLDBConnection, True)
         Info.SaveInfo(Info, Manager.SQLDBConnection, True)
-        Assert.Equal({"333|ann@home.example|True"}, Rows(Manager, "Select Distinct MobilePhone, PrivateMail, NeverReceiveSMS From Students"))
-        Assert.Equal({"ann1|333|ann@home.example|True"}, Rows(Manager, "Select UserName, PhoneNumber, Email, NeverReceiveSMS From ActivitiesSMSPhoneNumbers"))
-        Assert.Equal({"ann1|null|333|ann@home.example"}, Rows(Manager, "Select UserName, AdminSystem, PrivateMobilePhone, PrivateMail From ExportUserInfoToAdminSystems"))
+        Assert.Equal({"333|ann@home.example|True"}, SqlServer.Rows(Manager, "Select Distinct MobilePhone, PrivateMail, NeverReceiveSMS From Students"))
+        Assert.Equal({"ann1|333|ann@home.example|True"}, SqlServer.Rows(Manager, "Select UserName, PhoneNumber, Email, NeverReceiveSMS From ActivitiesSMSPhoneNumbers"))
+        Assert.Equal({"ann1|null|333|ann@home.example"}, SqlServer.Rows(Manager, "Select UserName, AdminSystem, PrivateMobilePhone, PrivateMail From ExportUserInfoToAdminSystems"))
 
         Dim Preferences As New Global.UserManagement.UserInfo With {.Username = "ann1", .PicturePrivacySetting = 2}
         Preferences.SaveInfo(Preferences, Manager.SQLDBConnection, True)
-        Assert.Equal({"333|False|2"}, Rows(Manager, "Select Distinct MobilePhone, NeverReceiveSMS, PicturePrivacySetting From Students"))
+        Assert.Equal({"333|False|2"}, SqlServer.Rows(Manager, "Select Distinct MobilePhone, NeverReceiveSMS, PicturePrivacySetting From Students"))
 
         SqlServer.Execute(Manager, "Insert Into ExportUserInfoToAdminSystems (UserName, AdminSystem) Values ('gone', 'Easy'), ('ann1', 'Other')")
         Manager.Populate_ExportUserInfoToAdminSystems()
-        Assert.Equal({"ann1|Easy|Student|333", "ann1|Other|null|null", "gone|Easy|null|null"}, Rows(Manager, "Select UserName, AdminSystem, UserType, PrivateMobilePhone From ExportUserInfoToAdminSystems Order By UserName, AdminSystem"))
+        Assert.Equal({"ann1|Easy|Student|333", "ann1|Other|null|null", "gone|Easy|null|null"}, SqlServer.Rows(Manager, "Select UserName, AdminSystem, UserType, PrivateMobilePhone From ExportUserInfoToAdminSystems Order By UserName, AdminSystem"))
         Manager.CleanUp_ExportUserInfoToAdminSystems()
-        Assert.Equal({"ann1|Easy"}, Rows(Manager, "Select UserName, AdminSystem From ExportUserInfoToAdminSystems"))
+        Assert.Equal({"ann1|Easy"}, SqlServer.Rows(Manager, "Select UserName, AdminSystem From ExportUserInfoToAdminSystems"))
     End Sub
 
     <Fact>
