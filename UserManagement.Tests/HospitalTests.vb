@@ -10,10 +10,6 @@ Public Class HospitalTests
         Me.Host = Host
     End Sub
 
-    Private Shared Function Day(Offset As Integer) As String
-        Return Today.AddDays(Offset).ToString("dd-MM-yyyy")
-    End Function
-
     ' Four employees of one ward: starting within the window, starting after it, left within the
     ' keep-alive and left before it.
     Private Function StartHospital() As Global.UserManagement.UserManagement
@@ -26,10 +22,10 @@ Insert Into Sygehus_Afdelinger (AfdelingsNavn, ConfigurationTableID, LokationsID
 Insert Into Sygehus_Stillingsbetegnelser (StillingsbetegnelseNavn) Values ('Nurse')
 Insert Into SLI (SLI_ID_Employee, Primary_Template_Employees, CPR, SLI_Employee_Active) Values ('E1', 'Hospital', '1111', 1), ('E2', 'Hospital', '2222', 1), ('E3', 'Hospital', '3333', 1), ('E4', 'Hospital', '4444', 0)
 Insert Into Sygehus_Ekstra_Bruger_Attributer (SLI_ID, Fornavne, Efternavn, PreferredName, AfdelingsID, AnsaettelsesDato, FratraedelsesDato, EksternTelefon, MobilTelefon, InternTelefon, EnableMail, AddToDistributionGroup, AddToSecurityGroup, Manager_SLI_ID) Values
- (1, 'Ann', 'Lee', 'Annie', 1, '" & Day(3) & "', '', '8888', '2222', '123', 1, 1, 0, 2),
- (2, 'Bo', 'Berg', '', 1, '" & Day(4) & "', '', '', '', '', 0, 0, 0, Null),
- (3, 'Cy', 'Dahl', '', 1, '" & Day(-90) & "', '" & Day(-1) & "', '', '', '', 0, 0, 0, Null),
- (4, 'Di', 'Eng', '', 1, '" & Day(-90) & "', '" & Day(-2) & "', '', '', '', 0, 0, 0, Null)
+ (1, 'Ann', 'Lee', 'Annie', 1, '" & SqlServer.Day(3) & "', '', '8888', '2222', '123', 1, 1, 0, 2),
+ (2, 'Bo', 'Berg', '', 1, '" & SqlServer.Day(4) & "', '', '', '', '', 0, 0, 0, Null),
+ (3, 'Cy', 'Dahl', '', 1, '" & SqlServer.Day(-90) & "', '" & SqlServer.Day(-1) & "', '', '', '', 0, 0, 0, Null),
+ (4, 'Di', 'Eng', '', 1, '" & SqlServer.Day(-90) & "', '" & SqlServer.Day(-2) & "', '', '', '', 0, 0, 0, Null)
 Insert Into Sygehus_Xref_Afdelinger_SLI_Table (SLI_ID, AfdelingsID, AddToDistributionGroup, AddToSecurityGroup) Values (1, 1, 0, 1), (2, 1, 0, 1), (3, 1, 0, 1), (4, 1, 0, 1)
 Insert Into Sygehus_Xref_Stillingsbetegnelser_SLI_Table (SLI_ID, StillingsbetegnelseID) Values (1, 1), (2, 1), (3, 1), (4, 1)")
         Return Manager
@@ -39,7 +35,7 @@ Insert Into Sygehus_Xref_Stillingsbetegnelser_SLI_Table (SLI_ID, Stillingsbetegn
     Public Sub EmployeesAreFedIntoTheUserTablesAndActivatedInTheirWindow()
         Dim Manager = StartHospital()
         Manager.Business_Populate_Table(True)
-        Assert.Equal({"E1|Del|Ann Lee|Nurse|Ward 1|8888|2222|123|Sygehus|Sygehus-Employee|Employee|1|0|Surgery|Region|Main St 1|Aarhus|7000|42|Annie|hosp.local|1111|E2|" & Day(3) & "|null"},
+        Assert.Equal({"E1|Del|Ann Lee|Nurse|Ward 1|8888|2222|123|Sygehus|Sygehus-Employee|Employee|1|0|Surgery|Region|Main St 1|Aarhus|7000|42|Annie|hosp.local|1111|E2|" & SqlServer.Day(3) & "|null"},
                      SqlServer.Rows(Manager, "Select StudieNr, Action, FullName, Employee_Description, AfdelingsNavn, PhoneNumber, MobilePhone, InternalPhone, AdminSystem, UserType, RecordType, AddToDistributionGroup, AddToSecurityGroup, SecondaryDepartmentCode, CompanyName, Adresse, City, LocationPhoneNumber, SMSPasscode, PreferedName, UserDomain, Employee_Professionel_ID, Manager, StartDato, SlutDato From ImportFromDB Where StudieNr = 'E1'"))
         Manager.Business_Opdater_Action(True)
         Assert.Equal({"E1|Add", "E2|Del", "E3|Add", "E4|Del"}, SqlServer.Rows(Manager, "Select StudieNr, Action From ImportFromDB Order By StudieNr"))
@@ -47,7 +43,7 @@ Insert Into Sygehus_Xref_Stillingsbetegnelser_SLI_Table (SLI_ID, Stillingsbetegn
         Manager.Business_Populate_Table(False, "E2")
         Manager.Business_Populate_Table(False, "E2")
         Manager.Business_Opdater_Action(False, "E2")
-        Assert.Equal({"E2|Del|null|" & Day(4)}, SqlServer.Rows(Manager, "Select StudieNr, Action, AfgangsDato, StartDato From Students Where StudieNr = 'E2'"))
+        Assert.Equal({"E2|Del|null|" & SqlServer.Day(4)}, SqlServer.Rows(Manager, "Select StudieNr, Action, AfgangsDato, StartDato From Students Where StudieNr = 'E2'"))
         Assert.Equal(1, SqlServer.Scalar(Manager, "Select Count(*) From Students"))
     End Sub
 

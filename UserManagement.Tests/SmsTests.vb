@@ -15,19 +15,15 @@ Public Class SmsTextTests
         Outside.SetDirectory(Stand.User("ann1", """mail"":""ann@school.local"",""userPrincipalName"":""ann1@school.local"",""physicalDeliveryOfficeName"":""Room 2"""))
     End Sub
 
-    Private Shared Function Day(Offset As Integer) As String
-        Return Today.AddDays(Offset).ToString("dd-MM-yyyy")
-    End Function
-
     Private Function StartSchool() As Global.UserManagement.UserManagement
         Dim Manager = Host.Start()
         Stand.AddDomainAccount(Manager)
         SqlServer.Execute(Manager, "
 Insert Into ConfigurationTable (Template, FQDNAddUser) Values ('Pupils', 'localhost')
 Insert Into Students (StudieNr, Fornavne, Efternavn, FullName, MobilePhone, City, Aktivitet, ActivityDescription, Kort_Betegnelse, StartDato, SlutDato, Aktiviteter_StartDato, Action, TemplateNumber, PrimaryTemplateNumber, NeverReceiveSMS, UserDomain) Values
- ('ann1', 'Ann', 'Lee', 'Ann Lee', '+45 12 34 56 78', 'Aarhus', '1a', 'Class 1a', '1A', '" & Day(-10) & "', Null, '" & Day(-10) & "', 'Add', 1, 1, 0, 'localhost'),
- ('bo2', 'Bo', 'Berg', 'Bo Berg', 'n/a', 'Vejle', '1a', 'Class 1a', '1A', '" & Day(-10) & "', Null, '" & Day(-10) & "', 'Add', 1, 1, 1, 'localhost'),
- ('cy3', 'Cy', 'Dahl', 'Cy Dahl', '87654321', 'Odense', '2b', 'Class 2b', '2B', '" & Day(5) & "', Null, '" & Day(5) & "', 'Add', 1, 1, 0, 'localhost'),
+ ('ann1', 'Ann', 'Lee', 'Ann Lee', '+45 12 34 56 78', 'Aarhus', '1a', 'Class 1a', '1A', '" & SqlServer.Day(-10) & "', Null, '" & SqlServer.Day(-10) & "', 'Add', 1, 1, 0, 'localhost'),
+ ('bo2', 'Bo', 'Berg', 'Bo Berg', 'n/a', 'Vejle', '1a', 'Class 1a', '1A', '" & SqlServer.Day(-10) & "', Null, '" & SqlServer.Day(-10) & "', 'Add', 1, 1, 1, 'localhost'),
+ ('cy3', 'Cy', 'Dahl', 'Cy Dahl', '87654321', 'Odense', '2b', 'Class 2b', '2B', '" & SqlServer.Day(5) & "', Null, '" & SqlServer.Day(5) & "', 'Add', 1, 1, 0, 'localhost'),
  ('teach', 'Tea', 'Cher', 'Tea Cher', '11111111', '', '', '', '', Null, Null, Null, 'Add', 1, 1, 0, 'localhost')
 Insert Into ActivitiesSMSPhoneNumbers (UserName, PhoneNumber, Email) Values ('ann1', '', 'ann@home.example')")
         Return Manager
@@ -57,7 +53,7 @@ Insert Into ActivitiesSMSPhoneNumbers (UserName, PhoneNumber, Email) Values ('an
     <Fact>
     Public Sub ActivityMessagesReachItsCurrentOrElseItsFutureUsers()
         Dim Manager = StartSchool()
-        Assert.Equal({"Ann Lee: Class 1a (1A) " & Day(-10), "Bo Berg: Class 1a (1A) " & Day(-10)},
+        Assert.Equal({"Ann Lee: Class 1a (1A) " & SqlServer.Day(-10), "Bo Berg: Class 1a (1A) " & SqlServer.Day(-10)},
                      Manager.GenerateSMS("", "<Name>: <Activity description> (<Activity short description>) <Activity StartDate>", Nothing, "1a", False).Select(Function(S) S.Message))
         Assert.Equal({"cy3"}, Manager.GenerateSMS("", "<Username>", Nothing, "2b", False).Select(Function(S) S.Message))
         Assert.Equal({"cy3"}, Manager.GenerateSMS("", "<Username>", Nothing, "2b", True).Select(Function(S) S.Message))

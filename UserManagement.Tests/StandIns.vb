@@ -62,6 +62,11 @@ Public Class SqlServerStandIn
         End Using
     End Function
 
+    ''' <summary>A date Offset days from today as the library's text date columns hold it (dd-MM-yyyy).</summary>
+    Public Shared Function Day(Offset As Integer) As String
+        Return Today.AddDays(Offset).ToString("dd-MM-yyyy")
+    End Function
+
     Public Shared Function Rows(Manager As Global.UserManagement.UserManagement, Sql As String) As List(Of String)
         Dim Result As New List(Of String)
         Using Command As New SqlCommand(Sql, Manager.SQLDBConnection)

@@ -11,10 +11,6 @@ Public Class UserTableTests
         Me.Host = Host
     End Sub
 
-    Private Shared Function Day(Offset As Integer) As String
-        Return Today.AddDays(Offset).ToString("dd-MM-yyyy")
-    End Function
-
     <Fact>
     Public Sub GuestUsersAreCopiedByTheirDatesAndDeletedAfterTheGrace()
         Dim Manager = Host.Start()
@@ -30,7 +26,7 @@ Insert Into GuestUsers (ConfigurationTable_ID, UserName, FirstName, LastName, St
 Insert Into ActivitiesSMSPhoneNumbers (UserName, PhoneNumber) Values ('g-now', '12345678')")
         Manager.CopyGuestUsersToTables(False)
         Manager.CopyGuestUsersToTables(False)
-        Assert.Equal({"g-now|Add|Gus Now|guest.local|12345678|Acme|" & Day(-1) & "|" & Day(5), "g-open|Add|Gus Open|guest.local|null||" & Day(-1) & "|null", "g-soon|Future|Gus Soon|guest.local|null||" & Day(3) & "|" & Day(10)},
+        Assert.Equal({"g-now|Add|Gus Now|guest.local|12345678|Acme|" & SqlServer.Day(-1) & "|" & SqlServer.Day(5), "g-open|Add|Gus Open|guest.local|null||" & SqlServer.Day(-1) & "|null", "g-soon|Future|Gus Soon|guest.local|null||" & SqlServer.Day(3) & "|" & SqlServer.Day(10)},
                      SqlServer.Rows(Manager, "Select StudieNr, Action, FullName, UserDomain, MobilePhone, CompanyName, StartDato, SlutDato From Students Order By StudieNr"))
         Assert.Equal({"Guests|Guests|guest.local"}, SqlServer.Rows(Manager, "Select Aktivitet, ADRunTemplate, ActivityDomain From Table_Aktivitet"))
         Assert.Equal(1, SqlServer.Scalar(Manager, "Select Count(*) From Table_Aktivitet_Web"))
@@ -65,12 +61,12 @@ Insert Into ActivitySettings (ActivitiesCreateBeforeStart, ActivitiesKeepAliveAf
 Insert Into ConfigurationTable (Template, FQDNAddUser, ActivitySettings_ID, ActivitiesADGroupName) Values ('Pupils', 'school.local', 1, 'Web-Pupils'), ('Staff', 'staff.local', 1, '')
 Insert Into RunTemplatesSettings (ConfigurationTable_ID, Enabled) Values (1, 1)
 Insert Into ImportFromDB (StudieNr, Template, PrimaryTemplate, TemplateNumber, PrimaryTemplateNumber, Action, Aktivitet, Kort_Betegnelse, Betegnelse, StartDato, SlutDato, Aktiviteter_StartDato, Aktiviteter_SlutDato) Values
- ('u1', 'Pupils', 'Pupils', 1, 1, 'Add', '1a', '1a', 'Class 1a', '" & Day(-30) & "', Null, '" & Day(5) & "', Null),
- ('u1', 'Pupils', 'Pupils', 1, 1, 'Add', '1b', '1b', 'Class 1b', '" & Day(-30) & "', Null, '" & Day(10) & "', Null),
- ('u2', 'Pupils', 'Pupils', 1, 1, 'Add', '1c', '1c', 'Class 1c', '" & Day(-30) & "', '" & Day(-2) & "', '" & Day(-30) & "', '" & Day(-2) & "'),
- ('u2', 'Pupils', 'Pupils', 1, 1, 'Add', '1d', '1d', 'Class 1d', '" & Day(-30) & "', '" & Day(-5) & "', '" & Day(-30) & "', '" & Day(-5) & "'),
- ('u3', 'Pupils', 'Pupils', 1, 1, 'Del', '1e', '1e', 'Class 1e', '" & Day(-30) & "', Null, '" & Day(-1) & "', Null),
- ('u4', 'Staff', 'Staff', 2, 2, 'Add', 'S1', 'S1', 'Staff room', '" & Day(-30) & "', Null, '" & Day(-1) & "', Null)")
+ ('u1', 'Pupils', 'Pupils', 1, 1, 'Add', '1a', '1a', 'Class 1a', '" & SqlServer.Day(-30) & "', Null, '" & SqlServer.Day(5) & "', Null),
+ ('u1', 'Pupils', 'Pupils', 1, 1, 'Add', '1b', '1b', 'Class 1b', '" & SqlServer.Day(-30) & "', Null, '" & SqlServer.Day(10) & "', Null),
+ ('u2', 'Pupils', 'Pupils', 1, 1, 'Add', '1c', '1c', 'Class 1c', '" & SqlServer.Day(-30) & "', '" & SqlServer.Day(-2) & "', '" & SqlServer.Day(-30) & "', '" & SqlServer.Day(-2) & "'),
+ ('u2', 'Pupils', 'Pupils', 1, 1, 'Add', '1d', '1d', 'Class 1d', '" & SqlServer.Day(-30) & "', '" & SqlServer.Day(-5) & "', '" & SqlServer.Day(-30) & "', '" & SqlServer.Day(-5) & "'),
+ ('u3', 'Pupils', 'Pupils', 1, 1, 'Del', '1e', '1e', 'Class 1e', '" & SqlServer.Day(-30) & "', Null, '" & SqlServer.Day(-1) & "', Null),
+ ('u4', 'Staff', 'Staff', 2, 2, 'Add', 'S1', 'S1', 'Staff room', '" & SqlServer.Day(-30) & "', Null, '" & SqlServer.Day(-1) & "', Null)")
         Manager.Insert_ImportFromDB_Aktivitet()
         Assert.Equal({"1a|Pupils|school.local|Pupils", "1c|Pupils|school.local|Pupils", "S1|Staff|staff.local|null"}, SqlServer.Rows(Manager, "Select Aktivitet, Template, ActivityDomain, ADRunTemplate From ImportFromDB_Aktivitet Order By Aktivitet"))
         Manager.Insert_ImportFromDB_Aktivitet_Web()

@@ -30,10 +30,11 @@ Namespace Global.Utilities
         ''' members; DomainEntry's password can't be read back to bind with.
         ''' </summary>
         Public Function GetNetBiosName(ByVal DomainPath As String, ByVal DomainEntry As DirectoryEntry) As String
-            Dim RootDSE As New DirectoryEntry(ServerPath(DomainPath) & "/RootDSE")
+            Dim Server As String = ServerPath(DomainPath)
+            Dim RootDSE As New DirectoryEntry(Server & "/RootDSE")
             Dim ConfigurationPath As String = CStr(RootDSE.Properties("configurationNamingContext").Value)
             Dim DomainDN As String = CStr(RootDSE.Properties("defaultNamingContext").Value)
-            Dim PartitionsEntry As New DirectoryEntry(ServerPath(DomainPath) & "/CN=Partitions," & ConfigurationPath)
+            Dim PartitionsEntry As New DirectoryEntry(Server & "/CN=Partitions," & ConfigurationPath)
             Dim Searcher As New DirectorySearcher(PartitionsEntry, "(&(objectClass=crossRef)(nCName=" & EscapeFilterValue(DomainDN) & "))", {"nETBIOSName"})
             Searcher.SearchScope = SearchScope.OneLevel
             Dim Partition As SearchResult = Searcher.FindOne()
