@@ -402,6 +402,13 @@ public sealed class Translator
         return sql.ToString();
     }
 
+    // The WHERE clause of a single-table UPDATE or DELETE; with TOP it picks the first rows that pass.
+    string RowFilter(string table, string where, TopRowFilter top)
+    {
+        string filter = where == null ? "" : " WHERE " + where;
+        return top == null ? filter : $" WHERE rowid IN (SELECT rowid FROM {Quote(table)}{filter}{Limit(top)})";
+    }
+
     string Limit(TopRowFilter top)
     {
         if (top == null) return "";
@@ -531,9 +538,7 @@ public sealed class Translator
         if (spec.FromClause == null)
         {
             string assignments = string.Join(", ", sets.Select(s => $"{Quote(s.Column)} = {Write(TypeOf(s.Column), X(s.Value))}"));
-            string filter = where == null ? "" : " WHERE " + where;
-            if (spec.TopRowFilter != null) filter = $" WHERE rowid IN (SELECT rowid FROM {Quote(table)}{filter}{Limit(spec.TopRowFilter)})";
-            return Result($"UPDATE {Quote(table)} SET {assignments}{filter}");
+            return Result($"UPDATE {Quote(table)} SET {assignments}{RowFilter(table, where, spec.TopRowFilter)}");
         }
         string from = From(spec.FromClause);
         string condition = where ?? "1";
@@ -551,11 +556,7 @@ public sealed class Translator
         var (table, alias) = Resolve(TableName(Target(spec.Target).SchemaObject), spec.FromClause);
         string where = spec.WhereClause == null ? null : Where(spec.WhereClause);
         if (spec.FromClause == null)
-        {
-            string filter = where == null ? "" : " WHERE " + where;
-            if (spec.TopRowFilter != null) filter = $" WHERE rowid IN (SELECT rowid FROM {Quote(table)}{filter}{Limit(spec.TopRowFilter)})";
-            return Result($"DELETE FROM {Quote(table)}{filter}");
-        }
+            return Result($"DELETE FROM {Quote(table)}{RowFilter(table, where, spec.TopRowFilter)}");
         string from = From(spec.FromClause);
         string condition = where ?? "1";
         if (alias != null)
