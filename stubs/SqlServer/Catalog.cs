@@ -16,6 +16,15 @@ public sealed class ColumnInfo
 
 public sealed class Catalog
 {
+    // The type of a __columns row read with type_name, max_length, precision and scale in columns 1 to 4.
+    static SqlType ColumnType(SqliteDataReader reader)
+    {
+        var type = SqlType.FromName(reader.GetString(1));
+        if (!reader.IsDBNull(2)) type.Length = reader.GetInt32(2);
+        if (type.Kind == SqlKind.Decimal) { type.Precision = (byte)reader.GetInt32(3); type.Scale = (byte)reader.GetInt32(4); }
+        return type;
+    }
+
     readonly Engine engine;
     readonly Scope scope;
     SqliteConnection Db => engine.Db;
@@ -88,9 +97,7 @@ CREATE VIEW IF NOT EXISTS __syscolumns AS SELECT name, object_id AS id, column_i
             using var reader = command.ExecuteReader();
             while (reader.Read())
             {
-                var type = SqlType.FromName(reader.GetString(1));
-                if (!reader.IsDBNull(2)) type.Length = reader.GetInt32(2);
-                if (type.Kind == SqlKind.Decimal) { type.Precision = (byte)reader.GetInt32(3); type.Scale = (byte)reader.GetInt32(4); }
+                var type = ColumnType(reader);
                 result.Add(new ColumnInfo { Name = reader.GetString(0), Type = type, Identity = reader.GetInt64(5) == 1 });
             }
         }
@@ -347,9 +354,7 @@ CREATE VIEW IF NOT EXISTS __syscolumns AS SELECT name, object_id AS id, column_i
         using var reader = command.ExecuteReader();
         while (reader.Read())
         {
-            var type = SqlType.FromName(reader.GetString(1));
-            if (!reader.IsDBNull(2)) type.Length = reader.GetInt32(2);
-            if (type.Kind == SqlKind.Decimal) { type.Precision = (byte)reader.GetInt32(3); type.Scale = (byte)reader.GetInt32(4); }
+            var type = ColumnType(reader);
             result.Add(new ColumnDraft
             {
                 Name = reader.GetString(0), Type = type, Nullable = reader.GetInt64(5) == 1, Identity = reader.GetInt64(6) == 1,
