@@ -36,6 +36,8 @@ Public Class ConversionTests
     Public Sub SplitLineKeepsQualifiedDelimiters()
         Assert.Equal(New String() {"a", """b,c""", "d"}, Manager.SplitLine("a,""b,c"",d", ",", """", False))
         Assert.Equal(New String() {"a", ""}, Manager.SplitLine("a,", ",", """", False))
+        Assert.Equal(New String() {"a", "b"}, Manager.SplitLine("a,b", ",", Nothing, False))
+        Assert.Null(Manager.SplitLine("", ",", """", False))
     End Sub
 
     <Fact>
@@ -71,6 +73,7 @@ Public Class HostFreePasswordTests
         Assert.Contains(Password, Function(C) Char.IsDigit(C))
         Assert.Contains(Password, Function(C) "*$-+?_&=!%{}/".Contains(C))
         Assert.Equal(6, Manager.GenerateRandomStrongPassword(6, 6).Length)
+        Assert.Null(Manager.GenerateRandomStrongPassword(6, 3))
     End Sub
 
     <Fact>

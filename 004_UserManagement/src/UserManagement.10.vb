@@ -41,9 +41,9 @@ Partial Public Class UserManagement
     Dim Arr() As String
 
     For i As Integer = 0 To expression.Length - 1
-      If qualifier IsNot Nothing And String.Compare(expression.Substring(i, qualifier.Length), qualifier, ignoreCase) = 0 Then
+      If qualifier IsNot Nothing AndAlso String.Compare(expression.Substring(i, qualifier.Length), qualifier, ignoreCase) = 0 Then
         Quotes = Not Quotes
-      ElseIf ((Not Quotes) And (delimiter IsNot Nothing) And (String.Compare(expression.Substring(i, delimiter.Length), delimiter, ignoreCase) = 0)) Then
+      ElseIf ((Not Quotes) And (delimiter IsNot Nothing) AndAlso (String.Compare(expression.Substring(i, delimiter.Length), delimiter, ignoreCase) = 0)) Then
         al.Add(expression.Substring(Ptr, i - Ptr))
         Ptr = i + 1
       End If
@@ -51,7 +51,7 @@ Partial Public Class UserManagement
 
     ' Adds the last field. A trailing delimiter yields a final empty field, so "a," gives {"a",
     ' ""}.
-    If Ptr < expression.Length Or expression.Substring(expression.Length - delimiter.Length, delimiter.Length) = delimiter Then
+    If Ptr < expression.Length OrElse expression <> "" AndAlso expression.Substring(expression.Length - delimiter.Length, delimiter.Length) = delimiter Then
       al.Add(expression.Substring(Ptr, expression.Length - Ptr))
     End If
 

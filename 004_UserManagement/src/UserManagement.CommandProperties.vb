@@ -87,7 +87,7 @@ Partial Public Class UserManagement
 
     Public Function GenerateRandomStrongPassword(minLength As Integer, maxLength As Integer) As String
         Dim Password As String
-        If minLength <= 0 Or maxLength <= 0 Or minLength > maxLength Then Password = Nothing
+        If minLength <= 0 Or maxLength <= 0 Or minLength > maxLength Then Return Nothing
         Dim CharGroups As Char()() = New Char()() {PASSWORD_CHARS_LCASE.ToCharArray(), PASSWORD_CHARS_UCASE.ToCharArray(), PASSWORD_CHARS_NUMERIC.ToCharArray(), PASSWORD_CHARS_SPECIAL.ToCharArray()}
         Dim CharsLeftInGroup(CharGroups.Length - 1) As Integer
         Dim i As Integer
