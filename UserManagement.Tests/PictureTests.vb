@@ -15,17 +15,18 @@ Public Class PictureTests
     <Fact>
     Public Sub PicturesAreFoundByCprUserNameOrStudentsColumn()
         Dim Root As String = Path.Combine(Path.GetTempPath(), "pics-" & Guid.NewGuid().ToString("N"))
-        For Each Name In {"pupils/0101.jpg", "pupils/10101.jpg", "staff/teach.jpeg", "more/uni7.jpg"}
+        For Each Name In {"Pupils/0101.jpg", "Pupils/10101.jpg", "Pupils/0202.JPEG", "staff/teach.jpeg", "more/uni7.jpg"}
             Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(Root, Name)))
             File.WriteAllText(Path.Combine(Root, Name), "")
         Next
         Dim Manager = Host.Start()
         SqlServer.Execute(Manager, "
 Insert Into PictureLibraries (StudentsTableField2Use, UserName, Password, Domain) Values ('CPR', 'u', 'p', 'd'), ('StudieNr', 'u', 'p', 'd'), ('UniLogin', 'u', 'p', 'd')
-Insert Into PictureLibraryPaths (PictureLibraries_ID, PictureLibraryPath) Values (1, '" & Root & "/pupils'), (2, '" & Root & "/staff'), (3, '" & Root & "/more')
+Insert Into PictureLibraryPaths (PictureLibraries_ID, PictureLibraryPath) Values (1, '" & Root & "/Pupils'), (2, '" & Root & "/staff'), (3, '" & Root & "/more')
 Insert Into Students (StudieNr, UniLogin, RecordType) Values ('cy3', 'uni7', 'Student'), ('dy4', 'uni8', 'Student')")
-        Assert.Equal(Path.Combine(Root, "pupils", "0101.jpg"), Manager.GetPicturePath(UserTypes.Student, "ann1", "0101", 1, 0))
-        Assert.Null(Manager.GetPicturePath(UserTypes.Student, "bo2", "0202", 1, 0))
+        Assert.Equal(Path.Combine(Root, "Pupils", "0101.jpg"), Manager.GetPicturePath(UserTypes.Student, "ann1", "0101", 1, 0))
+        Assert.Equal(Path.Combine(Root, "Pupils", "0202.JPEG"), Manager.GetPicturePath(UserTypes.Student, "bo2", "0202", 1, 0))
+        Assert.Null(Manager.GetPicturePath(UserTypes.Student, "bo2", "0303", 1, 0))
         Assert.Equal("", Manager.GetPicturePath(UserTypes.Student, "bo2", "", 1, 0))
         Assert.Equal(Path.Combine(Root, "staff", "teach.jpeg"), Manager.GetPicturePath(UserTypes.Employee, "teach", "", 0, 2))
         Assert.Equal("", Manager.GetPicturePath(UserTypes.Employee, "teach", "", 0, 0))

@@ -27,8 +27,18 @@ Public Class RunControlTests
         Dim First = StartOwnProcess(Name), Second = StartOwnProcess(Name)
         Assert.True(Manager.CheckIfProgramIsRunning(Name.ToUpper()))
         Assert.Equal(2, Manager.CheckIfProgramIsRunningNumberOfTime(Name))
-        Assert.False(Manager.CheckIfProgramIsRunning(Name & "x"))
-        Manager.KillProgramIfItRunsLongerThan(1, Name)
+        ' Short-lived processes keep exiting while the process list is read.
+        Dim Churn = Task.Run(Sub()
+                                 Dim Until As DateTime = Now.AddSeconds(2)
+                                 While Now < Until
+                                     Process.Start(New ProcessStartInfo("/bin/true") With {.UseShellExecute = False}).WaitForExit()
+                                 End While
+                             End Sub)
+        While Not Churn.IsCompleted
+            Assert.False(Manager.CheckIfProgramIsRunning(Name & "x"))
+            Assert.Equal(2, Manager.CheckIfProgramIsRunningNumberOfTime(Name))
+            Manager.KillProgramIfItRunsLongerThan(1, Name)
+        End While
         Assert.False(First.HasExited)
         Dim Pids As New List(Of ProcessInstance)
         Manager.PIDs_Insert(First.Id, ELDANORPrograms.GetStudents, ExternalPrograms.iMacros, Pids)

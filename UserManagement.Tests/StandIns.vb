@@ -35,7 +35,7 @@ Public Class SqlServerStandIn
     ''' <summary>A new program folder with a version 0 UserManagement.ini naming a new database.</summary>
     Public Function NewProgramFolder(Optional Database As String = Nothing) As String
         DatabaseCounter += 1
-        Dim Folder As String = Path.Combine(Path.GetTempPath(), "um-program-" & Guid.NewGuid().ToString("N"))
+        Dim Folder As String = Path.Combine(Path.GetTempPath(), "UM-Program-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Folder)
         For Each Name As String In {"Update.exe", "Update.exe.config", "UserManagement.dll", "ELDANOR.dll", "UserManagement.sql"}
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Name), Path.Combine(Folder, Name))

@@ -122,7 +122,7 @@ Public Class SMSGatewayServer
         'gibt es die Datenbanktabelle
         If Not DoesTableExist("Table_DatabaseInformation") Then
             'Datenbank ist uralt  ==> Update muss laufen
-            Shell("""" & Replace(UserManagement.Path.ToLower, "\bin\", "\exe\") & "Update.exe""", vbNormalFocus, True)
+            Shell("""" & Replace(UserManagement.Path, "\bin\", "\exe\", Compare:=CompareMethod.Text) & "Update.exe""", vbNormalFocus, True)
         End If
 
         ' If the table was missing, Update.exe has already been run and waited for, so the table
@@ -140,8 +140,8 @@ Public Class SMSGatewayServer
         ' becomes "108", which sorts below "109" and starts the update.
         If Replace(DatabaseVersion, ".", "") < Replace(SMSGateWayServerDatabaseVersion, ".", "") Then
             ' Shell with Wait True blocks until Update.exe exits. Path example:
-            ' "C:\App\exe\..\bin\" becomes "c:\app\exe\..\exe\Update.exe".
-            Shell("""" & Replace(UserManagement.Path.ToLower, "\bin\", "\exe\") & "Update.exe""", vbNormalFocus, True)
+            ' "C:\App\exe\..\bin\" becomes "C:\App\exe\..\exe\Update.exe".
+            Shell("""" & Replace(UserManagement.Path, "\bin\", "\exe\", Compare:=CompareMethod.Text) & "Update.exe""", vbNormalFocus, True)
         End If
 
     End Sub

@@ -310,14 +310,14 @@ Partial Public Class UserManagement
       Impersonation = New ImpersonateUser(UserFolder.Username, UserFolder.Password, UserFolder.Domain, ImpersonateUser.LogonType.NewCredentials)
 
 
-      FoundFiles.AddRange(Directory.GetFiles(UserFolder.Path, "*.jpg").ToList())
-      FoundFiles.AddRange(Directory.GetFiles(UserFolder.Path, "*.jpeg").ToList())
+      FoundFiles.AddRange(Directory.GetFiles(UserFolder.Path).Where(Function(File) File.ToLower.EndsWith(".jpg")))
+      FoundFiles.AddRange(Directory.GetFiles(UserFolder.Path).Where(Function(File) File.ToLower.EndsWith(".jpeg")))
 
 
       If FoundFiles.Count <> 0 Then
         For Each strpicture2Add As String In FoundFiles
-          ' Paths are stored lowercased so FindPicture's lowercase search can match them.
-          UserFolder.Pictures.Add(New String(strpicture2Add.ToLower))
+          ' Paths are stored as found; FindPicture lowercases them only to compare.
+          UserFolder.Pictures.Add(strpicture2Add)
         Next
       End If
       Impersonation.Dispose()
@@ -346,7 +346,7 @@ Partial Public Class UserManagement
       ' Searches every loaded library of this user type, not only the one asked for. The first
       ' match in list order wins.
       For Each UserFolder As PictureLibrary In UserPictureLibrary
-        Path = UserFolder.Pictures.Find(Function(picturePath) picturePath.Contains(Record2Find & ".jpg") OrElse picturePath.Contains(Record2Find & ".jpeg"))
+        Path = UserFolder.Pictures.Find(Function(picturePath) picturePath.ToLower.Contains(Record2Find & ".jpg") OrElse picturePath.ToLower.Contains(Record2Find & ".jpeg"))
         If Path IsNot Nothing Then
           Return Path
         End If

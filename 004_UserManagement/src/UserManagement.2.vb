@@ -30,7 +30,12 @@ Partial Public Class UserManagement
 
         For lngProcessCounter = 0 To AllProcesses.Count - 1
 
-            ProcessName = AllProcesses(lngProcessCounter).ProcessName
+            ' A process that exited after the list was taken has no name to read and is skipped.
+            Try
+                ProcessName = AllProcesses(lngProcessCounter).ProcessName
+            Catch ex As InvalidOperationException
+                Continue For
+            End Try
             ProcessID = AllProcesses(lngProcessCounter).Id
 
             If ProcessName.ToLower = ProgramToCheckFor Then
@@ -75,7 +80,12 @@ Partial Public Class UserManagement
 
         For lngProcessCounter = 0 To AllProcesses.Count - 1
 
-            ProcessName = AllProcesses(lngProcessCounter).ProcessName
+            ' A process that exited after the list was taken has no name to read and is skipped.
+            Try
+                ProcessName = AllProcesses(lngProcessCounter).ProcessName
+            Catch ex As InvalidOperationException
+                Continue For
+            End Try
             ProcessID = AllProcesses(lngProcessCounter).Id
 
             If ProcessName.ToLower = ProgramToCheckFor Then

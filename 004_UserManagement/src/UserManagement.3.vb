@@ -32,7 +32,12 @@ Partial Public Class UserManagement
             ProgramToCheckFor = LCase(ScriptName)
         End If
         For Cnt = 0 To RunningProcess.Count - 1
-            ProcessName = RunningProcess(Cnt).ProcessName
+            ' A process that exited after the list was taken has no name to read and is skipped.
+            Try
+                ProcessName = RunningProcess(Cnt).ProcessName
+            Catch ex As InvalidOperationException
+                Continue For
+            End Try
             ProcessId = RunningProcess(Cnt).Id
             If ProcessName.ToLower = ProgramToCheckFor Then
                 NumberOfProcessesRunning += 1
