@@ -310,13 +310,14 @@ Partial Public Class UserManagement
       Impersonation = New ImpersonateUser(UserFolder.Username, UserFolder.Password, UserFolder.Domain, ImpersonateUser.LogonType.NewCredentials)
 
 
-      FoundFiles.AddRange(Directory.GetFiles(UserFolder.Path).Where(Function(File) File.ToLower.EndsWith(".jpg")))
-      FoundFiles.AddRange(Directory.GetFiles(UserFolder.Path).Where(Function(File) File.ToLower.EndsWith(".jpeg")))
+      Dim FolderFiles As String() = Directory.GetFiles(UserFolder.Path)
+      FoundFiles.AddRange(FolderFiles.Where(Function(File) File.ToLower.EndsWith(".jpg")))
+      FoundFiles.AddRange(FolderFiles.Where(Function(File) File.ToLower.EndsWith(".jpeg")))
 
 
       If FoundFiles.Count <> 0 Then
         For Each strpicture2Add As String In FoundFiles
-          ' Paths are stored as found; FindPicture lowercases them only to compare.
+          ' Paths are stored as found; FindPicture compares them without regard to letter case.
           UserFolder.Pictures.Add(strpicture2Add)
         Next
       End If
@@ -346,7 +347,7 @@ Partial Public Class UserManagement
       ' Searches every loaded library of this user type, not only the one asked for. The first
       ' match in list order wins.
       For Each UserFolder As PictureLibrary In UserPictureLibrary
-        Path = UserFolder.Pictures.Find(Function(picturePath) picturePath.ToLower.Contains(Record2Find & ".jpg") OrElse picturePath.ToLower.Contains(Record2Find & ".jpeg"))
+        Path = UserFolder.Pictures.Find(Function(picturePath) picturePath.IndexOf(Record2Find & ".jpg", StringComparison.OrdinalIgnoreCase) >= 0 OrElse picturePath.IndexOf(Record2Find & ".jpeg", StringComparison.OrdinalIgnoreCase) >= 0)
         If Path IsNot Nothing Then
           Return Path
         End If
