@@ -22,6 +22,9 @@ Module Program
         Finally
             Connection.Close()
         End Try
+        ' Returning from Main lets Mono wait, at times for close to a minute, for an idle thread-pool
+        ' worker to time out before the process ends; Environment.Exit ends it at once.
+        Environment.Exit(0)
         Return 0
     End Function
 End Module
