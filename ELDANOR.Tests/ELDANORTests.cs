@@ -55,6 +55,7 @@ namespace ELDANOR.Tests
         {
             Assert.Equal("(IsNull(S.ActivityDescription, '') + ' (' + IsNull(S.ActivityDisplayName, '') + ')')",
                 LMSStrings.ActivitySetNeedToBeUpdated(ActivityCombinations.Description_DisplayName, "S"));
+            Assert.Equal("(S.ActivityDisplayName)", LMSStrings.ActivitySetNeedToBeUpdated(ActivityCombinations.DisplayName, "S"));
             Assert.Equal("(T.Aktivitet + '_' + T.Skolefag)",
                 LMSStrings.CourseSetNeedToBeUpdated(CourseCombinations.ActivityID_CourseID, "T"));
             Assert.Contains("Convert(Date, Aktiviteter_StartDato, 105) As Activity_StartDate", LMSStrings.LMSIncludeStudentFieldsSites);
@@ -100,6 +101,7 @@ namespace ELDANOR.Tests
             SubjectCodes.Initialize();
             var course = new Course { SubjectCodes = new[] { "99999" }, Grades = new[] { "9" }, Classes = new string[0], Terms = new System.Collections.Generic.List<string>() };
             Assert.Equal(new[] { "Invalid subjectCode entry", "Invalid grade entry", "At least one Classes required", "At least one Terms required" }, Errors(course));
+            Assert.Equal(new[] { "At least one Classes required", "At least one Terms required" }, Errors(new Course()));
         }
     }
 }

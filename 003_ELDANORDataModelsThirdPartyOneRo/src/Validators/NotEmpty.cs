@@ -12,8 +12,8 @@ namespace ELDANOR.Data.Models.ThirdParty.OneRoster.Validators
         protected override ValidationResult IsValid(object value, ValidationContext validationContext)
         {
             var array = value as Array;
-            // A null or non-array value makes this throw rather than fail validation.
-            if (array.Length == 0)
+            // A null or non-array value counts as empty.
+            if (array == null || array.Length == 0)
             {
                 return new ValidationResult($"At least one {validationContext.MemberName} required");
             }
@@ -29,8 +29,8 @@ namespace ELDANOR.Data.Models.ThirdParty.OneRoster.Validators
         protected override ValidationResult IsValid(object value, ValidationContext validationContext)
         {
             var collection = value as System.Collections.ICollection;
-            // A null or non-ICollection value makes this throw rather than fail validation.
-            if (collection.Count == 0)
+            // A null or non-ICollection value counts as empty.
+            if (collection == null || collection.Count == 0)
             {
                 return new ValidationResult($"At least one {validationContext.MemberName} required");
             }

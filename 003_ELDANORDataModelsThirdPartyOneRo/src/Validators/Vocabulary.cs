@@ -9,14 +9,14 @@ namespace ELDANOR.Data.Models.ThirdParty.OneRoster.Validators
     public class SubjectCodesAttribute : ValidationAttribute
     {
         /// <summary>
-        /// Passes only when every entry is a key loaded by SubjectCodes.Initialize; an empty array
-        /// passes.
+        /// Passes only when every entry is a key loaded by SubjectCodes.Initialize; an empty or unset
+        /// array passes.
         /// </summary>
         protected override ValidationResult IsValid(object value, ValidationContext validationContext)
         {
             var subjects = value as string[];
-            // A value that is not a string array becomes null and makes All throw.
-            bool containsAll = subjects.All((subjectCode) => SubjectCodes.SubjectMap.Keys.Contains(subjectCode));
+            // An unset (null) value passes; any other value that is not a string array makes All throw.
+            bool containsAll = value == null || subjects.All((subjectCode) => SubjectCodes.SubjectMap.Keys.Contains(subjectCode));
             if (containsAll)
             {
                 return ValidationResult.Success;
@@ -28,13 +28,13 @@ namespace ELDANOR.Data.Models.ThirdParty.OneRoster.Validators
     public class GradesAttribute : ValidationAttribute
     {
         /// <summary>
-        /// Passes only when every entry is in Grades.Members; an empty array passes.
+        /// Passes only when every entry is in Grades.Members; an empty or unset array passes.
         /// </summary>
         protected override ValidationResult IsValid(object value, ValidationContext validationContext)
         {
             var grades = value as string[];
-            // A value that is not a string array becomes null and makes All throw.
-            bool containsAll = grades.All((grade) => Grades.Members.Contains(grade));
+            // An unset (null) value passes; any other value that is not a string array makes All throw.
+            bool containsAll = value == null || grades.All((grade) => Grades.Members.Contains(grade));
             if (containsAll)
             {
                 return ValidationResult.Success;

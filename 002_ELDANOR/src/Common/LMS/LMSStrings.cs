@@ -28,6 +28,8 @@ namespace ELDANOR.Common.LMS
                     return "(IsNull(" + TableName + ".ActivityDisplayName, '') + ' ' + IsNull(" + TableName + ".ActivityDescription, '') + ' (' + IsNull(" + TableName + ".Kort_Betegnelse, '') + ')')";
                 case ActivityCombinations.Description_ShortDescription:
                     return "(IsNull(" + TableName + ".ActivityDescription, '') + ' (' + IsNull(" + TableName + ".Kort_Betegnelse, '') + ')')";
+                case ActivityCombinations.DisplayName:
+                    return "(" + TableName + ".ActivityDisplayName)";
                 default:
                     throw new NotSupportedException("Value not supported. Value = " + ActivityCombination);
             }
