@@ -59,7 +59,7 @@ public sealed partial class Engine : IDisposable
         Database = database;
         Db = new SqliteConnection(new SqliteConnectionStringBuilder { DataSource = Path.Combine(folder, database + ".db"), Pooling = false, DefaultTimeout = 30 }.ToString());
         Db.Open();
-        Functions.Register(Db);
+        Functions.Register(Db, () => statementTime);
         Catalog.Ensure(Db);
     }
 
@@ -76,7 +76,7 @@ public sealed partial class Engine : IDisposable
         output = writer;
         depth = 0;
         try { RunText(sql, new Scope()); }
-        catch (SqlError error) { Fail(error); }
+        catch (SqlError error) { if (xactAbort) Rollback(); Fail(error); }
         catch (ReturnSignal) { }
         output.Done(TokenWriter.DoneToken, LastErrorFlag(), 0, 0);
     }
@@ -106,7 +106,7 @@ public sealed partial class Engine : IDisposable
             else
                 status = RunProcedure(procedure, parameters.Select(p => (p.Name, p.Value)).ToList(), null);
         }
-        catch (SqlError error) { Fail(error); status = -6; }
+        catch (SqlError error) { if (xactAbort) Rollback(); Fail(error); status = -6; }
         output.ReturnStatus(status);
         output.Done(TokenWriter.DoneProcToken, LastErrorFlag(), 0xE0, 0);
     }
@@ -164,11 +164,15 @@ public sealed partial class Engine : IDisposable
         foreach (var statement in list.Statements) Run(statement, scope, source);
     }
 
+    /// <summary>GETDATE()'s value: as in SQL Server, one value for all rows of a statement.</summary>
+    DateTime statementTime;
+
     /// <summary>Runs one statement; an error that ends only the statement is reported and the batch goes on.</summary>
     void Run(TSqlStatement statement, Scope scope, string source)
     {
+        statementTime = DateTime.Now;
         try { Execute(statement, scope, source); }
-        catch (SqlError error) when (error.StatementOnly && !inTry)
+        catch (SqlError error) when (error.StatementOnly && !inTry && !xactAbort)
         {
             Fail(error);
             output.Done(depth > 0 ? TokenWriter.DoneInProcToken : TokenWriter.DoneToken, TokenWriter.DoneMore | TokenWriter.DoneError, 0, 0);
@@ -177,7 +181,7 @@ public sealed partial class Engine : IDisposable
         catch (SqliteException ex)
         {
             var error = Translate(ex);
-            if (error.StatementOnly && !inTry)
+            if (error.StatementOnly && !inTry && !xactAbort)
             {
                 Fail(error);
                 output.Done(depth > 0 ? TokenWriter.DoneInProcToken : TokenWriter.DoneToken, TokenWriter.DoneMore | TokenWriter.DoneError, 0, 0);
@@ -188,6 +192,8 @@ public sealed partial class Engine : IDisposable
     }
 
     bool inTry;
+    /// <summary>SET XACT_ABORT ON: any error ends the batch and rolls back the open transaction.</summary>
+    bool xactAbort;
 
     static SqlError Translate(SqliteException ex)
     {
@@ -260,6 +266,7 @@ public sealed partial class Engine : IDisposable
             case PredicateSetStatement predicate:
                 if (predicate.Options.HasFlag(SetOptions.NoCount)) noCount = predicate.IsOn;
                 if (predicate.Options.HasFlag(SetOptions.FmtOnly)) fmtOnly = predicate.IsOn;
+                if (predicate.Options.HasFlag(SetOptions.XactAbort)) xactAbort = predicate.IsOn;
                 break;
             case SetIdentityInsertStatement identity:
                 if (identity.IsOn) identityInsert.Add(Translator.TableName(identity.Table)); else identityInsert.Remove(Translator.TableName(identity.Table));
@@ -663,7 +670,7 @@ public sealed partial class Engine : IDisposable
     public void Reset()
     {
         if (tranCount > 0) Rollback();
-        noCount = fmtOnly = false;
+        noCount = fmtOnly = xactAbort = false;
         identityInsert.Clear();
         cursors.Clear();
     }

@@ -12,13 +12,13 @@ public static class Functions
 
     static object N(object value) => value is DBNull ? null : value;
 
-    public static void Register(SqliteConnection connection)
+    public static void Register(SqliteConnection connection, Func<DateTime> now)
     {
         connection.CreateCollation("CI", (a, b) => string.Compare(a.TrimEnd(' '), b.TrimEnd(' '), StringComparison.OrdinalIgnoreCase));
         connection.CreateFunction<object, object, object>("tsql_add", (a, b) => Add(N(a), N(b)));
         connection.CreateFunction<object, object, object>("tsql_sub", (a, b) => Subtract(N(a), N(b)));
-        connection.CreateFunction("tsql_getdate", () => Values.DateText(DateTime.Now));
-        connection.CreateFunction("tsql_getutcdate", () => Values.DateText(DateTime.UtcNow));
+        connection.CreateFunction("tsql_getdate", () => Values.DateText(now()));
+        connection.CreateFunction("tsql_getutcdate", () => Values.DateText(now().ToUniversalTime()));
         connection.CreateFunction<string, object, object, object>("tsql_convert", (type, value, style) => Values.ConvertTo(SqlType.FromDeclared(type), N(value), N(style) == null ? 0 : (int)Values.ToLong(style)));
         connection.CreateFunction<string, object, object, object>("tsql_dateadd", (part, n, d) => N(n) == null || N(d) == null ? null : Values.DateText(DateAdd(part, Values.ToDouble(n), Values.ToDate(d))));
         connection.CreateFunction<string, object, object, object>("tsql_datediff", (part, a, b) => N(a) == null || N(b) == null ? null : DateDiff(part, Values.ToDate(a), Values.ToDate(b)));

@@ -389,6 +389,13 @@ public sealed class Translator
 
     string Specification(QuerySpecification spec, IEnumerable<string> elements, OrderByClause orderBy)
     {
+        if (spec.UniqueRowFilter == UniqueRowFilter.Distinct && orderBy != null && !spec.SelectElements.Any(e => e is SelectStarExpression))
+        {
+            var selected = spec.SelectElements.OfType<SelectScalarExpression>().SelectMany(e => new[] { e.ColumnName?.Value, ColumnName(e.Expression), e.Expression.ToSourceText() })
+                .Where(n => n != null).ToHashSet(StringComparer.OrdinalIgnoreCase);
+            if (orderBy.OrderByElements.Any(o => o.Expression is not IntegerLiteral && !selected.Contains(ColumnName(o.Expression) ?? o.Expression.ToSourceText())))
+                throw new SqlError(145, "ORDER BY items must appear in the select list if SELECT DISTINCT is specified.");
+        }
         var sql = new StringBuilder("SELECT ");
         if (spec.UniqueRowFilter == UniqueRowFilter.Distinct) sql.Append("DISTINCT ");
         sql.Append(string.Join(", ", elements));
@@ -401,6 +408,8 @@ public sealed class Translator
         sql.Append(Limit(spec.TopRowFilter));
         return sql.ToString();
     }
+
+    static string ColumnName(ScalarExpression expression) => expression is ColumnReferenceExpression column ? column.MultiPartIdentifier?.Identifiers[^1].Value : null;
 
     // The WHERE clause of a single-table UPDATE or DELETE; with TOP it picks the first rows that pass.
     string RowFilter(string table, string where, TopRowFilter top)

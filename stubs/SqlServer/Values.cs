@@ -14,6 +14,8 @@ public sealed class SqlType
     public SqlKind Kind;
     public int Length = -1;
     public byte Precision, Scale;
+    /// <summary>char or nchar: kept as varying text, named as declared in the catalog.</summary>
+    public bool Fixed;
     public byte Wire;
     public int WireLength;
 
@@ -53,8 +55,10 @@ public sealed class SqlType
             case "real": return new SqlType(SqlKind.Real);
             case "decimal": case "numeric": return new SqlType(SqlKind.Decimal) { Precision = 18 };
             case "money": case "smallmoney": return new SqlType(SqlKind.Money);
-            case "nvarchar": case "nchar": case "ntext": case "sysname": case "xml": case "sql_variant": return new SqlType(SqlKind.NVarChar) { Length = name.ToLowerInvariant() == "sysname" ? 128 : -1 };
-            case "varchar": case "char": case "text": return new SqlType(SqlKind.VarChar);
+            case "nchar": return new SqlType(SqlKind.NVarChar) { Fixed = true };
+            case "char": return new SqlType(SqlKind.VarChar) { Fixed = true };
+            case "nvarchar": case "ntext": case "sysname": case "xml": case "sql_variant": return new SqlType(SqlKind.NVarChar) { Length = name.ToLowerInvariant() == "sysname" ? 128 : -1 };
+            case "varchar": case "text": return new SqlType(SqlKind.VarChar);
             case "datetime": case "smalldatetime": return new SqlType(SqlKind.DateTime);
             case "datetime2": return new SqlType(SqlKind.DateTime2);
             case "date": return new SqlType(SqlKind.Date);
@@ -94,7 +98,7 @@ public sealed class SqlType
         _ => Kind.ToString().ToUpperInvariant(),
     };
 
-    public string CatalogName => Kind switch { SqlKind.Guid => "uniqueidentifier", _ => Kind.ToString().ToLowerInvariant() };
+    public string CatalogName => Fixed ? (Kind == SqlKind.NVarChar ? "nchar" : "char") : Kind switch { SqlKind.Guid => "uniqueidentifier", _ => Kind.ToString().ToLowerInvariant() };
 }
 
 /// <summary>An error that reaches the client as an ERROR token.</summary>
