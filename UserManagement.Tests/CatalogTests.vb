@@ -18,7 +18,7 @@ Public Class CatalogTests
 Create Table Parent (ID int Identity(1,1) Primary Key, Code nvarchar(10) Not Null Constraint UQ_Parent_Code Unique, Born date, Active bit Not Null Default 0, Amount int Default 5, Note nvarchar(20) Default N'none', Stamp datetime)
 Create Table Child (ID int Identity(1,1) Primary Key, ParentID int Constraint FK_Child_Parent References Parent(ID), Qty int Constraint CK_Child_Qty Check (Qty > 0))
 Create Index IX_Child_Qty On Child (Qty)
-Create Table Audit (ID int Identity(1,1), Text nvarchar(50))
+Create Table Audit (ID int Identity(1,1), Text nvarchar(50), Kind char(3))
 GO
 Create View V_Child As Select ID, Qty From Child
 GO
@@ -63,6 +63,8 @@ Create Function dbo.TF_Children() Returns @Result Table (ID int) As Begin Insert
         Assert.True(Manager.DoesConstraintExist("CK_Child_Qty"))
         Manager.DeleteAllIndexesFromTable("child")
         Assert.False(Manager.DoesIndexExist("IX_Child_Qty", "Child"))
+        Manager.DeleteAllIndexesFromTable("parent")
+        Assert.True(Manager.DoesUniqueConstraintExist("UQ_Parent_Code"))
         Assert.Equal(1, SqlServer.Scalar(Manager, "Select Count(*) From sys.indexes Where object_id = OBJECT_ID('Child') And is_primary_key = 1"))
         Assert.Equal(2, SqlServer.Scalar(Manager, "Select Qty From Child"))
         Manager.DeleteTable("CHILD")
@@ -85,6 +87,7 @@ Create Function dbo.TF_Children() Returns @Result Table (ID int) As Begin Insert
         Assert.Equal(5, Table.Columns("Amount").DefaultValue)
         Assert.Equal("none", Table.Columns("Note").DefaultValue)
         Assert.Equal(Table.Columns.Count, Manager.GetTableFields("Parent", {"stamp"}).Count)
+        Assert.Equal(3, Manager.GetTable("Audit").Columns("Kind").MaxLength)
         Assert.Throws(Of Exception)(Function() Manager.GetTable("NoSuchTable"))
         Dim Strings As DataTable = Manager.GetDataTable("Parent", {"ID"})
         Assert.Equal(6, Strings.Columns.Count)
@@ -108,6 +111,11 @@ Create Function dbo.TF_Children() Returns @Result Table (ID int) As Begin Insert
         Batch.AppendLine("Insert Into Parent (Code) Values ('A')")
         Assert.ThrowsAny(Of Exception)(Sub() Manager.PerformSQLNewConnectionNoErrorHandling(Batch))
         Assert.NotEqual(0, Batch.Length)
+        Assert.Equal(1, SqlServer.Scalar(Manager, "Select Count(*) From Parent"))
+        Batch.Clear()
+        Batch.AppendLine("Insert Into Parent (Code) Values ('A')")
+        Batch.AppendLine("Insert Into Parent (Code) Values ('C')")
+        Assert.ThrowsAny(Of Exception)(Sub() Manager.PerformSQLNewConnectionNoErrorHandling(Batch))
         Assert.Equal(1, SqlServer.Scalar(Manager, "Select Count(*) From Parent"))
     End Sub
 End Class
@@ -184,6 +192,20 @@ Public Class BulkTests
                 Assert.False(Rows.Read())
             End Using
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub WriteBulkForPbsOffsetsIdsAndKeepsMissingOnes()
+        Dim Manager = Host.Start()
+        SqlServer.Execute(Manager, "Create Table Staging (Template nvarchar(20), Action nvarchar(10), AdminSystem nvarchar(20), UserType nvarchar(20), RecordType nvarchar(20), PrimaryTemplate nvarchar(20), ExtID nvarchar(20))")
+        Dim Source As New DataTable
+        Source.Columns.Add("ExtID", GetType(String))
+        Source.Rows.Add("1000")
+        Source.Rows.Add(DBNull.Value)
+        Dim Reader As IDataReader = Source.CreateDataReader()
+        Manager.WriteBulk(Reader, "Staging", "", ELDANORPrograms.PBS, AdminSystems.Lectio, New Dictionary(Of String, String) From {
+            {"Template", "Pupils"}, {"Action", "Add"}, {"AdminSystem", "PBS"}, {"UserType", "Student"}, {"RecordType", "Student"}, {"PrimaryTemplate", "Pupils"}, {"IncreaseIdWithSTR", "ExtID"}, {"IncreaseIdWith", "500000"}})
+        Assert.Equal({"Pupils|501000", "Pupils|null"}, SqlServer.Rows(Manager, "Select Template, ExtID From Staging Order By ExtID Desc"))
     End Sub
 
     <Fact>

@@ -57,6 +57,9 @@ Insert Into ActivitiesWebMergeLists (Name, HTMLCode, HTMLCodeDK) Values ('Welcom
         Assert.Equal("<ul><li>ann1</li><li>bo2</li></ul>" & Manager.PageBreakStr & "<ul><li>cy3</li></ul>", List)
         Assert.Equal("<li>cy3</li>", Manager.ReplaceVariablesTags("<ul><List Rows=x><li><Username></li></List></ul>", Nothing, "", "", "", False, False, False, False, 1, "", Sort, False, 1, New UM.MergeLetterOptions).Replace("<ul>", "").Replace("</ul>", ""))
         Assert.Equal("<li>bo2</li><li>ann1</li>", Manager.ReplaceVariablesTags("<ul><List Rows=x><li><Username></li></List></ul>", Nothing, "", "", "", False, False, False, False, 1, "", Sort, False, 2, New UM.MergeLetterOptions).Replace("<ul>", "").Replace("</ul>", ""))
+        Assert.Equal("cy3,<p>end</p>", Manager.ReplaceVariablesTags("<List Rows=x><Username>,</List><p>end</p>", Nothing, "", "", "", False, False, False, False, 1, "", Sort, False, 1, New UM.MergeLetterOptions))
+        Assert.Equal("<table style=""width:99%;"" > <tr><td style=""width:33%;"">cy3 </td><td style=""width:33%;"">bo2 </td><td style=""width:33%;"">ann1 </td></tr></table><p>end</p>", Manager.ReplaceVariablesTags("<Labels Rows=1 Columns=3><Username> </Labels><p>end</p>", Nothing, "", "", "", False, False, False, False, 1, "", Sort, False, 0, New UM.MergeLetterOptions))
+        Assert.Equal("<p>ann1</p><p>bo2</p>", Manager.ReplaceVariablesTags("<p><Username></p>", Nothing, "", "", "", False, False, False, False, 1, "", SqlClient.SortOrder.Descending, False, 2, New UM.MergeLetterOptions))
     End Sub
 
     <Fact>
@@ -75,6 +78,8 @@ Update Students Set Aktivitet = '1a', StartDato = '01-08-2999' Where StudieNr = 
         Assert.Equal("", Manager.ReplaceVariablesTags(Template, Nothing, "2", "", "", False, False, False, False, 1, "", SqlClient.SortOrder.Descending, False, 0, New UM.MergeLetterOptions))
         Assert.Equal("<p>ann1 </p>", Manager.ReplaceVariablesTags(Template, Nothing, "", "1a", "", False, False, False, False, 1, "", SqlClient.SortOrder.Descending, False, 0, New UM.MergeLetterOptions))
         Assert.Equal("<p>ann1 </p><p>bo2 </p>", Manager.ReplaceVariablesTags(Template, Nothing, "", "1a", "", True, False, False, False, 1, "", SqlClient.SortOrder.Descending, False, 0, New UM.MergeLetterOptions))
+        Assert.Equal("<p>ann1 </p>", Manager.ReplaceVariablesTags("<p><Username> <Systems></p>", Nothing, "", "1a", "", False, False, False, False, 1, "", SqlClient.SortOrder.Descending, False, 0, New UM.MergeLetterOptions))
+        Assert.Equal("", Manager.ReplaceVariablesTags(Template, New String() {Nothing}, "", "", "", False, False, False, False, 1, "", SqlClient.SortOrder.Descending, False, 0, New UM.MergeLetterOptions))
         SqlServer.Execute(Manager, "Update Students Set StartDato = '01-08-2999' Where StudieNr = 'ann1'")
         Assert.Equal("<p>ann1 </p><p>bo2 </p>", Manager.ReplaceVariablesTags(Template, Nothing, "", "1a", "", False, False, False, False, 1, "", SqlClient.SortOrder.Descending, False, 0, New UM.MergeLetterOptions))
     End Sub

@@ -82,7 +82,10 @@ Public Class OutsideSystemTests
         Manager.UpdateEndPointSettings(Custom, 2)
         Assert.Equal(2147483647, CType(Custom.Binding, CustomBinding).Elements.Find(Of HttpsTransportBindingElement)().MaxReceivedMessageSize)
         Assert.Equal(TimeSpan.FromMinutes(2), Custom.Binding.SendTimeout)
-        Assert.Throws(Of Exception)(Sub() Manager.UpdateEndPointSettings(Endpoint(New CustomBinding(New TextMessageEncodingBindingElement(), New HttpTransportBindingElement()), "http://svc.example/ping"), 2))
+        Dim PlainCustom = Endpoint(New CustomBinding(New TextMessageEncodingBindingElement(), New HttpTransportBindingElement()), "http://svc.example/ping")
+        Manager.UpdateEndPointSettings(PlainCustom, 2)
+        Assert.Equal(2147483647, CType(PlainCustom.Binding, CustomBinding).Elements.Find(Of HttpTransportBindingElement)().MaxReceivedMessageSize)
+        Assert.Throws(Of Exception)(Sub() Manager.UpdateEndPointSettings(Endpoint(New CustomBinding(New TextMessageEncodingBindingElement(), New TcpTransportBindingElement()), "net.tcp://svc.example/ping"), 2))
         Assert.Throws(Of Exception)(Sub() Manager.UpdateEndPointSettings(Endpoint(New NetTcpBinding(), "net.tcp://svc.example/ping"), 2))
 
         Assert.True(Manager.CertificateCheck(Nothing, Nothing, Nothing, Security.SslPolicyErrors.None))

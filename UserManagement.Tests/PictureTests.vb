@@ -30,6 +30,8 @@ Insert Into Students (StudieNr, UniLogin, RecordType) Values ('cy3', 'uni7', 'St
         Assert.Equal("", Manager.GetPicturePath(UserTypes.Student, "bo2", "", 1, 0))
         Assert.Equal(Path.Combine(Root, "staff", "teach.jpeg"), Manager.GetPicturePath(UserTypes.Employee, "teach", "", 0, 2))
         Assert.Equal("", Manager.GetPicturePath(UserTypes.Employee, "teach", "", 0, 0))
+        Assert.Equal("", Manager.GetPicturePath(UserTypes.Student, "bo2", "0101", 9, 0))
+        Assert.Equal("", Manager.GetPicturePath(UserTypes.Employee, "teach", "", 0, 9))
         Dim Other = Host.Start()
         SqlServer.Execute(Other, "
 Insert Into PictureLibraries (StudentsTableField2Use, UserName, Password, Domain) Values ('UniLogin', 'u', 'p', 'd')

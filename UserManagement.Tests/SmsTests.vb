@@ -12,7 +12,7 @@ Public Class SmsTextTests
     Public Sub New(Host As SqlServerStandIn, Outside As DirectoryAndMailStandIns)
         Me.Host = Host
         Me.Outside = Outside
-        Outside.SetDirectory(Stand.User("ann1", """mail"":""ann@school.local"",""userPrincipalName"":""ann1@school.local"",""physicalDeliveryOfficeName"":""Room 2"""))
+        Outside.SetDirectory(Stand.User("ann1", """mail"":""ann@school.local"",""userPrincipalName"":""ann1@school.local"",""physicalDeliveryOfficeName"":""Room 2""") & "," & Stand.User("bo2"))
     End Sub
 
     Private Function StartSchool() As Global.UserManagement.UserManagement

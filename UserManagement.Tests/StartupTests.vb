@@ -43,7 +43,12 @@ Public Class StartupTests
         SqlServer.Execute(Manager, "Update Table_DatabaseInformation Set DatabaseVersion = '19.3.4'")
         Manager.Check4DatabaseInformationTableNoErrorHandling()
         Assert.Equal("19.3.5", SqlServer.Scalar(Manager, "Select DatabaseVersion From Table_DatabaseInformation"))
+        SqlServer.Execute(Manager, "Update Table_DatabaseInformation Set DatabaseVersion = '19.2.12'")
+        Manager.Check4DatabaseInformationTableNoErrorHandling()
+        Assert.Equal("19.3.5", SqlServer.Scalar(Manager, "Select DatabaseVersion From Table_DatabaseInformation"))
         SqlServer.Execute(Manager, "Update Table_DatabaseInformation Set DatabaseVersion = ''")
+        Assert.Throws(Of Exception)(Sub() Manager.Check4DatabaseInformationTableNoErrorHandling())
+        SqlServer.Execute(Manager, "Update Table_DatabaseInformation Set DatabaseVersion = Null")
         Assert.Throws(Of Exception)(Sub() Manager.Check4DatabaseInformationTableNoErrorHandling())
         Manager.CloseSQLConnections()
     End Sub

@@ -109,6 +109,8 @@ Insert Into Students (StudieNr, Fornavne, Efternavn, City, PostNummer, MobilePho
         Assert.Equal({"ann1|Easy|Student|333", "ann1|Other|null|null", "gone|Easy|null|null"}, SqlServer.Rows(Manager, "Select UserName, AdminSystem, UserType, PrivateMobilePhone From ExportUserInfoToAdminSystems Order By UserName, AdminSystem"))
         Manager.CleanUp_ExportUserInfoToAdminSystems()
         Assert.Equal({"ann1|Easy"}, SqlServer.Rows(Manager, "Select UserName, AdminSystem From ExportUserInfoToAdminSystems"))
+        SqlServer.Execute(Manager, "Update Students Set StartDato = Null Where PostNummer = '8000'")
+        Assert.Equal(New DateTime(2019, 8, 1).ToString(), New Global.UserManagement.UserInfo(Manager.SQLDBConnection, "ann1").StartDate)
     End Sub
 
     <Fact>

@@ -84,10 +84,11 @@ Public Class SMSGatewayServer
             End If
 
         Catch ex As Exception
-            ' The message is logged and the log file closed before the same exception is rethrown
-            ' to the caller.
+            ' The message is logged, and the connections and the log file closed, before the same
+            ' exception is rethrown to the caller, so a later Init starts afresh.
             UserManagement.Write2LogFile(ex.Message, ex.Message, True)
             UserManagement.CloseLogFile()
+            CloseSQLConnections()
             Throw
         Finally
             ' Restores the caller's path on both success and failure, so the "..\bin\" adjustment
@@ -117,7 +118,7 @@ Public Class SMSGatewayServer
         Dim SQLcommand As SqlClient.SqlCommand
         Dim SQLDataReader As SqlClient.SqlDataReader
         Dim TotalSQL As String = ""
-        Dim DatabaseVersion As String
+        Dim DatabaseVersion As String = ""
 
         'gibt es die Datenbanktabelle
         If Not DoesTableExist("Table_DatabaseInformation") Then
@@ -130,15 +131,15 @@ Public Class SMSGatewayServer
         TotalSQL = "Select DatabaseVersion From Table_DatabaseInformation"
         SQLcommand = New SqlClient.SqlCommand(TotalSQL, SQLDBConnection)
         SQLDataReader = SQLcommand.ExecuteReader()
-        ' Only the first row of Table_DatabaseInformation is used as the version.
-        SQLDataReader.Read()
+        ' Only the first row of Table_DatabaseInformation is used as the version. An empty table or
+        ' a NULL version leaves it empty.
+        If SQLDataReader.Read() Then DatabaseVersion = SQLDataReader("DatabaseVersion").ToString
 
-        DatabaseVersion = SQLDataReader("DatabaseVersion")
         SQLDataReader.Close()
         If DatabaseVersion = "" Or DatabaseVersion Is DBNull.Value Then Throw New Exception("DatabaseVersion exists but is not valid")
-        ' Dots are removed and the remaining digits are compared as text, so a stored "1.0.8"
-        ' becomes "108", which sorts below "109" and starts the update.
-        If Replace(DatabaseVersion, ".", "") < Replace(SMSGateWayServerDatabaseVersion, ".", "") Then
+        ' Versions are compared part by part, so a stored "1.0.8" is below "1.0.9" and starts the
+        ' update, and "1.0.10" is above it.
+        If New System.Version(DatabaseVersion) < New System.Version(SMSGateWayServerDatabaseVersion) Then
             ' Shell with Wait True blocks until Update.exe exits. Path example:
             ' "C:\App\exe\..\bin\" becomes "C:\App\exe\..\exe\Update.exe".
             Shell("""" & Replace(UserManagement.Path, "\bin\", "\exe\", Compare:=CompareMethod.Text) & "Update.exe""", vbNormalFocus, True)

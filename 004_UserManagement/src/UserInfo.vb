@@ -73,7 +73,7 @@ IsNull(WorkPhoneNumber, '') As WorkPhoneNumber, IsNull(MobilePhone, '') As Mobil
 , IsNull(Schoolhome.SchoolCommunityHomeStartDate, '1900-01-01') as SchoolCommunityHomeStartDate, ISNULL(Schoolhome.SchoolCommunityHomeEndDate, '1900-01-01') as SchoolCommunityHomeEndDate
 , IsNull(Current_SchoolPeriod_StartDate, '1900-01-01') as Current_SchoolPeriod_StartDate, IsNull(Current_SchoolPeriod_EndDate, '1900-01-01') as Current_SchoolPeriod_EndDate
 , IsNull(BirthDay, '') as BirthDay
-, (select min(IsNull(Convert(datetime2, STARTDATO, 105), '1900-01-01')) from students where studienr = @username) as StartDate
+, (select IsNull(min(Convert(datetime2, STARTDATO, 105)), '1900-01-01') from students where studienr = @username) as StartDate
 , (select max(IsNull(Convert(datetime2, SLUTDATO, 105), '1900-01-01')) from students where studienr = @username) as EndDate
 From
 Students
@@ -92,39 +92,43 @@ Students.StudieNr = @username
         ' The name falls back to "" so the parameter always has a value.
         InfoCommand.Parameters.AddWithValue("@UserNameValue", If(UserName, ""))
         Dim UserInfoQueryReader As SqlDataReader = InfoCommand.ExecuteReader
-        While UserInfoQueryReader.Read
-            ' The first non-empty value across rows wins for each field. Contact fields with no
-            ' value stay Nothing, so saving the object back does not touch those columns.
-            If UserInfoQueryReader("WorkPhoneNumber") <> "" And Me.WorkPhoneNumber Is Nothing Then Me.WorkPhoneNumber = UserInfoQueryReader("WorkPhoneNumber")
-            If UserInfoQueryReader("MobilePhone") <> "" And Me.MobilePhone Is Nothing Then Me.MobilePhone = UserInfoQueryReader("MobilePhone")
-            If UserInfoQueryReader("PrivateMobilePhone") <> "" And Me.PrivateMobilePhone Is Nothing Then Me.PrivateMobilePhone = UserInfoQueryReader("PrivateMobilePhone")
-            If UserInfoQueryReader("PhoneNumber") <> "" And Me.PhoneNumber Is Nothing Then Me.PhoneNumber = UserInfoQueryReader("PhoneNumber")
-            If UserInfoQueryReader("PrivateMail") <> "" And Me.PrivateMail Is Nothing Then Me.PrivateMail = UserInfoQueryReader("PrivateMail")
-            If UserInfoQueryReader("WorkMobilePhone") <> "" And Me.WorkMobilePhone Is Nothing Then Me.WorkMobilePhone = UserInfoQueryReader("WorkMobilePhone")
-            If UserInfoQueryReader("WorkMail") <> "" And Me.WorkMail Is Nothing Then Me.WorkMail = UserInfoQueryReader("WorkMail")
-            If UserInfoQueryReader("OtherInfo") <> "" And Me.OtherInfo Is Nothing Then Me.OtherInfo = UserInfoQueryReader("OtherInfo")
-            If UserInfoQueryReader("FirstName") <> "" And Me.FirstName = "" Then Me.FirstName = UserInfoQueryReader("FirstName")
-            If UserInfoQueryReader("LastName") <> "" And Me.LastName = "" Then Me.LastName = UserInfoQueryReader("LastName")
-            If UserInfoQueryReader("Adresse") <> "" And Me.Adress = "" Then Me.Adress = UserInfoQueryReader("Adresse")
-            If UserInfoQueryReader("Sted") <> "" And Me.Place = "" Then Me.Place = UserInfoQueryReader("Sted")
-            If UserInfoQueryReader("PostNummer") <> "" And Me.ZipCode = "" Then Me.ZipCode = UserInfoQueryReader("PostNummer")
-            If UserInfoQueryReader("City") <> "" And Me.City = "" Then Me.City = UserInfoQueryReader("City")
-            ' The marker date is skipped. Real dates are kept via ToString, so their text depends
-            ' on the current culture.
-            If DateDiff(DateInterval.Day, CDate(UserInfoQueryReader("StartDate")).Date, #1/1/1900#) <> 0 And Me.StartDate = "" Then Me.StartDate = UserInfoQueryReader("StartDate").ToString
-            If DateDiff(DateInterval.Day, CDate(UserInfoQueryReader("EndDate")).Date, #1/1/1900#) <> 0 And Me.EndDate = "" Then Me.EndDate = UserInfoQueryReader("EndDate").ToString
-            If DateDiff(DateInterval.Day, CDate(UserInfoQueryReader("SchoolCommunityHomeStartDate")).Date, #1/1/1900#) <> 0 And Me.SchoolCommunityHomeStartDate = "" Then Me.SchoolCommunityHomeStartDate = UserInfoQueryReader("SchoolCommunityHomeStartDate").ToString
-            If DateDiff(DateInterval.Day, CDate(UserInfoQueryReader("SchoolCommunityHomeEndDate")).Date, #1/1/1900#) <> 0 And Me.SchoolCommunityHomeEndDate = "" Then Me.SchoolCommunityHomeEndDate = UserInfoQueryReader("SchoolCommunityHomeEndDate").ToString
-            If UserInfoQueryReader("BirthDay") <> "" And Me.BirthDay = "" Then Me.BirthDay = UserInfoQueryReader("BirthDay")
-            If UserInfoQueryReader("SchoolCommunityHomeRoomNumber") <> "" And Me.SchoolCommunityHomeRoomNumber = "" Then Me.SchoolCommunityHomeRoomNumber = UserInfoQueryReader("SchoolCommunityHomeRoomNumber")
-            ' Opt-out is sticky: True in any row gives True.
-            If UserInfoQueryReader("NeverReceiveSMS") = True And Not Me.NeverReceiveSMS Then Me.NeverReceiveSMS = UserInfoQueryReader("NeverReceiveSMS")
-            If UserInfoQueryReader("PicturePrivacySetting") <> 0 And Me.PicturePrivacySetting = 0 Then Me.PicturePrivacySetting = UserInfoQueryReader("PicturePrivacySetting")
-            ' Unlike the fields above, the last non-empty UNILogin across rows wins.
-            If UserInfoQueryReader("UNILogin") <> "" Then Me.UNILogin = UserInfoQueryReader("UNILogin")
-        End While
-        ' The reader is closed so the same connection can run further commands.
-        UserInfoQueryReader.Close()
+        Try
+            While UserInfoQueryReader.Read
+                ' The first non-empty value across rows wins for each field. Contact fields with no
+                ' value stay Nothing, so saving the object back does not touch those columns.
+                If UserInfoQueryReader("WorkPhoneNumber") <> "" And Me.WorkPhoneNumber Is Nothing Then Me.WorkPhoneNumber = UserInfoQueryReader("WorkPhoneNumber")
+                If UserInfoQueryReader("MobilePhone") <> "" And Me.MobilePhone Is Nothing Then Me.MobilePhone = UserInfoQueryReader("MobilePhone")
+                If UserInfoQueryReader("PrivateMobilePhone") <> "" And Me.PrivateMobilePhone Is Nothing Then Me.PrivateMobilePhone = UserInfoQueryReader("PrivateMobilePhone")
+                If UserInfoQueryReader("PhoneNumber") <> "" And Me.PhoneNumber Is Nothing Then Me.PhoneNumber = UserInfoQueryReader("PhoneNumber")
+                If UserInfoQueryReader("PrivateMail") <> "" And Me.PrivateMail Is Nothing Then Me.PrivateMail = UserInfoQueryReader("PrivateMail")
+                If UserInfoQueryReader("WorkMobilePhone") <> "" And Me.WorkMobilePhone Is Nothing Then Me.WorkMobilePhone = UserInfoQueryReader("WorkMobilePhone")
+                If UserInfoQueryReader("WorkMail") <> "" And Me.WorkMail Is Nothing Then Me.WorkMail = UserInfoQueryReader("WorkMail")
+                If UserInfoQueryReader("OtherInfo") <> "" And Me.OtherInfo Is Nothing Then Me.OtherInfo = UserInfoQueryReader("OtherInfo")
+                If UserInfoQueryReader("FirstName") <> "" And Me.FirstName = "" Then Me.FirstName = UserInfoQueryReader("FirstName")
+                If UserInfoQueryReader("LastName") <> "" And Me.LastName = "" Then Me.LastName = UserInfoQueryReader("LastName")
+                If UserInfoQueryReader("Adresse") <> "" And Me.Adress = "" Then Me.Adress = UserInfoQueryReader("Adresse")
+                If UserInfoQueryReader("Sted") <> "" And Me.Place = "" Then Me.Place = UserInfoQueryReader("Sted")
+                If UserInfoQueryReader("PostNummer") <> "" And Me.ZipCode = "" Then Me.ZipCode = UserInfoQueryReader("PostNummer")
+                If UserInfoQueryReader("City") <> "" And Me.City = "" Then Me.City = UserInfoQueryReader("City")
+                ' The marker date is skipped. Real dates are kept via ToString, so their text depends
+                ' on the current culture.
+                If DateDiff(DateInterval.Day, CDate(UserInfoQueryReader("StartDate")).Date, #1/1/1900#) <> 0 And Me.StartDate = "" Then Me.StartDate = UserInfoQueryReader("StartDate").ToString
+                If DateDiff(DateInterval.Day, CDate(UserInfoQueryReader("EndDate")).Date, #1/1/1900#) <> 0 And Me.EndDate = "" Then Me.EndDate = UserInfoQueryReader("EndDate").ToString
+                If DateDiff(DateInterval.Day, CDate(UserInfoQueryReader("SchoolCommunityHomeStartDate")).Date, #1/1/1900#) <> 0 And Me.SchoolCommunityHomeStartDate = "" Then Me.SchoolCommunityHomeStartDate = UserInfoQueryReader("SchoolCommunityHomeStartDate").ToString
+                If DateDiff(DateInterval.Day, CDate(UserInfoQueryReader("SchoolCommunityHomeEndDate")).Date, #1/1/1900#) <> 0 And Me.SchoolCommunityHomeEndDate = "" Then Me.SchoolCommunityHomeEndDate = UserInfoQueryReader("SchoolCommunityHomeEndDate").ToString
+                If UserInfoQueryReader("BirthDay") <> "" And Me.BirthDay = "" Then Me.BirthDay = UserInfoQueryReader("BirthDay")
+                If UserInfoQueryReader("SchoolCommunityHomeRoomNumber") <> "" And Me.SchoolCommunityHomeRoomNumber = "" Then Me.SchoolCommunityHomeRoomNumber = UserInfoQueryReader("SchoolCommunityHomeRoomNumber")
+                ' Opt-out is sticky: True in any row gives True.
+                If UserInfoQueryReader("NeverReceiveSMS") = True And Not Me.NeverReceiveSMS Then Me.NeverReceiveSMS = UserInfoQueryReader("NeverReceiveSMS")
+                If UserInfoQueryReader("PicturePrivacySetting") <> 0 And Me.PicturePrivacySetting = 0 Then Me.PicturePrivacySetting = UserInfoQueryReader("PicturePrivacySetting")
+                ' Unlike the fields above, the last non-empty UNILogin across rows wins.
+                If UserInfoQueryReader("UNILogin") <> "" Then Me.UNILogin = UserInfoQueryReader("UNILogin")
+            End While
+        Finally
+            ' The reader is closed, also when a value can't be read, so the same connection can run
+            ' further commands.
+            UserInfoQueryReader.Close()
+        End Try
         ' Set even when no row matched. The object then holds only defaults. LanguageID is never
         ' loaded here and stays 0 unless the caller sets it.
         Me.Username = UserName

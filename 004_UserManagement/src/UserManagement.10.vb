@@ -109,18 +109,20 @@ Partial Public Class UserManagement
     Using load As System.Drawing.Image = System.Drawing.Image.FromFile(fileName)
       ' The thumbnail is stretched to exactly width by height, so aspect ratio is not kept. It
       ' takes the source's pixel format, and Graphics.FromImage throws for indexed formats.
-      Dim thumb As System.Drawing.Image = New System.Drawing.Bitmap(width, height, load.PixelFormat)
+      Using thumb As System.Drawing.Image = New System.Drawing.Bitmap(width, height, load.PixelFormat)
 
-      Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(thumb)
+        Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(thumb)
 
-      g.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighQuality
-      g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality
-      g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
+          g.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighQuality
+          g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality
+          g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
 
-      Dim rect As New System.Drawing.Rectangle(0, 0, width, height)
+          Dim rect As New System.Drawing.Rectangle(0, 0, width, height)
 
-      g.DrawImage(load, rect)
-      thumb.Save(imgFileName, format)
+          g.DrawImage(load, rect)
+          thumb.Save(imgFileName, format)
+        End Using
+      End Using
     End Using
   End Sub
 
@@ -129,17 +131,19 @@ Partial Public Class UserManagement
 
     Using load As System.Drawing.Image = System.Drawing.Image.FromStream(fileName)
 
-      Dim thumb As System.Drawing.Image = New System.Drawing.Bitmap(width, height, load.PixelFormat)
-      Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(thumb)
+      Using thumb As System.Drawing.Image = New System.Drawing.Bitmap(width, height, load.PixelFormat)
+        Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(thumb)
 
-      g.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighQuality
-      g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality
-      g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
+          g.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighQuality
+          g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality
+          g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
 
-      Dim rect As New System.Drawing.Rectangle(0, 0, width, height)
+          Dim rect As New System.Drawing.Rectangle(0, 0, width, height)
 
-      g.DrawImage(load, rect)
-      thumb.Save(memStream, format)
+          g.DrawImage(load, rect)
+          thumb.Save(memStream, format)
+        End Using
+      End Using
     End Using
 
     ' Save leaves the stream position at its end; rewind it before reading.
@@ -169,6 +173,8 @@ Partial Public Class UserManagement
           FillPicturePathArr(PictureLibraryEmployees_ID, UserTypes.Employee)
           EmployeePictureLibrary = EmployeePicturePathsArr.Find(Function(libraryEntry) libraryEntry.ID = PictureLibraryEmployees_ID)
         End If
+        ' A library with no folder rows has no pictures.
+        If EmployeePictureLibrary Is Nothing Then Return ""
         Select Case EmployeePictureLibrary.Field2Use
           Case "cpr"
             If SSN <> "" Then Field2Use_Value = SSN
@@ -210,6 +216,7 @@ Partial Public Class UserManagement
           FillPicturePathArr(PictureLibraryStudents_ID, UserTypes.Student)
           StudentPictureLibrary = StudentPicturePathsArr.Find(Function(libraryEntry) libraryEntry.ID = PictureLibraryStudents_ID)
         End If
+        If StudentPictureLibrary Is Nothing Then Return ""
         Select Case StudentPictureLibrary.Field2Use
           Case "cpr"
             If SSN <> "" Then Field2Use_Value = SSN
@@ -308,20 +315,24 @@ Partial Public Class UserManagement
       ' Each folder is listed between creating and disposing an impersonation for that library's
       ' stored account.
       Impersonation = New ImpersonateUser(UserFolder.Username, UserFolder.Password, UserFolder.Domain, ImpersonateUser.LogonType.NewCredentials)
+      Try
+
+        ' Each folder's list holds only that folder's files.
+        FoundFiles.Clear()
+        Dim FolderFiles As String() = Directory.GetFiles(UserFolder.Path)
+        FoundFiles.AddRange(FolderFiles.Where(Function(File) File.ToLower.EndsWith(".jpg")))
+        FoundFiles.AddRange(FolderFiles.Where(Function(File) File.ToLower.EndsWith(".jpeg")))
 
 
-      Dim FolderFiles As String() = Directory.GetFiles(UserFolder.Path)
-      FoundFiles.AddRange(FolderFiles.Where(Function(File) File.ToLower.EndsWith(".jpg")))
-      FoundFiles.AddRange(FolderFiles.Where(Function(File) File.ToLower.EndsWith(".jpeg")))
-
-
-      If FoundFiles.Count <> 0 Then
-        For Each strpicture2Add As String In FoundFiles
-          ' Paths are stored as found; FindPicture compares them without regard to letter case.
-          UserFolder.Pictures.Add(strpicture2Add)
-        Next
-      End If
-      Impersonation.Dispose()
+        If FoundFiles.Count <> 0 Then
+          For Each strpicture2Add As String In FoundFiles
+            ' Paths are stored as found; FindPicture compares them without regard to letter case.
+            UserFolder.Pictures.Add(strpicture2Add)
+          Next
+        End If
+      Finally
+        Impersonation.Dispose()
+      End Try
 
     Next
   End Sub
@@ -499,7 +510,10 @@ Partial Public Class UserManagement
         CurrentKey = SubKey.OpenSubKey(sKeyLoop)
         ' Entries without a DisplayName never match, because InStr returns 0 for them.
         sProgName = CurrentKey.GetValue("DisplayName")
+        CurrentKey.Close()
         If InStr(LCase(sProgName), "iMacros ".ToLower) Then
+          ' The uninstall key is closed before SubKey is used for the per-user keys.
+          SubKey.Close()
           Try
             ' A missing key makes OpenSubKey return Nothing and Close throw, which leads into
             ' creating the key below.
@@ -534,6 +548,7 @@ Partial Public Class UserManagement
           Exit Function
         End If
       Next
+      SubKey.Close()
     End If
     CheckIfImacrosIsInstalled = False
 

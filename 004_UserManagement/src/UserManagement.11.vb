@@ -217,7 +217,8 @@ Partial Public Class UserManagement
                             ' offset of 0 leaves the value unchanged.
                             Case IncreaseIdWithSTR
                                 Dim IncreaseIdWith As Integer = CInt(ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "increaseidwith").Value)
-                                If IncreaseIdWith <> 0 Then
+                                ' A NULL ID stays NULL.
+                                If IncreaseIdWith <> 0 And CurrentFieldValue IsNot Nothing Then
                                     CurrentFieldValue = CStr(CDbl(CurrentFieldValue) + IncreaseIdWith)
                                 End If
                         End Select

@@ -287,33 +287,37 @@ Partial Public Class UserManagement
         If TableFieldNames Is Nothing Then TableFieldNames = GetTableFieldNames(DBTableName)
         Dim SQLconn As SqlClient.SqlConnection = Connect2SQLServerNoErrorHandling("")
         Write2LogFile("Insert start", "", False)
-        Using bulkCopy As New SqlBulkCopy(SQLconn)
-            ' With SqlBulkCopy, a BatchSize of 0 sends everything in one batch and a
-            ' BulkCopyTimeout of 0 waits without limit.
-            bulkCopy.BatchSize = MaxSQLRows                     'Max skrivehastighed
-            bulkCopy.DestinationTableName = DBTableName
-            bulkCopy.BulkCopyTimeout = CommandTimeOut
-            For Each col As DataColumn In resultTable.Columns
-                ' The names must match the table's field names exactly, including case. When no
-                ' field matches, FirstOrDefault returns Nothing, which equals "" and throws.
-                ColumnName = TableFieldNames.FirstOrDefault(Function(x) x = col.ColumnName)
-                If ColumnName = "" Then Throw New Exception("Column not found = " & col.ColumnName)
-                bulkCopy.ColumnMappings.Add(col.ColumnName, ColumnName)
-            Next
-            Try
-                bulkCopy.WriteToServer(resultTable)
-            Catch ex As SqlException
-                For Each sqle As SqlError In ex.Errors
-                    ' Each SqlError in the exception is logged separately, and the connection is
-                    ' closed before rethrowing.
-                    Write2LogFile("(" & System.Reflection.MethodBase.GetCurrentMethod.Name & ") Error", sqle.Message, True)
+        Try
+            Using bulkCopy As New SqlBulkCopy(SQLconn)
+                ' With SqlBulkCopy, a BatchSize of 0 sends everything in one batch and a
+                ' BulkCopyTimeout of 0 waits without limit.
+                bulkCopy.BatchSize = MaxSQLRows                     'Max skrivehastighed
+                bulkCopy.DestinationTableName = DBTableName
+                bulkCopy.BulkCopyTimeout = CommandTimeOut
+                For Each col As DataColumn In resultTable.Columns
+                    ' The names must match the table's field names exactly, including case. When no
+                    ' field matches, FirstOrDefault returns Nothing, which equals "" and throws.
+                    ColumnName = TableFieldNames.FirstOrDefault(Function(x) x = col.ColumnName)
+                    If ColumnName = "" Then Throw New Exception("Column not found = " & col.ColumnName)
+                    bulkCopy.ColumnMappings.Add(col.ColumnName, ColumnName)
                 Next
-                SQLconn.Close()
-                Throw
-            End Try
-            bulkCopy.Close()
-        End Using
-        SQLconn.Close()
+                Try
+                    bulkCopy.WriteToServer(resultTable)
+                Catch ex As SqlException
+                    For Each sqle As SqlError In ex.Errors
+                        ' Each SqlError in the exception is logged separately, and the connection is
+                        ' closed before rethrowing.
+                        Write2LogFile("(" & System.Reflection.MethodBase.GetCurrentMethod.Name & ") Error", sqle.Message, True)
+                    Next
+                    SQLconn.Close()
+                    Throw
+                End Try
+                bulkCopy.Close()
+            End Using
+        Finally
+            ' Also closed when a column has no table field or the write fails.
+            SQLconn.Close()
+        End Try
         Write2LogFile("Insert stop", "", False)
         ' Emptying the rows here also empties the caller's table, because it is passed ByRef.
         resultTable.Rows.Clear()
@@ -342,7 +346,7 @@ Partial Public Class UserManagement
         Loop
         CurrentFile = New FileInfo(CurrentFile.FullName & "_1")
         ' Renames the file back to its original name, so callers find it under the same path.
-        File.Move(CurrentFile.FullName, CurrentFile.FullName.Replace(Extension & "_1", Extension))
+        File.Move(CurrentFile.FullName, CurrentFile.FullName.Substring(0, CurrentFile.FullName.Length - "_1".Length))
         Return True
     End Function
 End Class

@@ -261,8 +261,9 @@ SELECT SCOPE_IDENTITY() As ID
             If TaskProcess.HasExited = False Then
                 ' Kill can still fail if the process ends after the HasExited check or access is
                 ' denied. Such errors are ignored.
+                ' The PID may since have been given to another program's process, which is left alone.
                 Try
-                    TaskProcess.Kill()
+                    If TaskProcess.ProcessName.ToLower.StartsWith(Program) Then TaskProcess.Kill()
                 Catch ex As Exception
                 End Try
             End If
@@ -386,7 +387,7 @@ SELECT SCOPE_IDENTITY() As ID
 #Region "Failsafe"
     ''' <summary>
     ''' Status 0 and 2 allow a run and 1 blocks it. Any other value, or an empty Failsafe table,
-    ''' returns False. Only the first row is read.
+    ''' returns False. Only the first row is read. A program without a failsafe column may always run.
     ''' </summary>
     Public Function Failsafe_GetAllow2Run(ELDANORProgram As ELDANORPrograms) As Boolean
 
@@ -402,6 +403,8 @@ SELECT SCOPE_IDENTITY() As ID
             Case ELDANORPrograms.GetStudents
                 ColumnName = "GetStudentsAllow2Run"
         End Select
+        ' A program without a failsafe column is not held back.
+        If ColumnName = "" Then Return True
 
         SQLStr = "Select " & ColumnName & " From Failsafe" & vbCrLf
         Command = New SqlCommand(SQLStr, SQLDBConnection)
@@ -563,98 +566,101 @@ SELECT SCOPE_IDENTITY() As ID
         ' Further commands run on SQLDBConnection while this reader is still open, so the
         ' connection needs MultipleActiveResultSets enabled. Without it, ExecuteNonQuery throws on
         ' the first row that runs a command.
-        While reader.Read()
-            CustomProgramStuffXML = Nothing
-            SQLCommand = reader("SQLCommand")
+        Try
+            While reader.Read()
+                CustomProgramStuffXML = Nothing
+                SQLCommand = reader("SQLCommand")
 
-            If reader("CustomProgramStuff") IsNot DBNull.Value Then
-                CustomProgramStuffXML = New XmlDocument()
-                CustomProgramStuffXML.LoadXml(reader("CustomProgramStuff"))
-            End If
-
-
-            ' Rows without CustomProgramStuff run SQLCommand as raw text. An empty command is
-            ' skipped.
-            If CustomProgramStuffXML Is Nothing Then
-                If SQLCommand <> "" Then
-                    Write2LogFile("Running custom SQL command = " & reader("Description"), "", False)
-                    'Exec the SQLstatement
-                    Command = New SqlCommand(SQLCommand, SQLDBConnection)
-                    Command.CommandType = CommandType.Text
-                    Command.CommandTimeout = CommandTimeOut
-                    Command.ExecuteNonQuery()
+                If reader("CustomProgramStuff") IsNot DBNull.Value Then
+                    CustomProgramStuffXML = New XmlDocument()
+                    CustomProgramStuffXML.LoadXml(reader("CustomProgramStuff"))
                 End If
-            Else
 
-                ' Rows with XML are dispatched by ProgramName. Only AddUsers2FronterGroups is
-                ' handled, and only when an AddUser2Group element exists, so other XML rows do
-                ' nothing.
-                Select Case reader("ProgramName")
-                    Case ELDANORPrograms.AddUsers2FronterGroups.ToString
 
-                        TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("AddUser2Group")
+                ' Rows without CustomProgramStuff run SQLCommand as raw text. An empty command is
+                ' skipped.
+                If CustomProgramStuffXML Is Nothing Then
+                    If SQLCommand <> "" Then
+                        Write2LogFile("Running custom SQL command = " & reader("Description"), "", False)
+                        'Exec the SQLstatement
+                        Command = New SqlCommand(SQLCommand, SQLDBConnection)
+                        Command.CommandType = CommandType.Text
+                        Command.CommandTimeout = CommandTimeOut
+                        Command.ExecuteNonQuery()
+                    End If
+                Else
 
-                        If TempXMLNodes.Count > 0 Then
-                            Write2LogFile("Running custom add users to group command = " & reader("Description"), "", False)
+                    ' Rows with XML are dispatched by ProgramName. Only AddUsers2FronterGroups is
+                    ' handled, and only when an AddUser2Group element exists, so other XML rows do
+                    ' nothing.
+                    Select Case reader("ProgramName")
+                        Case ELDANORPrograms.AddUsers2FronterGroups.ToString
 
-                            Activity = ""
-                            ActivityID = ""
-                            ShortDescription = ""
-                            Description = ""
-                            DisplayName = ""
-                            Action = "Add"
+                            TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("AddUser2Group")
 
-                            ' GetElementsByTagName searches the whole document and the first match
-                            ' wins. Names match exactly, so "Description" does not pick up
-                            ' ShortDescription. InnerXml keeps markup escaped, e.g. a&b in the
-                            ' document arrives as a&amp;b. Missing elements stay empty and Action
-                            ' defaults to Add.
-                            TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("Activity")
                             If TempXMLNodes.Count > 0 Then
-                                Activity = TempXMLNodes.Item(0).InnerXml
+                                Write2LogFile("Running custom add users to group command = " & reader("Description"), "", False)
+
+                                Activity = ""
+                                ActivityID = ""
+                                ShortDescription = ""
+                                Description = ""
+                                DisplayName = ""
+                                Action = "Add"
+
+                                ' GetElementsByTagName searches the whole document and the first match
+                                ' wins. Names match exactly, so "Description" does not pick up
+                                ' ShortDescription. InnerXml keeps markup escaped, e.g. a&b in the
+                                ' document arrives as a&amp;b. Missing elements stay empty and Action
+                                ' defaults to Add.
+                                TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("Activity")
+                                If TempXMLNodes.Count > 0 Then
+                                    Activity = TempXMLNodes.Item(0).InnerXml
+                                End If
+
+                                TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("ActivityID")
+                                If TempXMLNodes.Count > 0 Then
+                                    ActivityID = TempXMLNodes.Item(0).InnerXml
+                                End If
+
+                                TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("ShortDescription")
+                                If TempXMLNodes.Count > 0 Then
+                                    ShortDescription = TempXMLNodes.Item(0).InnerXml
+                                End If
+
+                                TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("Description")
+                                If TempXMLNodes.Count > 0 Then
+                                    Description = TempXMLNodes.Item(0).InnerXml
+                                End If
+
+                                TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("DisplayName")
+                                If TempXMLNodes.Count > 0 Then
+                                    DisplayName = TempXMLNodes.Item(0).InnerXml
+                                End If
+
+                                TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("Action")
+                                If TempXMLNodes.Count > 0 Then
+                                    Action = TempXMLNodes.Item(0).InnerXml
+                                End If
+                                ' Here the row's SQLCommand is not executed. It is passed as a quoted
+                                ' argument to SP_AddUser2Group, with apostrophes doubled in every
+                                ' argument.
+                                SQLCommand = "Exec [SP_AddUser2Group] '" & Activity.Replace("'", "''") & "', '" & ActivityID.Replace("'", "''") & "', '" & ShortDescription.Replace("'", "''") & "', '" & Description.Replace("'", "''") & "', '" & DisplayName.Replace("'", "''") & "', '" & SQLCommand.Replace("'", "''") & "', '" & Action.Replace("'", "''") & "'"
+                                Command = New SqlCommand(SQLCommand, SQLDBConnection)
+                                Command.CommandType = CommandType.Text
+                                Command.CommandTimeout = CommandTimeOut
+                                Command.ExecuteNonQuery()
                             End If
 
-                            TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("ActivityID")
-                            If TempXMLNodes.Count > 0 Then
-                                ActivityID = TempXMLNodes.Item(0).InnerXml
-                            End If
+                    End Select
 
-                            TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("ShortDescription")
-                            If TempXMLNodes.Count > 0 Then
-                                ShortDescription = TempXMLNodes.Item(0).InnerXml
-                            End If
+                End If
 
-                            TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("Description")
-                            If TempXMLNodes.Count > 0 Then
-                                Description = TempXMLNodes.Item(0).InnerXml
-                            End If
-
-                            TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("DisplayName")
-                            If TempXMLNodes.Count > 0 Then
-                                DisplayName = TempXMLNodes.Item(0).InnerXml
-                            End If
-
-                            TempXMLNodes = CustomProgramStuffXML.GetElementsByTagName("Action")
-                            If TempXMLNodes.Count > 0 Then
-                                Action = TempXMLNodes.Item(0).InnerXml
-                            End If
-                            ' Here the row's SQLCommand is not executed. It is passed as a quoted
-                            ' argument to SP_AddUser2Group, with apostrophes doubled in every
-                            ' argument.
-                            SQLCommand = "Exec [SP_AddUser2Group] '" & Activity.Replace("'", "''") & "', '" & ActivityID.Replace("'", "''") & "', '" & ShortDescription.Replace("'", "''") & "', '" & Description.Replace("'", "''") & "', '" & DisplayName.Replace("'", "''") & "', '" & SQLCommand.Replace("'", "''") & "', '" & Action.Replace("'", "''") & "'"
-                            Command = New SqlCommand(SQLCommand, SQLDBConnection)
-                            Command.CommandType = CommandType.Text
-                            Command.CommandTimeout = CommandTimeOut
-                            Command.ExecuteNonQuery()
-                        End If
-
-                End Select
-
-            End If
-
-        End While
-
-        reader.Close()
+            End While
+        Finally
+            ' Also closed when a command or the XML fails, so the shared connection stays usable.
+            reader.Close()
+        End Try
 
     End Sub
 
@@ -796,7 +802,7 @@ SELECT SCOPE_IDENTITY() As ID
                                     "    " & Command & vbCrLf &
                                     vbTab & "If ($ErrorCount -lt $error.count)" & vbCrLf &
                                     vbTab & "{" & vbCrLf &
-                                    vbTab & vbTab & "throw $error[$error.count].Exception" & vbCrLf &
+                                    vbTab & vbTab & "throw $error[0].Exception" & vbCrLf &
                                     vbTab & "}" & vbCrLf &
                                     vbCrLf &
                                     "}" & vbCrLf &

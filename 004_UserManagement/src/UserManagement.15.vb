@@ -337,7 +337,7 @@ Partial Public Class UserManagement
             CType(EndPoint.Binding, System.ServiceModel.WSHttpBindingBase).SendTimeout = TimeSpan.FromMinutes(TimeOut)
             CType(EndPoint.Binding, System.ServiceModel.WSHttpBindingBase).ReceiveTimeout = TimeSpan.FromMinutes(TimeOut)
         ElseIf TypeOf EndPoint.Binding Is System.ServiceModel.Channels.CustomBinding Then
-            If CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().GetType Is GetType(TransportBindingElement) Then
+            If CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().GetType Is GetType(HttpTransportBindingElement) Then
                 CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().MaxReceivedMessageSize = 2147483647
                 CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().MaxBufferPoolSize = 2147483647
             ElseIf CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().GetType Is GetType(HttpsTransportBindingElement) Then

@@ -131,9 +131,11 @@ Partial Public Class UserManagement
 
         iMailAccountReader.Read()
         ' ThrowError is False, so a failed send is only logged and never reaches the caller.
-        SendMail(iMailAccountReader("MailAccountFrom"), iMailAccountReader("MailAccountTo"), MailSubject, MailBody, iMailAccountReader("MailAccountMailServer"), iMailAccountReader("MailAccountUserName"), iMailAccountReader("MailAccountPassword"), False)
-
-        iMailAccountReader.Close()
+        Try
+            SendMail(iMailAccountReader("MailAccountFrom"), iMailAccountReader("MailAccountTo"), MailSubject, MailBody, iMailAccountReader("MailAccountMailServer"), iMailAccountReader("MailAccountUserName"), iMailAccountReader("MailAccountPassword"), False)
+        Finally
+            iMailAccountReader.Close()
+        End Try
 
     End Sub
     Public Sub SendGlobalErrorMail(ByVal MailSubject As String, _
@@ -165,9 +167,11 @@ Partial Public Class UserManagement
         End If
 
         iMailAccountReader.Read()
-        SendMail(iMailAccountReader("MailAccountFrom"), iMailAccountReader("MailAccountTo"), MailSubject, MailBody, iMailAccountReader("MailAccountMailServer"), iMailAccountReader("MailAccountUserName"), iMailAccountReader("MailAccountPassword"), False)
-
-        iMailAccountReader.Close()
+        Try
+            SendMail(iMailAccountReader("MailAccountFrom"), iMailAccountReader("MailAccountTo"), MailSubject, MailBody, iMailAccountReader("MailAccountMailServer"), iMailAccountReader("MailAccountUserName"), iMailAccountReader("MailAccountPassword"), False)
+        Finally
+            iMailAccountReader.Close()
+        End Try
 
     End Sub
     Public Sub SendStatusMail(ByVal TemplateName As String, _
@@ -203,9 +207,11 @@ Partial Public Class UserManagement
         End If
 
         iMailAccountReader.Read()
-        SendMail(iMailAccountReader("MailAccountFrom"), iMailAccountReader("MailAccountTo"), MailSubject, MailBody, iMailAccountReader("MailAccountMailServer"), iMailAccountReader("MailAccountUserName"), iMailAccountReader("MailAccountPassword"), False)
-
-        iMailAccountReader.Close()
+        Try
+            SendMail(iMailAccountReader("MailAccountFrom"), iMailAccountReader("MailAccountTo"), MailSubject, MailBody, iMailAccountReader("MailAccountMailServer"), iMailAccountReader("MailAccountUserName"), iMailAccountReader("MailAccountPassword"), False)
+        Finally
+            iMailAccountReader.Close()
+        End Try
 
     End Sub
     ''' <summary>
@@ -254,30 +260,34 @@ Partial Public Class UserManagement
 
         SQLCommand = New SqlCommand(SQLString, SQLDBConnection2)
         SQLCommand.Parameters.AddWithValue("@ToUser", If(ToUser, ""))
-        iMailAccountReader = SQLCommand.ExecuteReader
+        Try
+            iMailAccountReader = SQLCommand.ExecuteReader
 
-        If iMailAccountReader.HasRows = False Then
-            objEventLog.WriteEntry("Error sending mail. No rows returned - " & vbCrLf & _
-                                    "From user - " & FromUser & vbCrLf & _
-                                    "To user - " & ToUser & vbCrLf & _
-                                    "MailServer - " & MailServer & vbCrLf & _
-                                    "Domain and username - " & MailDomain & "\" & MailUserName _
-                                   , EventLogEntryType.Warning)
+            If iMailAccountReader.HasRows = False Then
+                objEventLog.WriteEntry("Error sending mail. No rows returned - " & vbCrLf & _
+                                        "From user - " & FromUser & vbCrLf & _
+                                        "To user - " & ToUser & vbCrLf & _
+                                        "MailServer - " & MailServer & vbCrLf & _
+                                        "Domain and username - " & MailDomain & "\" & MailUserName _
+                                       , EventLogEntryType.Warning)
+                iMailAccountReader.Close()
+                SQLDBConnection2.Close()
+                Exit Sub
+            End If
+
+            iMailAccountReader.Read()
+
+            ' Only the first row is used if several accounts match.
+            MailDomain = iMailAccountReader("Domain")
+            MailUserName = iMailAccountReader("DomainUser")
+            MailPassword = iMailAccountReader("DomainPassword")
+            MailServer = iMailAccountReader("MailServer")
+
             iMailAccountReader.Close()
+        Finally
+            ' Also closes the reader when the query or a column read throws.
             SQLDBConnection2.Close()
-            Exit Sub
-        End If
-
-        iMailAccountReader.Read()
-
-        ' Only the first row is used if several accounts match.
-        MailDomain = iMailAccountReader("Domain")
-        MailUserName = iMailAccountReader("DomainUser")
-        MailPassword = iMailAccountReader("DomainPassword")
-        MailServer = iMailAccountReader("MailServer")
-
-        iMailAccountReader.Close()
-        SQLDBConnection2.Close()
+        End Try
 
         ADDomainRootEntry = Connect2Domain(Domain)
 
@@ -390,6 +400,9 @@ Partial Public Class UserManagement
                 objEventLog.WriteEntry("(" & MethodBase.GetCurrentMethod().Name & ") " & ScriptName & " Error" & vbCrLf & ex.Message & If(ex.InnerException Is Nothing, "", If(ex.InnerException.Message = ex.Message, "", vbCrLf & "InnerException = " & ex.InnerException.Message)), EventLogEntryType.Error)
             End If
 
+        Finally
+            mail.Dispose()
+            smtpServer.Dispose()
         End Try
 
 
@@ -713,8 +726,8 @@ Partial Public Class UserManagement
                     End If
                 Case "char"
                     iNewTableColumn.DataType = GetType(String)
-                    ' Always a single character, whatever length the column declares.
-                    iNewTableColumn.MaxLength = 1
+                    ' The length the column declares, as for nvarchar and varchar.
+                    iNewTableColumn.MaxLength = Column("CHARACTER_MAXIMUM_LENGTH")
                 ' Other types keep the DataColumn default type, String, and get no default value.
                 Case Else
             End Select

@@ -70,8 +70,10 @@ Partial Public Class UserManagement
     Dim AD_Attribute As New AD_Attribute
 
             ' This local connection hides the class field. It is opened here and closed at both
-            ' returns, unlike the other methods, which use the caller's connection.
+            ' returns and when a query throws, unlike the other methods, which use the caller's
+            ' connection.
             SQLDBConnection = Connect2SQLServerNoErrorHandling("")
+        Try
 
             SQLStmt1 += " Select Distinct " & vbNewLine
             SQLStmt1 += " ConfigurationTable.Template, ADAttributes_HowToUpdate_ConfigurationTable.PreDBField, ADAttributes_HowToUpdate_ConfigurationTable.DBField, ADAttributes_HowToUpdate_ConfigurationTable.PostDBField " & vbNewLine
@@ -135,7 +137,7 @@ Partial Public Class UserManagement
                                 SQLStmt1 = "Select Distinct " & DBField & " From Students " & _
                                            "Where (StudieNr = @UserName) And (" & DBField & " Is Not Null) And (Action = 'Add') And (Students.Template = Students.PrimaryTemplate)"
                             Else
-                                SQLStmt1 = "Select Distinct " & DBField & " From Students " & _
+                                SQLStmt1 = "Select " & DBField & " From Students " & _
                                            "Where (StudieNr = @UserName) And (" & DBField & " Is Not Null) And (Action = 'Add') " & _
                                            "Order By Template"
                             End If
@@ -182,6 +184,9 @@ Partial Public Class UserManagement
             SQLRd.Close()
             SQLDBConnection.Close()
             Return AD_Attribute
+        Finally
+            SQLDBConnection.Close()
+        End Try
     End Function 'GetADAttributeFromDB
 
     ''' <summary>
@@ -480,10 +485,12 @@ Partial Public Class UserManagement
         request.Headers.Add("X-Tabulex-License: " & LicenseKey)
         ' GetResponse throws WebException for an error status, so the body is only read after a
         ' successful response.
-        Dim response As WebResponse = request.GetResponse()
-        Dim responseStream As HttpWebResponse = response
-        Dim reader As New StreamReader(response.GetResponseStream)
-        Result = reader.ReadToEnd()
+        Using response As WebResponse = request.GetResponse()
+            Dim responseStream As HttpWebResponse = response
+            Using reader As New StreamReader(response.GetResponseStream)
+                Result = reader.ReadToEnd()
+            End Using
+        End Using
         Return Result
     End Function
 

@@ -57,6 +57,7 @@ WHERE
 And (sys.[indexes].[type_desc] <> 'HEAP')
 And (sys.[tables].[name] = @TableName) 
 And (sys.[indexes].is_primary_key = 'False') 
+And (sys.[indexes].is_unique_constraint = 'False') 
 Order By sys.[indexes].[name]
 OPEN Fields_Cursor 
 FETCH NEXT FROM Fields_Cursor INTO @IndexName
@@ -209,7 +210,7 @@ And (Lower(COLUMN_NAME) = Lower(@ColumnNameParameter))
     Public Function DoesUserDefinedFunctionExist(ByVal FunctionName$) As Boolean
 
         Dim SQLString$ = ""
-        SQLString = "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(@ObjectNameParameter, 'TF')"
+        SQLString = "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(@ObjectNameParameter) And type In ('FN', 'IF', 'TF')"
         Dim Command1 As New SqlClient.SqlCommand(SQLString, SQLDBConnection)
         Command1.Parameters.AddWithValue("@ObjectNameParameter", If(FunctionName, ""))
         Dim Reader1 As SqlClient.SqlDataReader = Command1.ExecuteReader
@@ -512,9 +513,8 @@ Where
 
                     SaveInitialPassword(Table.Rows(0)("Username"), ConfigurationTable("FQDNAddUser"), NewPassword)
                 Else
-                    NewPassword = ConfigurationTable("PasswordPreTextBox") &
-                        Table.Rows(0)("InitialPassword") &
-                        ConfigurationTable("PasswordPostTextBox")
+                    ' The saved password already holds the pre and post text.
+                    NewPassword = Table.Rows(0)("InitialPassword")
                 End If
             Case "random custom"
 

@@ -192,6 +192,9 @@ LEFT JOIN ActivitiesSMSPhoneNumbers ON Students.StudieNr = ActivitiesSMSPhoneNum
                 ' The And is needed only when the activity conditions come first.
                 If Aktivitet <> "" Then UsernamesString = " And " & UsernamesString
                 SQLCmd += UsernamesString
+            ElseIf Aktivitet = "" Then
+                ' A list that holds no name selects no one.
+                SQLCmd += " (1 = 0)"
             End If
 
         End If
@@ -564,9 +567,18 @@ LEFT JOIN ActivitiesSMSPhoneNumbers ON Students.StudieNr = ActivitiesSMSPhoneNum
 
                         ' Reading SchemaClassName binds the entry. An unreachable server or a
                         ' rejected credential therefore throws here rather than at the first
-                        ' search.
-                        Dim SchemaClass As String = UserDE.SchemaClassName.ToString
+                        ' search, and the connection, with its open reader, is closed first.
+                        Try
+                            Dim SchemaClass As String = UserDE.SchemaClassName.ToString
+                        Catch
+                            SQLDBConnection.Close()
+                            Throw
+                        End Try
 
+                    Else
+                        ' A domain without an account row gets no directory entry, so its users
+                        ' are not looked up in the previous row's domain.
+                        UserDE = Nothing
                     End If
 
                     SQLReader.Close()
@@ -648,9 +660,10 @@ LEFT JOIN ActivitiesSMSPhoneNumbers ON Students.StudieNr = ActivitiesSMSPhoneNum
 
             End If
 
+            ' A directory user without userPrincipalName leaves UPN empty for the fallback below.
             If GetUPN = True And SearchEntries2 IsNot Nothing Then
-                UPN = CStr(SearchEntries2.Properties("userPrincipalName").Item(0))
-                SMSTextLocal = Replace(SMSTextLocal, "<UPN>", UPN)
+                If SearchEntries2.Properties("userPrincipalName").Count > 0 Then UPN = CStr(SearchEntries2.Properties("userPrincipalName").Item(0))
+                If UPN <> "" Then SMSTextLocal = Replace(SMSTextLocal, "<UPN>", UPN)
             End If
 
             If GetNetBiosName = True Then

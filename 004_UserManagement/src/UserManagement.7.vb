@@ -30,18 +30,21 @@ Partial Public Class UserManagement
             SQLCmd.Parameters.AddWithValue("@Domain", Domain)
             SQLDataReader = SQLCmd.ExecuteReader()
 
-            If SQLDataReader.HasRows = True Then
-                ' Only the first DomainAccounts row for the domain is used.
-                SQLDataReader.Read()
-                DomainUser = CStr(SQLDataReader("DomainUser"))
-                DomainPassword = CStr(SQLDataReader("DomainPassword"))
-                DomainSearchEntry = New System.DirectoryServices.DirectoryEntry("LDAP://" & Domain, Domain & "\" & DomainUser, DomainPassword)
-                ' Reading a property forces the DirectoryEntry to bind, so wrong domain
-                ' credentials raise an error here rather than later.
-                Dim Tmp As String = DomainSearchEntry.SchemaClassName.ToString
-            End If
-            SQLDataReader.Close()
-            SQLDBConnection.Close()
+            Try
+                If SQLDataReader.HasRows = True Then
+                    ' Only the first DomainAccounts row for the domain is used.
+                    SQLDataReader.Read()
+                    DomainUser = CStr(SQLDataReader("DomainUser"))
+                    DomainPassword = CStr(SQLDataReader("DomainPassword"))
+                    DomainSearchEntry = New System.DirectoryServices.DirectoryEntry("LDAP://" & Domain, Domain & "\" & DomainUser, DomainPassword)
+                    ' Reading a property forces the DirectoryEntry to bind, so wrong domain
+                    ' credentials raise an error here rather than later.
+                    Dim Tmp As String = DomainSearchEntry.SchemaClassName.ToString
+                End If
+            Finally
+                SQLDataReader.Close()
+                SQLDBConnection.Close()
+            End Try
 
             If Not DomainSearchEntry Is Nothing Then
                 NetBiosName = ADWeb.GetNetBiosName(DomainSearchEntry.Path, DomainSearchEntry)

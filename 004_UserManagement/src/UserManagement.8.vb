@@ -35,49 +35,53 @@ Partial Public Class UserManagement
         Dim CanBeUsedForType As Integer = 0
         Dim Col As String = "HTMLCode"
 
-        SqlStr = "Select * From ActivitiesWebMergeLists Where (ID = @ID)"
-        Sqlcmd = New SqlCommand(SqlStr, SqlConnection)
-        Sqlcmd.Parameters.AddWithValue("@ID", ID)
-        Sqlcmd.CommandTimeout = CommandTimeOut
-        SqlDataReader = Sqlcmd.ExecuteReader()
+        Try
+            SqlStr = "Select * From ActivitiesWebMergeLists Where (ID = @ID)"
+            Sqlcmd = New SqlCommand(SqlStr, SqlConnection)
+            Sqlcmd.Parameters.AddWithValue("@ID", ID)
+            Sqlcmd.CommandTimeout = CommandTimeOut
+            SqlDataReader = Sqlcmd.ExecuteReader()
 
-        If Not SqlDataReader.HasRows() Then
-            SqlDataReader.Close()
-            SqlConnection.Close()
-            Return ""
-        Else
-            SqlDataReader.Read()
-            ' Read here because the reader is closed before ReplaceVariablesTags receives it.
-            CanBeUsedForType = SqlDataReader("CanBeUsedOnUserType")
-        End If
+            If Not SqlDataReader.HasRows() Then
+                SqlDataReader.Close()
+                SqlConnection.Close()
+                Return ""
+            Else
+                SqlDataReader.Read()
+                ' Read here because the reader is closed before ReplaceVariablesTags receives it.
+                CanBeUsedForType = SqlDataReader("CanBeUsedOnUserType")
+            End If
 
-        If ITRule Then
-            ' Any LanguageID other than 0 or 1 keeps the default HTMLCode column.
-            Select Case LanguageID
-                Case 0
-                    Col = "HTMLCodeDK"
-                Case 1
-                    Col = "HTMLCode"
-            End Select
-
-            If SqlDataReader(Col) = "" Then
-                ' LanguageID is overwritten so the tags below are filled in the same language as
-                ' the fallback text.
-                LanguageID = (GetITRuleLanguages(ID))(0)
+            If ITRule Then
+                ' Any LanguageID other than 0 or 1 keeps the default HTMLCode column.
                 Select Case LanguageID
                     Case 0
                         Col = "HTMLCodeDK"
                     Case 1
                         Col = "HTMLCode"
                 End Select
+
+                If SqlDataReader(Col) = "" Then
+                    ' LanguageID is overwritten so the tags below are filled in the same language as
+                    ' the fallback text.
+                    LanguageID = (GetITRuleLanguages(ID))(0)
+                    Select Case LanguageID
+                        Case 0
+                            Col = "HTMLCodeDK"
+                        Case 1
+                            Col = "HTMLCode"
+                    End Select
+                End If
             End If
-        End If
 
-        ' Without ITRule the HTMLCode column is always used, whatever LanguageID is.
-        HTML = SqlDataReader(Col)
+            ' Without ITRule the HTMLCode column is always used, whatever LanguageID is.
+            HTML = SqlDataReader(Col)
 
-        SqlDataReader.Close()
-        SqlConnection.Close()
+            SqlDataReader.Close()
+        Finally
+            ' Also closes the reader when the query or a column read throws.
+            SqlConnection.Close()
+        End Try
 
         If HTML = "" Then Return ""
         Return ReplaceVariablesTags(HTML, UserNames, SLI_ID, Aktivitet, ActivityShortDescription, FutureUsers, CSVExport, ShowSSN, ShowEmployeeSSN, LanguageID, ServerURL, Sort, Options.IncludePageBreaks, CanBeUsedForType, Options)

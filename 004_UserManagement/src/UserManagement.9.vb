@@ -121,7 +121,10 @@ Partial Public Class UserManagement
                 ServerURL = Mid(ServerURL, 1, ServerURL.Length - 1)
             End If
         End If
-        If inputString = "" Then Return ""
+        If inputString = "" Then
+            cn.Close()
+            Return ""
+        End If
 
         inputstring2 = inputString
 
@@ -225,6 +228,9 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
                         UserFilter = " And " & UserFilter
                     End If
                     SQLStr += UserFilter
+                ElseIf Aktivitet = "" Then
+                    ' A list that holds no name selects no one.
+                    SQLStr += " (1 = 0) "
                 End If
             End If
 
@@ -446,14 +452,14 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
 
             ' The Labels block is replaced by the <TableInStr> marker, where the finished table is
             ' inserted at the end. The last </Labels> is used, and 9 is the length of "</Labels>".
+            ' A block at the start gets the marker in front of the text that follows it.
             If InStr(Input1, "<Labels Rows=") = 1 Then
-                Input1 = Mid(Input1, 1, InStr(Input1, "<Labels Rows=")) & Mid(Input1, InStrRev(Input1, "</Labels>") + 9, Len(Input1))
+                Input1 = "<TableInStr>" & Mid(Input1, InStrRev(Input1, "</Labels>") + 9, Len(Input1))
             Else
                 Input1 = Mid(Input1, 1, InStr(Input1, "<Labels Rows=") - 1) & "<TableInStr>" & Mid(Input1, InStrRev(Input1, "</Labels>") + 9, Len(Input1))
             End If
 
-            ' A template that held nothing but the Labels block reduces to "<" here and is turned
-            ' into the bare marker.
+            ' A bare "<" left here would also become the marker.
             If Input1 = "<" Then Input1 = "<TableInStr>"
 
             ' The widths are integer percentages. For example, 3 columns give 100 / 3 = 33 per
@@ -481,7 +487,8 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
             ListStrStart = Replace(ListStrStart, "</List>", "", 1, -1, CompareMethod.Binary)
 
             If InStr(Input1, "<List Rows=") = 1 Then
-                Input1 = Mid(Input1, 1, InStr(Input1, "<List Rows=")) & Mid(Input1, InStrRev(Input1, "</List>") + 7, Len(Input1))
+                ' A block at the start gets the marker in front of the text that follows it.
+                Input1 = "<ListInStr>" & Mid(Input1, InStrRev(Input1, "</List>") + 7, Len(Input1))
             Else
                 ' The List block becomes the <ListInStr> marker. 7 is the length of "</List>" and
                 ' 11 the length of "<ListInStr>". The text before and after the marker is kept
@@ -533,6 +540,8 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
         ' mode the inner loop never exits early and runs through every row, so the outer loop
         ' makes a single pass.
         For i As Integer = 0 To Dta.Tables(0).Rows.Count - 1
+            ' In letter mode a pass renders a letter only when it reaches a user of a wanted type.
+            Dim Rendered As Boolean = ShowLabelsRequested Or ShowListRequested
             For n As Integer = i To Dta.Tables(0).Rows.Count - 1
                 Dim DR As DataRow = Dta.Tables(0).Rows(n)
                 SR = Nothing
@@ -853,7 +862,7 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
                             Dim Password As String = ""
                             Dim Password2 As String
                             Try
-                                Password = CreatePasswordFromStudentsTable(TagValue2, False)
+                                Password = If(SingleUser = 1, CreatePasswordFromBusinessTables(TagValue2, False), CreatePasswordFromStudentsTable(TagValue2, False))
                             Catch ex As ELDANOR.ELDANORException
                             End Try
                             Password2 = ""
@@ -891,8 +900,8 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
 
                         If ShowSystemsRequested Then
                             ' Systems are looked up by SLI_ID, not by the row, so every row gets
-                            ' the same list.
-                            Systems = GetSystemsForUser(CInt(SLI_ID))
+                            ' the same list. Without a numeric SLI_ID there are none.
+                            Systems = If(IsNumeric(SLI_ID), GetSystemsForUser(CInt(SLI_ID)), "")
                             inputstring2 = Replace(inputstring2, "<Systems>", IIf(Systems <> "", Systems, ExportSplitStr), 1, -1, CompareMethod.Binary)
                         End If
 
@@ -1065,6 +1074,7 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
                             If ShowListRequested Then
 
                             Else
+                                Rendered = True
                                 Exit For
                             End If
                         End If
@@ -1112,9 +1122,10 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
                 ' Next simply advances by one.
                 i = n
             Next
-            ' A pass that only met duplicate rows ends with the same UserID as the previous pass.
-            ' This check stops that pass from appending the previous letter a second time.
-            If TempRowCounter <> UserID Then
+            ' A pass that only met duplicate rows ends with the same UserID as the previous pass,
+            ' and one that only met users of other types renders nothing. These checks stop such a
+            ' pass from appending the previous letter a second time.
+            If TempRowCounter <> UserID And Rendered Then
                 TempRowCounter = UserID
 
                 ' A partial last row is padded with blank cells. For example, 5 labels in 2

@@ -99,8 +99,9 @@ Partial Public Class UserManagement
             LeftGroupsOrder(i) = i
         Next
         Dim RandomBytes(3) As Byte
-        Dim Rng As New Security.Cryptography.RNGCryptoServiceProvider
-        Rng.GetBytes(RandomBytes)
+        Using Rng As New Security.Cryptography.RNGCryptoServiceProvider
+            Rng.GetBytes(RandomBytes)
+        End Using
         Dim Seed As Integer = (RandomBytes(0) And 127) << 24 Or CInt(RandomBytes(1)) << 16 Or CInt(RandomBytes(2)) << 8 Or RandomBytes(3)
         Dim RandomGenerator As New Random(Seed)
         Dim PasswordChars As Char() = Nothing
@@ -156,10 +157,14 @@ Partial Public Class UserManagement
         SqlStr = "Delete UserInitialPasswords Where (UserName = '" & UserName.Replace("'", "''") & "') And (Domain = '" & Domain.Replace("'", "''") & "')" & vbNewLine
         SqlStr += "Insert Into UserInitialPasswords (UserName, Domain, Password) Values ('" & UserName.Replace("'", "''") & "', '" & Domain.Replace("'", "''") & "', '" & Password.Replace("'", "''") & "')" & vbNewLine
         SqlStr += "Update Students Set InitialPassword = '" & Password.Replace("'", "''") & "' Where (StudieNr = '" & UserName.Replace("'", "''") & "') And (UserDomain = '" & Domain.Replace("'", "''") & "')" & vbNewLine
-        Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("BEGIN TRANSACTION " & vbNewLine & SqlStr & vbNewLine & " If (@@ERROR <> 0) Begin ROLLBACK TRANSACTION Return End COMMIT;", SqlConnection)
+        ' XACT_ABORT makes any failing statement roll the whole transaction back.
+        Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("SET XACT_ABORT ON BEGIN TRANSACTION " & vbNewLine & SqlStr & vbNewLine & " If (@@ERROR <> 0) Begin ROLLBACK TRANSACTION Return End COMMIT;", SqlConnection)
         cmd.CommandTimeout = CommandTimeOut
-        cmd.ExecuteNonQuery()
-        SqlConnection.Close()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            SqlConnection.Close()
+        End Try
     End Sub
     Public Sub DeleteSavedInitialPassword(UserName As String, Domain As String)
         Dim SbSqlStr As New System.Text.StringBuilder

@@ -197,9 +197,8 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
         Str = "Select DatabaseVersion From Table_DatabaseInformation"
         Dim dbCommand As New SqlClient.SqlCommand(Str, SQLDBConnection)
         Dim RecReader As SqlClient.SqlDataReader = dbCommand.ExecuteReader
-        ' Only the first row is read. An empty table makes the field access throw.
-        RecReader.Read()
-        Version = RecReader("DatabaseVersion")
+        ' Only the first row is read. An empty table or a NULL version leaves Version empty.
+        If RecReader.Read() Then Version = RecReader("DatabaseVersion").ToString
         RecReader.Close()
 
         If Version = "" Or Version Is DBNull.Value Then
@@ -207,9 +206,9 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
         End If
 
         If Product = 0 Then
-            ' Compares versions as their digits joined into one integer, so "19.3.4" gives 1934,
-            ' which is below 1935 and starts the updater. Only Product 0 triggers an update here.
-            If CInt(Replace(Version, ".", "")) < CInt(Replace(DatabaseVersion, ".", "")) Then
+            ' Compares versions part by part, so "19.3.4" and "19.2.12" are below "19.3.5" and start
+            ' the updater. Only Product 0 triggers an update here.
+            If New System.Version(Version) < New System.Version(DatabaseVersion) Then
                 Shell("""" & Path & "Update.exe", vbNormalFocus, True)
             End If
         End If
@@ -487,8 +486,9 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
         End If
         Try
             Write2LogFile("Insert start", "", False)
-            ' Runs the whole batch on its own connection inside one transaction.
-            Com = New SqlCommand("BEGIN TRANSACTION " & vbNewLine _
+            ' Runs the whole batch on its own connection inside one transaction. XACT_ABORT makes any
+            ' failing statement end the batch and roll the whole transaction back.
+            Com = New SqlCommand("SET XACT_ABORT ON BEGIN TRANSACTION " & vbNewLine _
                                    & Str.ToString & vbNewLine & _
                                    " If (@@ERROR <> 0) Begin ROLLBACK TRANSACTION Return End COMMIT;", SQLConnect)
             Com.CommandTimeout = CommandTimeOut
