@@ -96,6 +96,7 @@ Public Class RunControlTests
         Assert.Equal("GetStudents|Too many deletes: 'Lectio'", SqlServer.Scalar(Manager, "Select ELDANORProgram + '|' + ErrorText From FailSafe_Log"))
         SqlServer.Execute(Manager, "Delete Failsafe")
         Assert.False(Manager.Failsafe_GetAllow2Run(ELDANORPrograms.GetStudents))
+        Manager.Failsafe_SetAllow2Run(ELDANORPrograms.ExportUserInfoToAdminSystemsLectio, 1)
         Assert.True(Manager.Failsafe_GetAllow2Run(ELDANORPrograms.ExportUserInfoToAdminSystemsLectio))
 
         SqlServer.Execute(Manager, "Insert Into Services (Name, RunOnServer) Values ('Sync', 'other;" & Environment.MachineName.ToUpper() & "'), ('Elsewhere', 'other;')")

@@ -442,6 +442,8 @@ SELECT SCOPE_IDENTITY() As ID
             Case ELDANORPrograms.GetStudents
                 ColumnName = "GetStudentsAllow2Run"
         End Select
+        ' A program without a failsafe column has nothing to set.
+        If ColumnName = "" Then Exit Sub
 
         ' There is no Where clause, so every Failsafe row is updated and the table is treated as
         ' one settings row. Status is sent quoted and SQL Server converts it to the column type.

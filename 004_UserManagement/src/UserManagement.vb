@@ -516,6 +516,7 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
             ReturnRecordsReader.Close()
             Return True
         Else
+            ReturnRecordsReader.Close()
             Return False
         End If
     End Function
