@@ -1,5 +1,4 @@
 using System;
-using ELDANOR.Common;
 
 namespace ELDANOR.Data.Models.Absence
 {

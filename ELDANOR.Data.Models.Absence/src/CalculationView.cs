@@ -1,5 +1,3 @@
-using ELDANOR.Common;
-using ELDANOR.EnumAttributes;
 using System.ComponentModel;
 
 namespace ELDANOR.Data.Models.Absence
