@@ -1,8 +1,6 @@
 using System;
 using Newtonsoft.Json;
 
-using ELDANOR.Common.OneRoster;
-
 namespace ELDANOR.Data.Models.ThirdParty.OneRoster.Exceptions
 {
     public abstract class OneRosterException : Exception
