@@ -1,6 +1,3 @@
-using System.Runtime.InteropServices;       // For Marshal and COM/DLL stuff
-using System.Security.Cryptography.X509Certificates;
-
 namespace ELDANOR
 {
     public class ActiveDirectory
