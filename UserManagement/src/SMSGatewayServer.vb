@@ -61,8 +61,7 @@ Public Class SMSGatewayServer
         UserManagement.Write2LogFile("Program Starting", "")
 
         '----------------------------------------------------------
-        'bepath
-        Dim bepath As String = UserManagement.Path
+        Dim SavedPath As String = UserManagement.Path
         'Eingabeparameter pruefen
         If UserManagement.Path.ToLower.Contains("\exe") And Not UserManagement.Path.ToLower.Contains("d:\visual studio") Then
             ' When running from an "\exe" folder (except under d:\visual studio), the INI read,
@@ -93,7 +92,7 @@ Public Class SMSGatewayServer
         Finally
             ' Restores the caller's path on both success and failure, so the "..\bin\" adjustment
             ' never outlives Init.
-            UserManagement.Path = bepath
+            UserManagement.Path = SavedPath
         End Try
 
     End Sub

@@ -35,7 +35,7 @@ Imports System.Xml.Serialization
     Public RecordType As UserTypes
     Public NeverReceiveSMS As Boolean = False
     Public PicturePrivacySetting As Int32 = 0
-    Public LanguageID As LanguageTypes = 0
+    Public LanguageID As LanguageTypes = LanguageTypes.da_DK
 
     ''' <summary>
     ''' Required by XmlSerializer. Leaves every field at its declared default.

@@ -20,7 +20,6 @@ Partial Public Class UserManagement
     Public Function CheckIfProgramIsRunningNumberOfTime(Optional ByVal ProgramToCheckFor As String = "") As Integer
     Dim RunningProcess As Process()
     Dim Cnt As Integer
-    Dim TempText As String
     Dim ProcessName As String
     Dim ProcessId As Integer
     Dim NumberOfTimes As Integer = 0
@@ -448,7 +447,6 @@ Partial Public Class UserManagement
     End Sub
 
     Public Function ConvertString2XML(ByVal Str As String) As String
-    Dim XMLStr As String
 
         ' & is escaped first, so the entities added below are not escaped again. For example, "<"
         ' becomes "&lt;" and not "&amp;lt;".
@@ -461,7 +459,6 @@ Partial Public Class UserManagement
 
     End Function ' ConvertString2XML
     Public Function ConvertXML2String(ByVal XMLStr As String) As String
-    Dim Str As String
 
         XMLStr = Strings.Replace(XMLStr, "&quot;", """")
         XMLStr = Strings.Replace(XMLStr, "&apos;", "'")

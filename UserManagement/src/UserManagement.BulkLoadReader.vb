@@ -92,7 +92,7 @@ Partial Public Class UserManagement
         Next
 
         ' Read before the reader loop and passed on to PerformSQL together with the filled table.
-        Dim eldaNorDataDictionary As String() = GetTableFieldNames(DBTableName)
+        Dim TableFieldNames As String() = GetTableFieldNames(DBTableName)
 
         'populate the DataTable w/the Reader
         While Reader.Read
@@ -270,7 +270,7 @@ Partial Public Class UserManagement
         ' starts.
         Reader.Close()
 
-        PerformSQL(BulkTable, DBTableName, eldaNorDataDictionary)
+        PerformSQL(BulkTable, DBTableName, TableFieldNames)
 
         BulkTable.Dispose()
         Reader.Dispose()

@@ -5,7 +5,6 @@ Imports System.Text
 Imports ELDANOR
 Imports ELDANOR.Common
 Imports ELDANOR.Data.Models
-Imports ELDANOR.Data.Utilities
 Imports System.ServiceModel
 
 

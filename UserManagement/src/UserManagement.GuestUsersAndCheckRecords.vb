@@ -12,7 +12,7 @@ Partial Public Class UserManagement
    ''' </summary>
    Public Sub CopyGuestUsersToTables(CopyToImportFromDB As Boolean, Optional ByRef LocalSQLDBConnection As SqlClient.SqlConnection = Nothing)
       Dim SqlCommandString As String = ""
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim MoveToTableName As String = ""
       Dim MoveToTableName_Aktivitet As String = ""
       Dim MoveToTableName_Aktivitet_Web As String = ""
@@ -47,9 +47,9 @@ And (UserName <> '')
 "
       ' The optional connection, when given, replaces the class-wide SQLDBConnection for every
       ' command in this method.
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
 
       ' Activity rows are written only when copying to Students. These inserts have no
       ' StartDato test, so templates of guests who start later also get activities now.
@@ -63,9 +63,9 @@ Where (GuestUsers.ConfigurationTable_ID = ConfigurationTable.Number) And
 ((GuestUsers.EndDato >= Convert(Datetime2, DATENAME(dd, GETDATE()) + '-' + DATENAME(mm, GETDATE()) + '-' + DATENAME(yyyy, GETDATE()), 105)) Or (GuestUsers.EndDato Is Null))
 And (UserName <> '')
 "
-         SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
-         SQLDBCommant.CommandTimeout = CommandTimeOut
-         SQLDBCommant.ExecuteNonQuery()
+         SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
+         SQLDBCommand.CommandTimeout = CommandTimeOut
+         SQLDBCommand.ExecuteNonQuery()
 
          SqlCommandString = "
 Insert Into " & MoveToTableName_Aktivitet_Web & " (AKTIVITET, Kort_Betegnelse, Betegnelse, AccessGroup)
@@ -76,9 +76,9 @@ Where (GuestUsers.ConfigurationTable_ID = ConfigurationTable.Number) And
 ((GuestUsers.EndDato >= Convert(Datetime2, DATENAME(dd, GETDATE()) + '-' + DATENAME(mm, GETDATE()) + '-' + DATENAME(yyyy, GETDATE()), 105)) Or (GuestUsers.EndDato Is Null))
 And (UserName <> '')
 "
-         SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
-         SQLDBCommant.CommandTimeout = CommandTimeOut
-         SQLDBCommant.ExecuteNonQuery()
+         SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
+         SQLDBCommand.CommandTimeout = CommandTimeOut
+         SQLDBCommand.ExecuteNonQuery()
       End If
 
       ' This insert must run after the 'Add' insert. Both date tests include a StartDato equal
@@ -98,9 +98,9 @@ Where
 ((GuestUsers.EndDato>= Convert(Datetime2, DATENAME(dd, GETDATE()) + '-' + DATENAME(mm, GETDATE()) + '-' + DATENAME(yyyy, GETDATE()), 105)) Or (GuestUsers.EndDato Is Null))
 And (UserName <> '')
 "
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
 
    End Sub
 
@@ -110,7 +110,7 @@ And (UserName <> '')
    ''' </summary>
    Public Sub CopyMultipleUsersToTables(CopyToImportFromDB As Boolean, Optional ByRef LocalSQLDBConnection As SqlClient.SqlConnection = Nothing)
       Dim SqlCommandString As String = ""
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim MoveToTableName As String = ""
       Dim MoveToTableName_Aktivitet As String = ""
       Dim MoveToTableName_Aktivitet_Web As String = ""
@@ -137,9 +137,9 @@ Where (MultipleUsers.ConfigurationTable_ID = ConfigurationTable.Number) And
 ((MultipleUsers.EndDato >= Convert(Datetime2, DATENAME(dd, GETDATE()) + '-' + DATENAME(mm, GETDATE()) + '-' + DATENAME(yyyy, GETDATE()), 105)) Or (MultipleUsers.EndDato Is Null)) 
 And (UserName <> '')
 "
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
 
       If Not CopyToImportFromDB Then
          ' Activities are keyed by GroupName, so several groups sharing one template each get
@@ -154,9 +154,9 @@ Where
 ((MultipleUsers.EndDato >= Convert(Datetime2, DATENAME(dd, GETDATE()) + '-' + DATENAME(mm, GETDATE()) + '-' + DATENAME(yyyy, GETDATE()), 105)) Or (MultipleUsers.EndDato Is Null))
 And (UserName <> '')
 "
-         SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
-         SQLDBCommant.CommandTimeout = CommandTimeOut
-         SQLDBCommant.ExecuteNonQuery()
+         SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
+         SQLDBCommand.CommandTimeout = CommandTimeOut
+         SQLDBCommand.ExecuteNonQuery()
 
          SqlCommandString = "
 Insert Into " & MoveToTableName_Aktivitet_Web & " (AKTIVITET, Kort_Betegnelse, Betegnelse, AccessGroup)
@@ -167,9 +167,9 @@ Where (MultipleUsers.ConfigurationTable_ID = ConfigurationTable.Number) And
 ((MultipleUsers.EndDato >= Convert(Datetime2, DATENAME(dd, GETDATE()) + '-' + DATENAME(mm, GETDATE()) + '-' + DATENAME(yyyy, GETDATE()), 105)) Or (MultipleUsers.EndDato Is Null))
 And (UserName <> '') 
 "
-         SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
-         SQLDBCommant.CommandTimeout = CommandTimeOut
-         SQLDBCommant.ExecuteNonQuery()
+         SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
+         SQLDBCommand.CommandTimeout = CommandTimeOut
+         SQLDBCommand.ExecuteNonQuery()
       End If
 
       ' Rows inserted by the 'Add' step above are already in the target table, so the Not In
@@ -187,9 +187,9 @@ Where
 ((MultipleUsers.EndDato >= Convert(Datetime2, DATENAME(dd, GETDATE()) + '-' + DATENAME(mm, GETDATE()) + '-' + DATENAME(yyyy, GETDATE()), 105)) Or (MultipleUsers.EndDato Is Null))
 And (UserName <> '')
 "
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, If(LocalSQLDBConnection Is Nothing, SQLDBConnection, LocalSQLDBConnection))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
    End Sub
 
    ''' <summary>
@@ -198,16 +198,16 @@ And (UserName <> '')
    ''' </summary>
    Public Sub DeleteGuestUsersFromDB()
       Dim SqlCommandString As String = ""
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
 
       ' A user is deleted only when EndDato plus the configured grace days falls before today
       ' at midnight. A null DisableUsersNumericUpDown counts as 0 days. For example, with an
       ' EndDato of 10 January and 7 grace days, the sum is 17 January, so the row goes from 18
       ' January on. A null EndDato makes the sum null, so that row is never deleted here.
       SqlCommandString = "Delete GuestUsers Where (GuestUsers_ID In (Select GuestUsers.GuestUsers_ID from GuestUsers, ConfigurationTable Where (GuestUsers.ConfigurationTable_ID = ConfigurationTable.Number) And (DateAdd(day, IsNull(ConfigurationTable.DisableUsersNumericUpDown, 0), Convert(Datetime2, EndDato, 105)) < Convert(Datetime2, DATENAME(dd, GETDATE()) + '-' + DATENAME(mm, GETDATE()) + '-' + DATENAME(yyyy, GETDATE()), 105))))"
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
    End Sub
 
    ''' <summary>
@@ -215,12 +215,12 @@ And (UserName <> '')
    ''' </summary>
    Public Sub DeleteMultipleUsersFromDB()
       Dim SqlCommandString As String = ""
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
 
       SqlCommandString = "Delete MultipleUsers Where (MultipleUsers_ID In (Select MultipleUsers.MultipleUsers_ID from MultipleUsers, ConfigurationTable Where (MultipleUsers.ConfigurationTable_ID = ConfigurationTable.Number) And (DateAdd(day, IsNull(ConfigurationTable.DisableUsersNumericUpDown, 0), Convert(Datetime2, EndDato, 105)) < Convert(Datetime2, DATENAME(dd, GETDATE()) + '-' + DATENAME(mm, GETDATE()) + '-' + DATENAME(yyyy, GETDATE()), 105))))"
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
    End Sub
 
    ''' <summary>
@@ -228,14 +228,14 @@ And (UserName <> '')
    ''' returns False.
    ''' </summary>
    Public Function CheckDatabaseStatus(ByVal Check4 As String) As Boolean
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim SqlCommandString = "Select * From dbo.ImportFromDB Where (Template = 'CheckRecord') And (CPR = 'CheckRecord') And (AD_Result = @Check4)"
 
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
       ' If() turns Nothing into an empty string, so the parameter always carries a value.
-      SQLDBCommant.Parameters.AddWithValue("@Check4", If(Check4, ""))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      Dim SqlDataReaderCheck As SqlClient.SqlDataReader = SQLDBCommant.ExecuteReader()
+      SQLDBCommand.Parameters.AddWithValue("@Check4", If(Check4, ""))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      Dim SqlDataReaderCheck As SqlClient.SqlDataReader = SQLDBCommand.ExecuteReader()
 
       ' The reader is closed before throwing. While a reader stays open, the next command on
       ' the same connection cannot run.
@@ -254,24 +254,24 @@ And (UserName <> '')
    ''' Check4. If no row matches, nothing is updated and no error is raised.
    ''' </summary>
    Public Sub UpdateCheckRecord(ByVal Check4 As String, ByVal UpdateTo As String)
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim SqlCommandString = "Update ImportFromDB Set AD_Result = @UpdateTo Where (Template = 'CheckRecord') And (CPR = 'CheckRecord') And (AD_Result = @Check4)"
 
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.Parameters.AddWithValue("@UpdateTo", If(UpdateTo, ""))
-      SQLDBCommant.Parameters.AddWithValue("@Check4", If(Check4, ""))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.Parameters.AddWithValue("@UpdateTo", If(UpdateTo, ""))
+      SQLDBCommand.Parameters.AddWithValue("@Check4", If(Check4, ""))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
    End Sub
 
    Public Sub CheckDatabaseStatusStudentsTable()
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       ' Only a check record in the 'FinalSuccess' state passes.
       Dim SqlCommandString = "Select * From dbo.Students Where (Template = 'CheckRecord') And (CPR = 'CheckRecord') And (AD_Result = 'FinalSuccess')"
 
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      Dim SqlDataReaderCheck As SqlClient.SqlDataReader = SQLDBCommant.ExecuteReader()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      Dim SqlDataReaderCheck As SqlClient.SqlDataReader = SQLDBCommand.ExecuteReader()
 
       If Not SqlDataReaderCheck.HasRows Then
          SqlDataReaderCheck.Close()
@@ -282,18 +282,18 @@ And (UserName <> '')
    End Sub
 
    Public Sub UpdateCheckRecord_SkemaBrikker(ByVal Check4 As String, ByVal UpdateTo As String, ByVal TableName As String)
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim SqlCommandString = ""
 
       ' TableName goes into the SQL text as given, so it must name an existing table that has a
       ' SkemaBegivenhed_ID column. Every row whose ID equals Check4 is changed.
       SqlCommandString = "Update " & TableName & " Set SkemaBegivenhed_ID = @UpdateTo Where (SkemaBegivenhed_ID = @Check4)"
 
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.Parameters.AddWithValue("@UpdateTo", If(UpdateTo, ""))
-      SQLDBCommant.Parameters.AddWithValue("@Check4", If(Check4, ""))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.Parameters.AddWithValue("@UpdateTo", If(UpdateTo, ""))
+      SQLDBCommand.Parameters.AddWithValue("@Check4", If(Check4, ""))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
    End Sub
 
    ''' <summary>
@@ -301,13 +301,13 @@ And (UserName <> '')
    ''' given.
    ''' </summary>
    Public Function CheckSkemaBrikkerDatabaseStatus(ByVal Check4 As String) As Boolean
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim SqlCommandString = "Select * From dbo.ImportFromDB_SkemaBrikker Where (SkemaBegivenhed_ID = @Check4)"
 
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.Parameters.AddWithValue("@Check4", If(Check4, ""))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      Dim SqlDataReaderCheck As SqlClient.SqlDataReader = SQLDBCommant.ExecuteReader()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.Parameters.AddWithValue("@Check4", If(Check4, ""))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      Dim SqlDataReaderCheck As SqlClient.SqlDataReader = SQLDBCommand.ExecuteReader()
 
       If Not SqlDataReaderCheck.HasRows Then
          SqlDataReaderCheck.Close()
@@ -325,7 +325,7 @@ And (UserName <> '')
    ''' </summary>
    Public Sub CheckDatabaseStatus(ByVal Check4 As String, ByVal ELDANORProgram As ELDANOR.Common.ELDANORPrograms)
 
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim CheckTableName As String = ""
       Select Case ELDANORProgram
          Case Common.ELDANORPrograms.GoogleAppsDrives
@@ -368,10 +368,10 @@ And (UserName <> '')
 
       Dim SqlCommandString = "Select * From " & CheckTableName & " Where (Status = @Check4)"
 
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.Parameters.AddWithValue("@Check4", If(Check4, ""))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      Dim SqlDataReaderCheck As SqlClient.SqlDataReader = SQLDBCommant.ExecuteReader()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.Parameters.AddWithValue("@Check4", If(Check4, ""))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      Dim SqlDataReaderCheck As SqlClient.SqlDataReader = SQLDBCommand.ExecuteReader()
 
       If Not SqlDataReaderCheck.HasRows Then
          SqlDataReaderCheck.Close()
@@ -387,7 +387,7 @@ And (UserName <> '')
    ''' </summary>
    Public Sub UpdateCheckRecord(ByVal Check4 As String, ByVal UpdateTo As String, ByVal ELDANORProgram As ELDANOR.Common.ELDANORPrograms)
 
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim CheckTableName As String = ""
       Select Case ELDANORProgram
          Case Common.ELDANORPrograms.GoogleAppsDrives
@@ -430,18 +430,18 @@ And (UserName <> '')
 
       Dim SqlCommandString = "Update " & CheckTableName & " Set Status = @UpdateTo Where (Status = @Check4)"
 
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.Parameters.AddWithValue("@UpdateTo", If(UpdateTo, ""))
-      SQLDBCommant.Parameters.AddWithValue("@Check4", If(Check4, ""))
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.Parameters.AddWithValue("@UpdateTo", If(UpdateTo, ""))
+      SQLDBCommand.Parameters.AddWithValue("@Check4", If(Check4, ""))
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
    End Sub
 
    ''' <summary>
    ''' Resets the program's run-status table to a single 'Failure' row.
    ''' </summary>
    Public Sub MakeCheckRecord(ELDANORProgram As Common.ELDANORPrograms)
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim CheckTableName As String = ""
       Select Case ELDANORProgram
          ' The three Google programs share one run-status table. Making a check record for any
@@ -492,9 +492,9 @@ Delete " & CheckTableName & "
 Insert Into " & CheckTableName & " (Status) Values ('Failure')
 "
 
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
 
    End Sub
 
@@ -502,7 +502,7 @@ Insert Into " & CheckTableName & " (Status) Values ('Failure')
    ''' Clears entries older than 180 days from the program's removal log.
    ''' </summary>
    Public Sub CleanUpRemoveLog(ELDANORProgram As Common.ELDANORPrograms)
-      Dim SQLDBCommant As SqlClient.SqlCommand
+      Dim SQLDBCommand As SqlClient.SqlCommand
       Dim CheckTableName As String = ""
       Select Case ELDANORProgram
          Case Common.ELDANORPrograms.GoogleAppsDrives
@@ -549,9 +549,9 @@ Insert Into " & CheckTableName & " (Status) Values ('Failure')
 Delete " & CheckTableName & " Where (WhenRemoved < GetDate() - 180)
 "
 
-      SQLDBCommant = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
-      SQLDBCommant.CommandTimeout = CommandTimeOut
-      SQLDBCommant.ExecuteNonQuery()
+      SQLDBCommand = New SqlClient.SqlCommand(SqlCommandString, SQLDBConnection)
+      SQLDBCommand.CommandTimeout = CommandTimeOut
+      SQLDBCommand.ExecuteNonQuery()
    End Sub
 
 #End Region

@@ -11,14 +11,11 @@ Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Net.Security
 Imports ELDANOR.Data.Models
-Imports ELDANOR.Common.Enums
 Imports ELDANOR.Common
-Imports ELDANOR.Common.Interfaces
-Imports ELDANOR.Common.Exceptions
 
 Partial Public Class UserManagement
 
-    Public Function ReplaceVariablesTags(ByVal inputString As String, ByVal UserNames() As String, ByVal SLI_ID As String, ByVal Aktivitet As String, ByVal ActivityShortDescription As String, ByVal FutureUsers As Boolean, ByVal CSVExport As Boolean, ByVal ShowSSN As Boolean, ByVal ShowEmployeeSSN As Boolean, ByVal LanguageID As Integer, ByVal ServerURL As String, ByVal Sort As SqlClient.SortOrder, ByVal IncludePageBreaks As Boolean, ByVal CanBeUsedOnUserType As Integer, ByVal Options As MergeLetterOptions) As String
+    Public Function ReplaceVariablesTags(ByVal inputString As String, ByVal UserNames() As String, ByVal SLI_ID As String, ByVal Aktivitet As String, ByVal ActivityShortDescription As String, ByVal FutureUsers As Boolean, ByVal CSVExport As Boolean, ByVal ShowSSN As Boolean, ByVal ShowEmployeeSSN As Boolean, ByVal LanguageID As Integer, ByVal ServerURL As String, ByVal Sort As ELDANOR.Common.SortOrder, ByVal IncludePageBreaks As Boolean, ByVal CanBeUsedOnUserType As Integer, ByVal Options As MergeLetterOptions) As String
 
         Dim SR As SearchResult = Nothing
         Dim SQLStr As String = ""
@@ -235,15 +232,14 @@ And ((SlutDato Is Null) Or (Convert(Datetime2, SlutDato, 105) >= DateAdd(Day, -"
             End If
 
             SQLStr += " Order By "
-            ' Sort is used as a numeric code rather than as a direction. 2 sorts by last then
-            ' first name, Descending sorts by FullName, 4 sorts by IDFromAdministrativeSystem, and
-            ' any other value sorts by StudieNr only.
+            ' SurName sorts by last then first name, Fullname by FullName,
+            ' IdFromAdminSystem by IDFromAdministrativeSystem, and any other value by StudieNr only.
             Select Case Sort
-                Case CType(2, SqlClient.SortOrder)
+                Case ELDANOR.Common.SortOrder.SurName
                     SQLStr += " Efternavn, Fornavne, "
-                Case SqlClient.SortOrder.Descending
+                Case ELDANOR.Common.SortOrder.Fullname
                     SQLStr += " FullName, "
-                Case CType(4, SqlClient.SortOrder)
+                Case ELDANOR.Common.SortOrder.IdFromAdminSystem
                     SQLStr += " IDFromAdministrativeSystem, "
             End Select
             ' StudieNr and RecordType always close the sort. This keeps one user's rows adjacent

@@ -12,12 +12,9 @@ Imports System.Security.Policy
 
 Imports Microsoft.Win32
 
-Imports Utilities.DataTypeFunctions
 Imports ELDANOR.Common
-Imports ELDANOR.Common.HelperFunctions
 
 Imports ELDANOR.Data
-Imports ELDANOR.Data.Utilities
 Imports ELDANOR.Data.Models
 
 Imports System.Drawing.Imaging

@@ -1,6 +1,5 @@
 Imports ELDANOR.Common
 Imports ELDANOR.Data.Models
-Imports ELDANOR.Data.Utilities
 Imports System.Data.SqlClient
 Imports System.Xml
 Imports System.Text

@@ -4,9 +4,7 @@ Imports System.Security.Principal
 Imports System.IO
 Imports System.Text
 Imports SMS = ELDANOR.Common.SMS
-Imports ELDANOR.Data.CreatePassword.NewPasswordAPI
 Imports Utilities
-Imports ELDANOR.Data.Utilities
 Imports ELDANOR.Common
 Imports ELDANOR.Data.Models
 Imports System.Security.Claims

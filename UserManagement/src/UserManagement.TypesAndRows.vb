@@ -326,23 +326,23 @@ Partial Public Class UserManagement
 
     Public Sub UpdateEndPointSettings(ByRef EndPoint As ServiceEndpoint, ByVal TimeOut As Integer)
         If TypeOf EndPoint.Binding Is System.ServiceModel.BasicHttpBinding Then
-            CType(EndPoint.Binding, BasicHttpBinding).MaxReceivedMessageSize = 2147483647
-            CType(EndPoint.Binding, BasicHttpBinding).MaxBufferPoolSize = 2147483647
-            CType(EndPoint.Binding, BasicHttpBinding).MaxBufferSize = 2147483647
+            CType(EndPoint.Binding, BasicHttpBinding).MaxReceivedMessageSize = Integer.MaxValue
+            CType(EndPoint.Binding, BasicHttpBinding).MaxBufferPoolSize = Integer.MaxValue
+            CType(EndPoint.Binding, BasicHttpBinding).MaxBufferSize = Integer.MaxValue
             CType(EndPoint.Binding, BasicHttpBinding).SendTimeout = TimeSpan.FromMinutes(TimeOut)
             CType(EndPoint.Binding, BasicHttpBinding).ReceiveTimeout = TimeSpan.FromMinutes(TimeOut)
         ElseIf TypeOf EndPoint.Binding Is System.ServiceModel.WSHttpBindingBase Then
-            CType(EndPoint.Binding, System.ServiceModel.WSHttpBindingBase).MaxReceivedMessageSize = 2147483647
-            CType(EndPoint.Binding, System.ServiceModel.WSHttpBindingBase).MaxBufferPoolSize = 2147483647
+            CType(EndPoint.Binding, System.ServiceModel.WSHttpBindingBase).MaxReceivedMessageSize = Integer.MaxValue
+            CType(EndPoint.Binding, System.ServiceModel.WSHttpBindingBase).MaxBufferPoolSize = Integer.MaxValue
             CType(EndPoint.Binding, System.ServiceModel.WSHttpBindingBase).SendTimeout = TimeSpan.FromMinutes(TimeOut)
             CType(EndPoint.Binding, System.ServiceModel.WSHttpBindingBase).ReceiveTimeout = TimeSpan.FromMinutes(TimeOut)
         ElseIf TypeOf EndPoint.Binding Is System.ServiceModel.Channels.CustomBinding Then
             If CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().GetType Is GetType(HttpTransportBindingElement) Then
-                CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().MaxReceivedMessageSize = 2147483647
-                CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().MaxBufferPoolSize = 2147483647
+                CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().MaxReceivedMessageSize = Integer.MaxValue
+                CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().MaxBufferPoolSize = Integer.MaxValue
             ElseIf CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.TransportBindingElement)().GetType Is GetType(HttpsTransportBindingElement) Then
-                CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.HttpsTransportBindingElement)().MaxReceivedMessageSize = 2147483647
-                CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.HttpsTransportBindingElement)().MaxBufferPoolSize = 2147483647
+                CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.HttpsTransportBindingElement)().MaxReceivedMessageSize = Integer.MaxValue
+                CType(EndPoint.Binding, CustomBinding).Elements.Find(Of System.ServiceModel.Channels.HttpsTransportBindingElement)().MaxBufferPoolSize = Integer.MaxValue
             Else
                 Throw New Exception("transport binding element not supported. Transport binding type = " & CType(EndPoint.Binding, CustomBinding).Elements.First.GetType.ToString)
             End If

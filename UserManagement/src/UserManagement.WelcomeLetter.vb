@@ -1,13 +1,7 @@
 Imports ELDANOR.Data.Models
-Imports ELDANOR.Common.Extensions
 Imports ELDANOR.Common
 Imports ELDANOR.Data
 Imports Utilities
-Imports Utilities.Logging
-Imports Utilities.ExtensionMethods
-Imports Utilities.SuggestCombination.PasswordGenerator
-Imports ELDANOR.Providers.Security
-Imports UserManagement.Managers
 Imports System.ServiceModel
 Imports System.Data.SqlClient
 Imports System.Web

@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Windows.Forms
 
 Partial Public Class UserManagement
-    Public Product As ELDANOR.Common.Product = 0
+    Public Product As ELDANOR.Common.Product = ELDANOR.Common.Product.ELDANOR
     Public DatabaseVersion As String = "19.3.5"
     Public CountryCode As String = "45"
     Public LocalNumberLength As Integer = 8
@@ -116,16 +116,16 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
     End Sub
 
     Public Sub InitNew(Optional ByVal CheckIfDatabaseVersionIsUpToDate As Boolean = True, Optional ByVal Path2Files As String = "")
-        ' Returns early only when the shared connection is already open for Product 0 or 1. Any
-        ' other Product value re-runs the whole setup on every call.
-        If Product = 0 Then
+        ' Returns early only when the shared connection is already open for ELDANOR or
+        ' ELDANORCloud. Any other Product value re-runs the whole setup on every call.
+        If Product = ELDANOR.Common.Product.ELDANOR Then
             If SQLDBConnection IsNot Nothing Then
                 If SQLDBConnection.State = ConnectionState.Open Then
                     Exit Sub
                 End If
             End If
         End If
-        If Product = 1 Then
+        If Product = ELDANOR.Common.Product.ELDANORCloud Then
             If SQLDBConnection IsNot Nothing Then
                 If SQLDBConnection.State = ConnectionState.Open Then
                     Exit Sub
@@ -150,7 +150,7 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
 
         ' Reading the ini file throws if it is missing; nothing here catches that.
         UserManagementINIFile()
-        If (Product = 0) Then
+        If (Product = ELDANOR.Common.Product.ELDANOR) Then
             If StudentsServer = "" Or StudentsServerDataBaseName = "" Then
                 Throw New Exception("No SQL Server Or databasename specified")
             End If
@@ -160,7 +160,7 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
             Check4DatabaseInformationTableNoErrorHandling()
         End If
 
-        If Product = 0 Then
+        If Product = ELDANOR.Common.Product.ELDANOR Then
             GetSMSServerCountryCodeSettingsNoErrorHandling()
         End If
     End Sub
@@ -205,9 +205,9 @@ PrimaryTemplate, Template, PrimaryTemplateNumber, TemplateNumber
             Throw New Exception("DatabaseVersion exists but Is Not valid")
         End If
 
-        If Product = 0 Then
+        If Product = ELDANOR.Common.Product.ELDANOR Then
             ' Compares versions part by part, so "19.3.4" and "19.2.12" are below "19.3.5" and start
-            ' the updater. Only Product 0 triggers an update here.
+            ' the updater. Only the ELDANOR product triggers an update here.
             If New System.Version(Version) < New System.Version(DatabaseVersion) Then
                 Shell("""" & Path & "Update.exe", vbNormalFocus, True)
             End If
