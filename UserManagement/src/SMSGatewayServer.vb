@@ -7,9 +7,9 @@ Public Class SMSGatewayServer
     '1.0.0.0    First Version
     '1.0.1.0    Added IndexSources.xslt file
     '1.0.2.0    Added IndexStrukturSources.xslt file
-    '1.0.3.0    UM.xWebFrom.vb: Speicherung Custom Werte On_Leave; ZÃ¼ndplÃ¤ttchen sichtbar
+    '1.0.3.0    UM.xWebFrom.vb: Speicherung Custom Werte On_Leave; Zündplättchen sichtbar
     '1.0.3      Update 1.0.3.0
-    '1.0.4      Neue Custom Feld Typen (20 - 29) fÃ¼r die alle im Custom Feld "User defined function name (Label Name) die Functions UF und UFValue liefern. + Fix: IndexStrukturSources.XSLT
+    '1.0.4      Neue Custom Feld Typen (20 - 29) für die alle im Custom Feld "User defined function name (Label Name) die Functions UF und UFValue liefern. + Fix: IndexStrukturSources.XSLT
     '1.0.5      Complete new Custom Forms / Fields handling with coded forms. IF Performance issue with grid heigth and width
     '1.0.6      Some major changes. No backward compatability
     '1.0.7      Update for global resource/type access
@@ -50,7 +50,7 @@ Public Class SMSGatewayServer
             'wenn nicht mit Path2Files bestimmt  ==> automatische Ermittlung via IIS
         End If
 
-        'wenn ein Development Webserver lÃ¤uft, UserManagement.LogFile=False setzen
+        'wenn ein Development Webserver läuft, UserManagement.LogFile=False setzen
         If InStr(LCase(UserManagement.ScriptName), "webdev.webserver", CompareMethod.Binary) <> 0 Or
                 InStr(LCase(UserManagement.ScriptName), "w3wp", CompareMethod.Binary) <> 0 Or
                     InStr(LCase(UserManagement.ScriptName), "iisexpress", CompareMethod.Binary) <> 0 Then
@@ -150,7 +150,7 @@ Public Class SMSGatewayServer
         Dim TotalSQL As String = ""
         Dim SQLCommand As SqlClient.SqlCommand
         Dim SQLDataReader As SqlClient.SqlDataReader
-        'SQL String fÃ¼r 1 Gruppe zusammensetzen
+        'SQL String für 1 Gruppe zusammensetzen
         TotalSQL = "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(@ObjectName, 'U')" & vbCrLf
         SQLCommand = New SqlClient.SqlCommand(TotalSQL, SQLDBConnection)
         ' OBJECT_ID with type 'U' returns NULL for anything that is not a user table, so the query
@@ -175,7 +175,7 @@ Public Class SMSGatewayServer
         Dim SQLCommand As SqlClient.SqlCommand
         Dim SQLDataReader As SqlClient.SqlDataReader
 
-        'SQL String fÃ¼r 1 Gruppe zusammensetzen
+        'SQL String für 1 Gruppe zusammensetzen
         TotalSQL = "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(@ObjectName, 'P')" & vbCrLf
         SQLCommand = New SqlClient.SqlCommand(TotalSQL, SQLDBConnection)
         ' Type 'P' matches stored procedures only.
@@ -197,7 +197,7 @@ Public Class SMSGatewayServer
         Dim SQLCommand As SqlClient.SqlCommand
         Dim SQLDataReader As SqlClient.SqlDataReader
 
-        'SQL String fÃ¼r 1 Gruppe zusammensetzen
+        'SQL String für 1 Gruppe zusammensetzen
         TotalSQL = "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(@ObjectName, 'TR')" & vbCrLf
         SQLCommand = New SqlClient.SqlCommand(TotalSQL, SQLDBConnection)
         ' Type 'TR' matches triggers only.
@@ -219,7 +219,7 @@ Public Class SMSGatewayServer
         Dim SQLCommand As SqlClient.SqlCommand
         Dim SQLDataReader As SqlClient.SqlDataReader
 
-        'SQL String fÃ¼r 1 Gruppe zusammensetzen
+        'SQL String für 1 Gruppe zusammensetzen
         TotalSQL = "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(@ObjectName, 'TF')" & vbCrLf
         SQLCommand = New SqlClient.SqlCommand(TotalSQL, SQLDBConnection)
         ' Type 'TF' matches table-valued functions only. Scalar ('FN') and inline ('IF') functions
@@ -242,7 +242,7 @@ Public Class SMSGatewayServer
         Dim SQLCommand As SqlClient.SqlCommand
         Dim SQLDataReader As SqlClient.SqlDataReader
 
-        'SQL String fÃ¼r 1 Gruppe zusammensetzen
+        'SQL String für 1 Gruppe zusammensetzen
         TotalSQL = "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(@ObjectName, 'V')" & vbCrLf
         SQLCommand = New SqlClient.SqlCommand(TotalSQL, SQLDBConnection)
         ' Type 'V' matches views only.
@@ -264,7 +264,7 @@ Public Class SMSGatewayServer
         Dim SQLCommand As SqlClient.SqlCommand
         Dim SQLDataReader As SqlClient.SqlDataReader
 
-        'SQL String fÃ¼r 1 Gruppe zusammensetzen
+        'SQL String für 1 Gruppe zusammensetzen
         TotalSQL = "SELECT * FROM sys.indexes WHERE name=@IndexName AND object_id = OBJECT_ID(@TableName)" & vbCrLf
         SQLCommand = New SqlClient.SqlCommand(TotalSQL, SQLDBConnection)
         ' The index name must belong to the table that @TableName resolves to. No object type is
@@ -291,7 +291,7 @@ Public Class SMSGatewayServer
         Dim SQLDataSet As DataSet
         Dim Gateways2Return As New List(Of ELDANOR.Data.Models.Sms.SMSGateway)
 
-        'SQL String fÃ¼r 1 Gruppe zusammensetzen
+        'SQL String für 1 Gruppe zusammensetzen
         TotalSQL = "Select * From Gateways Order By ID"
         SQLCommand = New SqlClient.SqlCommand(TotalSQL, SQLDBConnection)
         SQLDataSet = New DataSet
