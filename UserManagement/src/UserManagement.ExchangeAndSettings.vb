@@ -130,13 +130,13 @@ Partial Public Class UserManagement
 
     ''' <summary>
     ''' Matching ignores case but otherwise needs the exact text, including the " - " separator.
-    ''' Empty or unknown text returns -1, which the other overload turns back into "".
+    ''' Empty or unknown text returns None, which the other overload turns back into "".
     ''' </summary>
     Public Function GetExchangeSetting(ByVal ExchangeVersion As String) As ExchangeSetting
         Dim X As String = ExchangeVersion.ToLower
         Select Case X
             Case ""
-                Return -1
+                Return ExchangeSetting.None
             Case "exchange 2003"
                 Return ExchangeSetting.Exchange_2003
             Case "exchange 2007"
@@ -168,13 +168,13 @@ Partial Public Class UserManagement
             Case "exchange 2016 - remote mailbox"
                 Return ExchangeSetting.Exchange_2016_Remote_Mailbox
             Case Else
-                Return -1
+                Return ExchangeSetting.None
         End Select
     End Function
 
     Public Function GetExchangeSetting(ByVal ExchangeSetting As ExchangeSetting) As String
         Select Case ExchangeSetting
-            Case -1
+            Case ExchangeSetting.None
                 Return ""
             Case ExchangeSetting.Exchange_2003
                 Return "Exchange 2003"
@@ -212,7 +212,7 @@ Partial Public Class UserManagement
     End Function
 
     ''' <summary>
-    ''' Exchange2003, Office365 and -1 return False.
+    ''' Exchange2003, Office365 and None return False.
     ''' </summary>
     Public Function IsExchange2007OrHigher(ExchangeSetting As ExchangeSetting) As Boolean
         If ExchangeSetting = ExchangeSetting.Exchange_2007 Or ExchangeSetting = ExchangeSetting.Exchange_2010 Or ExchangeSetting = ExchangeSetting.Exchange_2010_External_Mail Or ExchangeSetting = ExchangeSetting.Exchange_2010_Private_Mail Or ExchangeSetting = ExchangeSetting.Exchange_2010_Remote_Mailbox Or

@@ -47,11 +47,11 @@ Partial Public Class UserManagement
             End If
 
             If ITRule Then
-                ' Any LanguageID other than 0 or 1 keeps the default HTMLCode column.
+                ' Any LanguageID other than da_DK or en keeps the default HTMLCode column.
                 Select Case LanguageID
-                    Case 0
+                    Case LanguageTypes.da_DK
                         Col = "HTMLCodeDK"
-                    Case 1
+                    Case LanguageTypes.en
                         Col = "HTMLCode"
                 End Select
 
@@ -60,9 +60,9 @@ Partial Public Class UserManagement
                     ' the fallback text.
                     LanguageID = (GetITRuleLanguages(ID))(0)
                     Select Case LanguageID
-                        Case 0
+                        Case LanguageTypes.da_DK
                             Col = "HTMLCodeDK"
-                        Case 1
+                        Case LanguageTypes.en
                             Col = "HTMLCode"
                     End Select
                 End If
