@@ -12,7 +12,7 @@ Partial Public Class UserManagement
     ''' disposed before returning.
     ''' </summary>
     Public Sub WriteBulk(ByRef TempDataset As DataSet, ByVal DBTableName As String, ByVal ErrorStr As String, ByVal ELDANORProgram As ELDANORPrograms, ByVal AdminSystem As AdminSystems, ByVal ExtraInfo As Dictionary(Of String, String))
-        Dim CurrentColumnName As String = ""
+        Dim CurrentColumnValue As String = ""
         Dim CurrentColumnNumber As Integer = 0
         Dim increaseidwithstr As String = ""
         ' This is taken once per call, so every row in a load gets the same replacement end date.
@@ -27,7 +27,7 @@ Partial Public Class UserManagement
                 GroupBy = {"Template", "Action", "AdminSystem", "UserType", "RecordType", "PrimaryTemplate"}
                 ' For FilesComparison, ExtraInfo must contain this key; a missing key leaves Value
                 ' as Nothing and ToLower throws.
-                increaseidwithstr = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "increaseidwithstr").Value.ToLower
+                increaseidwithstr = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "increaseidwithstr").Value.ToLower
             Case ELDANORPrograms.Grades
                 GroupBy = {"GradesAdminServers_ID"}
             Case ELDANORPrograms.Exams
@@ -74,72 +74,72 @@ Partial Public Class UserManagement
             Dim NewRow As DataRow = dt.NewRow()
             Select Case ELDANORProgram
                 Case ELDANORPrograms.MultiSchool
-                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "skemabrikkeradminservers_id").Value
+                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "skemabrikkeradminservers_id").Value
                 Case ELDANORPrograms.SkemaBrikker
-                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "skemabrikkeradminservers_id").Value
+                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "skemabrikkeradminservers_id").Value
                 Case ELDANORPrograms.FilesComparison
-                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "template").Value
-                    NewRow(1) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "action").Value
-                    NewRow(2) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "adminsystem").Value
-                    NewRow(3) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "usertype").Value
-                    NewRow(4) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "recordtype").Value
-                    NewRow(5) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "primarytemplate").Value
+                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "template").Value
+                    NewRow(1) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "action").Value
+                    NewRow(2) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "adminsystem").Value
+                    NewRow(3) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "usertype").Value
+                    NewRow(4) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "recordtype").Value
+                    NewRow(5) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "primarytemplate").Value
                 Case ELDANORPrograms.Grades
-                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "gradesadminservers_id").Value
+                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "gradesadminservers_id").Value
                 Case ELDANORPrograms.Exams
-                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "examsadminservers_id").Value
+                    NewRow(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "examsadminservers_id").Value
             End Select
 
             CurrentColumnNumber = 0
             For Each dc As DataColumn In TempDataset.Tables(0).Columns
-                CurrentColumnName = ""
+                CurrentColumnValue = ""
                 If row(dc.ColumnName) Is DBNull.Value Then
-                    CurrentColumnName = Nothing
+                    CurrentColumnValue = Nothing
                 Else
-                    CurrentColumnName = row(dc.ColumnName)
+                    CurrentColumnValue = row(dc.ColumnName)
                 End If
                 Select Case ELDANORProgram
                     Case ELDANORPrograms.MultiSchool 'no special handling
                         ' For every program, NUL characters are stripped and the value is trimmed.
                         ' A null value leaves the cell at its DBNull default.
-                        If CurrentColumnName IsNot Nothing Then NewRow(CurrentColumnNumber + 1) = CurrentColumnName.ToString.Replace(Chr(0), "").Trim
+                        If CurrentColumnValue IsNot Nothing Then NewRow(CurrentColumnNumber + 1) = CurrentColumnValue.Replace(Chr(0), "").Trim
                     Case ELDANORPrograms.SkemaBrikker
                         Select Case dc.ColumnName.ToLower
                             Case "endtime", "starttime"
-                                If CurrentColumnName IsNot Nothing Then
+                                If CurrentColumnValue IsNot Nothing Then
                                     ' Maps the end-of-day "24:00" to "23:59" so the value stays
                                     ' within a 00:00–23:59 clock range.
-                                    If CurrentColumnName = "24:00" Then
-                                        CurrentColumnName = "23:59"
+                                    If CurrentColumnValue = "24:00" Then
+                                        CurrentColumnValue = "23:59"
                                     End If
                                 End If
                         End Select
-                        If CurrentColumnName IsNot Nothing Then NewRow(CurrentColumnNumber + 1) = CurrentColumnName.ToString.Replace(Chr(0), "").Trim
+                        If CurrentColumnValue IsNot Nothing Then NewRow(CurrentColumnNumber + 1) = CurrentColumnValue.Replace(Chr(0), "").Trim
                     Case ELDANORPrograms.FilesComparison
                         Select Case AdminSystem
                             Case AdminSystems.EasyIQ
                                 Select Case dc.ColumnName.ToLower
                                     Case "fornavne", "efternavn"
                                         If AdminSystem = AdminSystems.EasyIQ Then
-                                            If CurrentColumnName IsNot Nothing Then
+                                            If CurrentColumnValue IsNot Nothing Then
                                                 ' Censor names arrive as "surname, first names" and
                                                 ' are split at the last comma. For example, "Aa Bb,
                                                 ' Cc Dd" gives fornavne "Cc Dd" and efternavn "Aa
                                                 ' Bb". Non-EasyIQ data needs no Rowtype column, but
                                                 ' EasyIQ rows must have one.
                                                 If row("Rowtype").ToString().StartsWith("Censor") Then
-                                                    CurrentColumnName = Trim(CurrentColumnName)
+                                                    CurrentColumnValue = Trim(CurrentColumnValue)
                                                     If dc.ColumnName.ToLower = "fornavne" Then
-                                                        If InStr(CurrentColumnName, ",", CompareMethod.Binary) Then
-                                                            CurrentColumnName = Trim(Mid(CurrentColumnName, InStrRev(CurrentColumnName, ",", -1, CompareMethod.Binary) + 1, Len(CurrentColumnName)))
+                                                        If InStr(CurrentColumnValue, ",", CompareMethod.Binary) Then
+                                                            CurrentColumnValue = Trim(Mid(CurrentColumnValue, InStrRev(CurrentColumnValue, ",", -1, CompareMethod.Binary) + 1, Len(CurrentColumnValue)))
                                                         End If
                                                     Else
-                                                        If InStr(CurrentColumnName, ",", CompareMethod.Binary) Then
-                                                            CurrentColumnName = Trim(Mid(CurrentColumnName, 1, InStrRev(CurrentColumnName, ",", -1, CompareMethod.Binary) - 1))
+                                                        If InStr(CurrentColumnValue, ",", CompareMethod.Binary) Then
+                                                            CurrentColumnValue = Trim(Mid(CurrentColumnValue, 1, InStrRev(CurrentColumnValue, ",", -1, CompareMethod.Binary) - 1))
                                                         Else
                                                             ' Without a comma the surname is dropped, so the
                                                             ' cell stays null.
-                                                            CurrentColumnName = Nothing
+                                                            CurrentColumnValue = Nothing
                                                         End If
                                                     End If
                                                 End If
@@ -148,9 +148,9 @@ Partial Public Class UserManagement
                                     Case "aktivitet"
                                         ' Removes a single trailing period, so "abc." becomes
                                         ' "abc".
-                                        If CurrentColumnName IsNot Nothing Then If Mid(CurrentColumnName, CurrentColumnName.Length, 1) = "." Then CurrentColumnName = Mid(CurrentColumnName, 1, CurrentColumnName.Length - 1)
+                                        If CurrentColumnValue IsNot Nothing Then If Mid(CurrentColumnValue, CurrentColumnValue.Length, 1) = "." Then CurrentColumnValue = Mid(CurrentColumnValue, 1, CurrentColumnValue.Length - 1)
                                     Case "skolefag_kort_betegnelse"
-                                        If CurrentColumnName IsNot Nothing Then If Mid(CurrentColumnName, CurrentColumnName.Length, 1) = "." Then CurrentColumnName = Mid(CurrentColumnName, 1, CurrentColumnName.Length - 1)
+                                        If CurrentColumnValue IsNot Nothing Then If Mid(CurrentColumnValue, CurrentColumnValue.Length, 1) = "." Then CurrentColumnValue = Mid(CurrentColumnValue, 1, CurrentColumnValue.Length - 1)
                                 End Select
                             Case AdminSystems.Unilogin
                                 Select Case dc.ColumnName.ToLower
@@ -158,32 +158,32 @@ Partial Public Class UserManagement
                                         ' This fixed value is replaced with today plus 30 days as
                                         ' dd-MM-yyyy. For example, day 5 and month 4 become
                                         ' "05-04-" followed by the year.
-                                        If CurrentColumnName = "01-01-1753" Then
-                                            CurrentColumnName = Right("00" & DefaultEndDate.Day, 2) & "-" & Right("00" & DefaultEndDate.Month, 2) & "-" & DefaultEndDate.Year
+                                        If CurrentColumnValue = "01-01-1753" Then
+                                            CurrentColumnValue = Right("00" & DefaultEndDate.Day, 2) & "-" & Right("00" & DefaultEndDate.Month, 2) & "-" & DefaultEndDate.Year
                                         End If
 
                                     Case "preferedname"
                                         ' VB treats Nothing as equal to "", so null values skip
                                         ' this branch and stay null.
-                                        If CurrentColumnName <> "" Then
-                                            CurrentColumnName = Trim(CurrentColumnName)
-                                            If CurrentColumnName.Contains(" ") Then
+                                        If CurrentColumnValue <> "" Then
+                                            CurrentColumnValue = Trim(CurrentColumnValue)
+                                            If CurrentColumnValue.Contains(" ") Then
                                                 ' Keeps everything before the last space. For
                                                 ' example, "Aa Bb Cc" gives "Aa Bb", and a single
                                                 ' word is kept as it is.
-                                                CurrentColumnName = Trim(Mid(CurrentColumnName, 1, InStrRev(CurrentColumnName, " ", -1, CompareMethod.Binary)))
+                                                CurrentColumnValue = Trim(Mid(CurrentColumnValue, 1, InStrRev(CurrentColumnValue, " ", -1, CompareMethod.Binary)))
                                             End If
                                         End If
                                     Case "preferedsurname"
-                                        If CurrentColumnName <> "" Then
-                                            CurrentColumnName = Trim(CurrentColumnName)
-                                            If CurrentColumnName.Contains(" ") Then
+                                        If CurrentColumnValue <> "" Then
+                                            CurrentColumnValue = Trim(CurrentColumnValue)
+                                            If CurrentColumnValue.Contains(" ") Then
                                                 ' Keeps only the last word: "Aa Bb Cc" gives "Cc".
                                                 ' The space that Mid starts on is removed by Trim,
                                                 ' and a single word becomes "".
-                                                CurrentColumnName = Trim(Mid(CurrentColumnName, InStrRev(CurrentColumnName, " ", -1, CompareMethod.Binary), Len(CurrentColumnName)))
+                                                CurrentColumnValue = Trim(Mid(CurrentColumnValue, InStrRev(CurrentColumnValue, " ", -1, CompareMethod.Binary), Len(CurrentColumnValue)))
                                             Else
-                                                CurrentColumnName = ""
+                                                CurrentColumnValue = ""
                                             End If
                                         End If
                                 End Select
@@ -193,31 +193,31 @@ Partial Public Class UserManagement
                                         ' There is no null check here. VB Trim turns Nothing into
                                         ' "", so a null name is written as an empty string rather
                                         ' than left null.
-                                        CurrentColumnName = Trim(CurrentColumnName)
-                                        If CurrentColumnName.Contains(" ") Then
-                                            CurrentColumnName = Trim(Mid(CurrentColumnName, 1, InStrRev(CurrentColumnName, " ", -1, CompareMethod.Binary)))
+                                        CurrentColumnValue = Trim(CurrentColumnValue)
+                                        If CurrentColumnValue.Contains(" ") Then
+                                            CurrentColumnValue = Trim(Mid(CurrentColumnValue, 1, InStrRev(CurrentColumnValue, " ", -1, CompareMethod.Binary)))
                                         End If
                                     Case "efternavn"
-                                        CurrentColumnName = Trim(CurrentColumnName)
-                                        If CurrentColumnName.Contains(" ") Then
-                                            CurrentColumnName = Trim(Mid(CurrentColumnName, InStrRev(CurrentColumnName, " ", -1, CompareMethod.Binary), Len(CurrentColumnName)))
+                                        CurrentColumnValue = Trim(CurrentColumnValue)
+                                        If CurrentColumnValue.Contains(" ") Then
+                                            CurrentColumnValue = Trim(Mid(CurrentColumnValue, InStrRev(CurrentColumnValue, " ", -1, CompareMethod.Binary), Len(CurrentColumnValue)))
                                         Else
-                                            CurrentColumnName = ""
+                                            CurrentColumnValue = ""
                                         End If
                                     Case "preferedname"
-                                        If CurrentColumnName <> "" Then
-                                            CurrentColumnName = Trim(CurrentColumnName)
-                                            If CurrentColumnName.Contains(" ") Then
-                                                CurrentColumnName = Trim(Mid(CurrentColumnName, 1, InStrRev(CurrentColumnName, " ", -1, CompareMethod.Binary)))
+                                        If CurrentColumnValue <> "" Then
+                                            CurrentColumnValue = Trim(CurrentColumnValue)
+                                            If CurrentColumnValue.Contains(" ") Then
+                                                CurrentColumnValue = Trim(Mid(CurrentColumnValue, 1, InStrRev(CurrentColumnValue, " ", -1, CompareMethod.Binary)))
                                             End If
                                         End If
                                     Case "preferedsurname"
-                                        If CurrentColumnName <> "" Then
-                                            CurrentColumnName = Trim(CurrentColumnName)
-                                            If CurrentColumnName.Contains(" ") Then
-                                                CurrentColumnName = Trim(Mid(CurrentColumnName, InStrRev(CurrentColumnName, " ", -1, CompareMethod.Binary), Len(CurrentColumnName)))
+                                        If CurrentColumnValue <> "" Then
+                                            CurrentColumnValue = Trim(CurrentColumnValue)
+                                            If CurrentColumnValue.Contains(" ") Then
+                                                CurrentColumnValue = Trim(Mid(CurrentColumnValue, InStrRev(CurrentColumnValue, " ", -1, CompareMethod.Binary), Len(CurrentColumnValue)))
                                             Else
-                                                CurrentColumnName = ""
+                                                CurrentColumnValue = ""
                                             End If
                                         End If
                                 End Select
@@ -229,43 +229,43 @@ Partial Public Class UserManagement
                         ' before the row is written.
                         If dc.ColumnName.ToLower = increaseidwithstr Then
                             ' A missing key converts to 0, which leaves the ID unchanged.
-                            Dim increaseidwith As Integer = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString().ToLower() = "increaseidwith").Value
+                            Dim increaseidwith As Integer = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower() = "increaseidwith").Value
                             If increaseidwith <> 0 Then
-                                CurrentColumnName = CurrentColumnName + increaseidwith
+                                CurrentColumnValue = CurrentColumnValue + increaseidwith
                             End If
 
                         End If
                         ' The +6 skips the six GroupBy columns built for FilesComparison. The
                         ' other programs use +1 because they have a single grouping column.
-                        If CurrentColumnName IsNot Nothing Then NewRow(CurrentColumnNumber + 6) = CurrentColumnName.ToString.Replace(Chr(0), "").Trim
+                        If CurrentColumnValue IsNot Nothing Then NewRow(CurrentColumnNumber + 6) = CurrentColumnValue.Replace(Chr(0), "").Trim
                     Case ELDANORPrograms.Grades
                         Select Case dc.ColumnName.ToLower
                             Case "endtime", "starttime"
-                                If CurrentColumnName IsNot Nothing Then
-                                    If CurrentColumnName = "24:00" Then
-                                        CurrentColumnName = "23:59"
+                                If CurrentColumnValue IsNot Nothing Then
+                                    If CurrentColumnValue = "24:00" Then
+                                        CurrentColumnValue = "23:59"
                                     End If
                                 End If
                             Case "ects"
-                                If CurrentColumnName IsNot Nothing Then
+                                If CurrentColumnValue IsNot Nothing Then
                                     ' Converts a decimal comma to a point, so "7,5" becomes "7.5".
-                                    If CurrentColumnName <> "0" Then
-                                        CurrentColumnName = Replace(CurrentColumnName, ",", ".")
+                                    If CurrentColumnValue <> "0" Then
+                                        CurrentColumnValue = Replace(CurrentColumnValue, ",", ".")
                                     End If
                                 End If
                         End Select
-                        If CurrentColumnName IsNot Nothing Then NewRow(CurrentColumnNumber + 1) = CurrentColumnName.ToString.Replace(Chr(0), "").Trim
+                        If CurrentColumnValue IsNot Nothing Then NewRow(CurrentColumnNumber + 1) = CurrentColumnValue.Replace(Chr(0), "").Trim
                     Case ELDANORPrograms.Exams
                         Select Case dc.ColumnName.ToLower
                             Case "endtime", "starttime"
-                                If CurrentColumnName IsNot Nothing Then
-                                    If CurrentColumnName = "24:00" Then
-                                        CurrentColumnName = "23:59"
+                                If CurrentColumnValue IsNot Nothing Then
+                                    If CurrentColumnValue = "24:00" Then
+                                        CurrentColumnValue = "23:59"
                                     End If
                                 End If
                         End Select
 
-                        If CurrentColumnName IsNot Nothing Then NewRow(CurrentColumnNumber + 1) = CurrentColumnName.ToString.Replace(Chr(0), "").Trim
+                        If CurrentColumnValue IsNot Nothing Then NewRow(CurrentColumnNumber + 1) = CurrentColumnValue.Replace(Chr(0), "").Trim
                 End Select
                 ' This advances for null values too, which keeps source and target columns
                 ' aligned.

@@ -12,19 +12,19 @@ Partial Public Class UserManagement
         ' column for most programs and six for PBS. The field writes below hard-code the offsets 1
         ' and 6 to match. ELDANORProgram must be one of the five cases, or this stays Nothing when the
         ' loop below runs.
-        Dim CreateOneToOneInFocus As String() = Nothing
+        Dim GroupBy As String() = Nothing
         Select Case ELDANORProgram
             Case ELDANOR.Common.ELDANORPrograms.ScoolSCHEMABRIK
-                CreateOneToOneInFocus = {"SkemaBrikkerAdminServers_ID"}
+                GroupBy = {"SkemaBrikkerAdminServers_ID"}
             Case ELDANOR.Common.ELDANORPrograms.UNILOGIN
-                CreateOneToOneInFocus = {"SkemaBrikkerAdminServers_ID"}
+                GroupBy = {"SkemaBrikkerAdminServers_ID"}
             Case ELDANOR.Common.ELDANORPrograms.PBS
-                CreateOneToOneInFocus = {"Template", "Action", "AdminSystem", "UserType", "RecordType", "PrimaryTemplate"}
-                IncreaseIdWithSTR = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "increaseidwithstr").Value.ToLower
+                GroupBy = {"Template", "Action", "AdminSystem", "UserType", "RecordType", "PrimaryTemplate"}
+                IncreaseIdWithSTR = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "increaseidwithstr").Value.ToLower
             Case ELDANOR.Common.ELDANORPrograms.CSE
-                CreateOneToOneInFocus = {"GradesAdminServers_ID"}
+                GroupBy = {"GradesAdminServers_ID"}
             Case ELDANOR.Common.ELDANORPrograms.CSUDDATA
-                CreateOneToOneInFocus = {"ExamsAdminServers_ID"}
+                GroupBy = {"ExamsAdminServers_ID"}
         End Select
 
         Dim BulkTable As New DataTable
@@ -32,7 +32,7 @@ Partial Public Class UserManagement
         Dim ColName As String
         ' These columns are added first, so they take indexes 0 to n-1 and reader field i lands at
         ' index i + n.
-        For Each ColName In CreateOneToOneInFocus
+        For Each ColName In GroupBy
             myColumn = New DataColumn
             myColumn.ColumnName = ColName
             myColumn.DataType = GetType(String)
@@ -100,24 +100,20 @@ Partial Public Class UserManagement
             Dim row As DataRow = BulkTable.NewRow
             Select Case ELDANORProgram
                 Case ELDANOR.Common.ELDANORPrograms.ScoolSCHEMABRIK
-                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "skemabrikkeradminservers_id").Value
-                    Exit Select
+                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "skemabrikkeradminservers_id").Value
                 Case ELDANOR.Common.ELDANORPrograms.UNILOGIN
-                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "skemabrikkeradminservers_id").Value
-                    Exit Select
+                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "skemabrikkeradminservers_id").Value
                 Case ELDANOR.Common.ELDANORPrograms.PBS
-                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "template").Value
-                    row(1) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "action").Value
-                    row(2) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "adminsystem").Value
-                    row(3) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "usertype").Value
-                    row(4) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "recordtype").Value
-                    row(5) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "primarytemplate").Value
-                    Exit Select
+                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "template").Value
+                    row(1) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "action").Value
+                    row(2) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "adminsystem").Value
+                    row(3) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "usertype").Value
+                    row(4) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "recordtype").Value
+                    row(5) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "primarytemplate").Value
                 Case ELDANOR.Common.ELDANORPrograms.CSE
-                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "gradesadminservers_id").Value
-                    Exit Select
+                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "gradesadminservers_id").Value
                 Case ELDANOR.Common.ELDANORPrograms.CSUDDATA
-                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "examsadminservers_id").Value
+                    row(0) = ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "examsadminservers_id").Value
             End Select
             ' DBNull becomes Nothing, and a Nothing value is never written, so that cell keeps the
             ' row's default. Every other value is converted to a string here and converted to the
@@ -135,7 +131,7 @@ Partial Public Class UserManagement
 
                         ' NUL characters are removed and the value is trimmed before it is stored.
                         ' The same applies to every program.
-                        If CurrentFieldValue IsNot Nothing Then row(CInt(FieldIndex + 1)) = CurrentFieldValue.ToString.Replace(Chr(0), "").Trim
+                        If CurrentFieldValue IsNot Nothing Then row(FieldIndex + 1) = CurrentFieldValue.Replace(Chr(0), "").Trim
                     Case ELDANOR.Common.ELDANORPrograms.UNILOGIN
                         Select Case Reader.GetName(FieldIndex).ToLower
                             Case "endtime", "starttime"
@@ -150,7 +146,7 @@ Partial Public Class UserManagement
                                 End If
 
                         End Select
-                        If CurrentFieldValue IsNot Nothing Then row(CInt(FieldIndex + 1)) = CurrentFieldValue.ToString.Replace(Chr(0), "").Trim
+                        If CurrentFieldValue IsNot Nothing Then row(FieldIndex + 1) = CurrentFieldValue.Replace(Chr(0), "").Trim
                     Case ELDANOR.Common.ELDANORPrograms.PBS
 
 
@@ -216,14 +212,14 @@ Partial Public Class UserManagement
                             ' For example, 1000 with an offset of 500000 becomes "501000", and an
                             ' offset of 0 leaves the value unchanged.
                             Case IncreaseIdWithSTR
-                                Dim IncreaseIdWith As Integer = CInt(ExtraInfo.FirstOrDefault(Function(x) x.Key.ToString.ToLower = "increaseidwith").Value)
+                                Dim IncreaseIdWith As Integer = CInt(ExtraInfo.FirstOrDefault(Function(x) x.Key.ToLower = "increaseidwith").Value)
                                 ' A NULL ID stays NULL.
                                 If IncreaseIdWith <> 0 And CurrentFieldValue IsNot Nothing Then
                                     CurrentFieldValue = CStr(CDbl(CurrentFieldValue) + IncreaseIdWith)
                                 End If
                         End Select
                         ' This uses offset 6 because PBS rows start with six context columns.
-                        If CurrentFieldValue IsNot Nothing Then row(CInt(FieldIndex + 6)) = CurrentFieldValue.ToString.Replace(Chr(0), "").Trim
+                        If CurrentFieldValue IsNot Nothing Then row(FieldIndex + 6) = CurrentFieldValue.Replace(Chr(0), "").Trim
                     Case ELDANOR.Common.ELDANORPrograms.CSE
                         Select Case Reader.GetName(FieldIndex).ToLower
                             Case "endtime", "starttime"
@@ -244,7 +240,7 @@ Partial Public Class UserManagement
                                     End Select
                                 End If
                         End Select
-                        If CurrentFieldValue IsNot Nothing Then row(CInt(FieldIndex + 1)) = CurrentFieldValue.ToString.Replace(Chr(0), "").Trim
+                        If CurrentFieldValue IsNot Nothing Then row(FieldIndex + 1) = CurrentFieldValue.Replace(Chr(0), "").Trim
                     Case ELDANOR.Common.ELDANORPrograms.CSUDDATA
                         Select Case Reader.GetName(FieldIndex).ToLower
                             Case "endtime", "starttime"
@@ -256,7 +252,7 @@ Partial Public Class UserManagement
                                 End If
 
                         End Select
-                        If CurrentFieldValue IsNot Nothing Then row(CInt(FieldIndex + 1)) = CurrentFieldValue.ToString.Replace(Chr(0), "").Trim
+                        If CurrentFieldValue IsNot Nothing Then row(FieldIndex + 1) = CurrentFieldValue.Replace(Chr(0), "").Trim
                 End Select
 
 
@@ -274,7 +270,6 @@ Partial Public Class UserManagement
 
         BulkTable.Dispose()
         Reader.Dispose()
-        Return
     End Sub
 
 End Class
